@@ -1,0 +1,60 @@
+Partial Class MainForm
+    Inherits DevComponents.DotNetBar.Metro.MetroAppForm
+
+    Friend WithEvents MetroShell1 As DevComponents.DotNetBar.Metro.MetroShell
+    Friend WithEvents MetroToolbar1 As DevComponents.DotNetBar.Metro.MetroToolbar
+    Friend WithEvents sbStatus As DevComponents.DotNetBar.SwitchButtonItem
+    Friend WithEvents chartActivity As DevComponents.DotNetBar.MicroChartItem
+    Friend WithEvents menuSaveCloseSettings As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents biExit As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents MetroStatusBar1 As DevComponents.DotNetBar.Metro.MetroStatusBar
+    Friend WithEvents LabelItem1 As DevComponents.DotNetBar.LabelItem
+    Friend WithEvents LabelItem2 As DevComponents.DotNetBar.LabelItem
+    Friend WithEvents LabelItemRegister As DevComponents.DotNetBar.LabelItem
+    Friend WithEvents SideNav1 As DevComponents.DotNetBar.Controls.SideNav
+    Friend WithEvents SideNavPanel4 As DevComponents.DotNetBar.Controls.SideNavPanel
+    Friend WithEvents SuperTabControl7 As DevComponents.DotNetBar.SuperTabControl
+    Friend WithEvents SuperTabControlPanel6 As DevComponents.DotNetBar.SuperTabControlPanel
+    Friend WithEvents gbReplaceByDate As System.Windows.Forms.GroupBox
+    Friend WithEvents cmdAddGroup As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents gbReplaceGroupsOU As System.Windows.Forms.GroupBox
+    Friend WithEvents gbReplace As System.Windows.Forms.GroupBox
+    Friend WithEvents stiEmptyVars As DevComponents.DotNetBar.SuperTabItem
+    Friend WithEvents SuperTabControlPanel23 As DevComponents.DotNetBar.SuperTabControlPanel
+    Friend WithEvents gbRbCFG As System.Windows.Forms.GroupBox
+    Friend WithEvents gbRACFG As System.Windows.Forms.GroupBox
+    Friend WithEvents stiGOUinsideFile As DevComponents.DotNetBar.SuperTabItem
+    Friend WithEvents SuperTabControlPanel31 As DevComponents.DotNetBar.SuperTabControlPanel
+    Friend WithEvents gbrbcFormat As System.Windows.Forms.GroupBox
+    Friend WithEvents gbracFormat As System.Windows.Forms.GroupBox
+    Friend WithEvents stiReplaceFormat As DevComponents.DotNetBar.SuperTabItem
+    Friend WithEvents SuperTabControlPanel32 As DevComponents.DotNetBar.SuperTabControlPanel
+    Friend WithEvents gbReplaceInsideVars As System.Windows.Forms.GroupBox
+    Friend WithEvents bnTestRegex As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents gbAutoGroup As System.Windows.Forms.GroupBox
+    Friend WithEvents stiReplaceAutoGroupandVars As DevComponents.DotNetBar.SuperTabItem
+    Friend WithEvents SideNavPanel3 As DevComponents.DotNetBar.Controls.SideNavPanel
+    Friend WithEvents SuperTabControl3 As DevComponents.DotNetBar.SuperTabControl
+    Friend WithEvents SuperTabControlPanel19 As DevComponents.DotNetBar.SuperTabControlPanel
+    Friend WithEvents wbPreview As System.Windows.Forms.WebBrowser
+    Friend WithEvents stiPreview As DevComponents.DotNetBar.SuperTabItem
+    Friend WithEvents SuperTabControl2 As DevComponents.DotNetBar.SuperTabControl
+    Friend WithEvents SuperTabControlPanel16 As DevComponents.DotNetBar.SuperTabControlPanel
+    Friend WithEvents bnDisclaimerNew As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents bnDisclaimerDelete As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents bnDisclaimerEdit As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents stiDisclaimerLeft As DevComponents.DotNetBar.SuperTabItem
+    Friend WithEvents SuperTabControlPanel18 As DevComponents.DotNetBar.SuperTabControlPanel
+    Friend WithEvents btTemplateAdd As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents btTemplateDel As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents stiMarketingLeft As DevComponents.DotNetBar.SuperTabItem
+    Friend WithEvents SuperTabControlPanel17 As DevComponents.DotNetBar.SuperTabControlPanel
+    Friend WithEvents ButtonX9 As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents ButtonX11 As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents ButtonX10 As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents stiTemplatesLeft As DevComponents.DotNetBar.SuperTabItem
+    Friend WithEvents SideNavPanel2 As DevComponents.DotNetBar.Controls.SideNavPanel
+    Friend WithEvents tabsUserFilter As DevComponents.DotNetBar.SuperTabControl
+    Friend WithEvents SuperTabControlPanel22 As DevComponents.DotNetBar.SuperTabControlPanel
+
+End Class

@@ -1,0 +1,6 @@
+''' <summary>
+''' Declares no members; cached file reads are in cifilecache.
+''' </summary>
+Public Class FileCache
+
+End Class

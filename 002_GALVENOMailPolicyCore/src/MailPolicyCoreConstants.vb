@@ -1,0 +1,48 @@
+''' <summary>
+''' Values follow declaration order from zero, so reordering members changes the stored numbers.
+''' </summary>
+Public Enum DisclaimerPosition
+	Top
+	Bottom
+	TextReplace
+End Enum
+Public Enum AddressLocation
+	External
+	Domain
+	Local
+End Enum
+Public Enum ActionResult
+	[Nothing]
+	MessageChanged
+	PostAction
+End Enum
+''' <summary>
+''' DataContract enums travel by member name, so renaming a member breaks the peers that exchange
+''' it.
+''' </summary>
+<Runtime.Serialization.DataContract(), Serializable()> _
+Public Enum AttachmentListPosition
+	<Runtime.Serialization.EnumMember()> _
+	Top
+	<Runtime.Serialization.EnumMember()> _
+	Bottom
+End Enum
+<Runtime.Serialization.DataContract(), Serializable()> _
+Public Enum DeleteAttachmentListPosition
+<Runtime.Serialization.EnumMember()> _
+	Top
+	<Runtime.Serialization.EnumMember()> _
+	Bottom
+End Enum
+''' ====================================================================
+''' <seealso cref="ItemComparision"></seealso>
+''' ====================================================================
+<Runtime.Serialization.DataContract(), Serializable()> _
+Public Enum ItemComparision
+	<Runtime.Serialization.EnumMember()> _
+	LessThan
+	<Runtime.Serialization.EnumMember()> _
+	EqualTo
+	<Runtime.Serialization.EnumMember()> _
+	MoreThan
+End Enum

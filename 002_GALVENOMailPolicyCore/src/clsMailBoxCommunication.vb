@@ -1,0 +1,8 @@
+Imports System.DirectoryServices
+
+''' <summary>
+''' Declares no members, so instances carry no state or behaviour.
+''' </summary>
+Public Class clsMailBoxCommunication
+
+End Class
