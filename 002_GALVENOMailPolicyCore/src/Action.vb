@@ -11,6 +11,9 @@ Partial Public Class Action : Inherits ActionBase
     Public Delegate Sub UpdateMessageProperties(ByVal updateInfo As UpdateMessageInfo)
     Public Shared Event OnUpdateMessage As UpdateMessageProperties
 
+#If False Then
+    ' Another version's helpers: they use a message model (MessageInfo, ActionExtractProperties,
+    ' ActionMatch, Util, an own SmtpClient) that this program does not have, and nothing calls them.
     Private Sub SetMessageProperties(ByVal config As ActionExtractProperties, ByVal text As String, ByVal replaceToken As String, ByVal key As String, ByVal regexPattern As String)
         SetMessageProperties(config, text, replaceToken, key, regexPattern, "", "")
     End Sub
@@ -90,6 +93,8 @@ Partial Public Class Action : Inherits ActionBase
         End If
 
     End Sub
+
+#End If
 
     Private Function GetHeader(ByVal headersString As String, ByVal key As String) As String
         ' The key becomes part of the regex unescaped. Multiline anchors the match to the

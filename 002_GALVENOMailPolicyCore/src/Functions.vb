@@ -231,7 +231,7 @@ Public Class Functions
     End Function
 
     Public Shared Function GetEncryptedVersionInfo(version As String, installDate As Date) As String
-        Return EncDec.Encrypt(String.Format("{0} {1}", version, installDate.ToString("dd.MM.yyyy")), "VERSION_INFO_PASSWORD")
+        Return EncDec.Encrypt(String.Format("{0} {1}", version, installDate.ToString("dd.MM.yyyy")), "")
     End Function
 
     Public Class EncDec

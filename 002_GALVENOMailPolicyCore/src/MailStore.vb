@@ -3,6 +3,7 @@ Imports System.Data.SqlClient
 Imports System.Web
 
 Partial Public MustInherit Class MailStore
+    Private Shared _instance As MailStore
 
 #Region "Properties"
 

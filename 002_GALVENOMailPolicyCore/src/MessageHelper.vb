@@ -53,8 +53,8 @@ Public Class MessageHelper
         Try
             ' Removing the 16 tag characters gives back the untagged ID.
             Dim originalMessageID As String = messageID.Substring(0, mpPartIndex) & messageID.Substring(mpPartIndex + 16)
-            Dim index As Integer = Integer.Parse(indexStr, Globalization.NumberStyles.HexNumber)
-            Dim timePart As UInt16 = UInt16.Parse(timePartStr, Globalization.NumberStyles.HexNumber)
+            Dim index As Integer = Integer.Parse(indexStr, Global.System.Globalization.NumberStyles.HexNumber)
+            Dim timePart As UInt16 = UInt16.Parse(timePartStr, Global.System.Globalization.NumberStyles.HexNumber)
 
             ' The tag is rebuilt from the untagged ID with the same index and time; only the hash
             ' part can differ, and the comparison ignores case.
@@ -87,7 +87,7 @@ Public Class MessageHelper
             End If
         Next
 
-        key = key.ToLower(Globalization.CultureInfo.InvariantCulture)
+        key = key.ToLower(Global.System.Globalization.CultureInfo.InvariantCulture)
 
         ' insertAt counts the leading characters that are not letters or digits. Example:
         ' "<abc@host>" gives 1, so the tag goes right after "<". If the ID has no letters or
@@ -444,7 +444,7 @@ Public Class MessageHelper
 
         Dim beforeFwdLines As New Dictionary(Of String, String)
 
-        For Each loc In fwdSettings.Localization
+        For Each loc As ForwardLineLocalization In fwdSettings.Localization
             Dim localBeforeFwdLine As String = Nothing
             Dim localFromFwdLine As String = Nothing
 
@@ -493,7 +493,7 @@ Public Class MessageHelper
             Dim fwdAndNextRowFound As Boolean = False
             Dim fwdLoc As ForwardLineLocalization = Nothing
 
-            For Each loc In fwdSettings.Localization
+            For Each loc As ForwardLineLocalization In fwdSettings.Localization
                 If IsFromLine(line, loc) Then
                     templist.Clear()
 
@@ -665,7 +665,7 @@ Public Class MessageHelper
 
         Dim beforeFwdLines As New Dictionary(Of String, String)
 
-        For Each loc In fwdSettings.Localization
+        For Each loc As ForwardLineLocalization In fwdSettings.Localization
 
             Dim localBeforeFwdLine As String = Nothing
             Dim localFromFwdLine As String = Nothing
@@ -714,7 +714,7 @@ Public Class MessageHelper
             Dim fwdAndNextRowFound As Boolean = False
             Dim fwdLoc As ForwardLineLocalization = Nothing
 
-            For Each loc In fwdSettings.Localization
+            For Each loc As ForwardLineLocalization In fwdSettings.Localization
 
                 If IsFromLine(line, loc) Then
                     templist.Clear()

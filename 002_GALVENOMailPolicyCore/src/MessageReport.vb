@@ -308,7 +308,7 @@ Public Class MessageReport
         ' The template is compiled once per instance on the first call and reused for later
         ' reports.
         If _defaultXslTransform Is Nothing Then
-            Dim xsltString = File.ReadAllText("D:\Dev\Jane Doe\MailPolicy\src\GALVENO.MailPolicy.Core\XSLTMessageReport.xslt")
+            Dim xsltString = New StreamReader(GetType(MessageReport).Assembly.GetManifestResourceStream("GALVENO.MailPolicy.Core.XSLTMessageReport.xslt")).ReadToEnd()
             _defaultXslTransform = New XslCompiledTransform
             _defaultXslTransform.Load(New XmlTextReader(New StringReader(xsltString)))
         End If

@@ -667,7 +667,7 @@ Namespace ActiveDirectory
             If TypeOf (obj) Is ADUser Then
                 With DirectCast(obj, ADUser)
                     For i As Integer = 0 To 14
-                        result(i) = .ExtensionAttribute(i + 1)
+                        result(i) = .xData(i + 1)
                     Next
                 End With
             End If
@@ -1019,7 +1019,7 @@ Namespace ActiveDirectory
         ''' <param name="timeout">Timeout per attempt</param>
         ''' <param name="errorPause">delay between</param>
         ''' <param name="throwIfFailed">throw or ignore error if failed</param>
-        Public Shared Sub DoWithAttempts(ByVal proc As Action, ByVal threadPool As AbortableThreadPool, ByVal attempts As Integer, ByVal timeout As TimeSpan, ByVal errorPause As TimeSpan, ByVal throwIfFailed As Boolean)
+        Public Shared Sub DoWithAttempts(ByVal proc As System.Action, ByVal threadPool As AbortableThreadPool, ByVal attempts As Integer, ByVal timeout As TimeSpan, ByVal errorPause As TimeSpan, ByVal throwIfFailed As Boolean)
             Dim param = New Object()
 
             Dim vError As Exception = Nothing

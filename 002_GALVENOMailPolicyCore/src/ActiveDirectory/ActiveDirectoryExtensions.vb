@@ -10,6 +10,7 @@ Namespace ActiveDirectory
         ''' entries of mySettings.str_def, so the settings object is changed as a side effect and
         ''' str_def must hold at least that many entries.
         ''' </summary>
+        <Runtime.CompilerServices.Extension()>
         Public Function ToCIUser(source As ADUser, ByVal mySettings As clsCISignSettings) As CIUser
             Dim user = New CIUser(source.Login)
 
@@ -103,7 +104,7 @@ Namespace ActiveDirectory
             ' and does not stop the rest.
             For loop1 As Integer = 1 To 15
                 Try
-                    user.Item(loop1) = source.Item(loop1)
+                    user.Item(loop1) = source.xData(loop1)
                 Catch ex As Exception
                     user.Item(loop1) = String.Empty
                 End Try

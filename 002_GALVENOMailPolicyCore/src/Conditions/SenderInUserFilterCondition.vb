@@ -19,9 +19,9 @@ Namespace Conditions
 
     Private Function GetDescriptionPrivate(userFilter As UserFilter) As String
       If Not IsInverse Then
-        Return String.Format(Resources.Condition_SenderInUserFilter_Description, userFilter.Description)
+        Return String.Format(My.Resources.Condition_SenderInUserFilter_Description, userFilter.Description)
       Else
-        Return String.Format(Resources.Condition_SenderInUserFilter_Description_Inverse, userFilter.Description)
+        Return String.Format(My.Resources.Condition_SenderInUserFilter_Description_Inverse, userFilter.Description)
       End If
     End Function
 

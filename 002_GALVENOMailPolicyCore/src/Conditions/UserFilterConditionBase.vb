@@ -41,46 +41,46 @@ Namespace Conditions
 
       If filter.EmailMasks.Count > 0 Then
         If Not String.IsNullOrEmpty(result) Then
-          result &= Resources._Or
+          result &= My.Resources._Or
         End If
-        result &= " " & String.Format(Resources.EmailAdressesMatch, """" & String.Join(" " & Resources._Or & " ", New List(Of String)(filter.EmailMasks).ToArray()) & """")
+        result &= " " & String.Format(My.Resources.EmailAdressesMatch, """" & String.Join(" " & My.Resources._Or & " ", New List(Of String)(filter.EmailMasks).ToArray()) & """")
       End If
 
       If filter.ADUsers.Count > 0 Then
         If Not String.IsNullOrEmpty(result) Then
-          result &= Resources._Or
+          result &= My.Resources._Or
         End If
         Dim distinguishedNames As New List(Of String)
-        For Each user In filter.ADUsers
+        For Each user As ADRecord In filter.ADUsers
           distinguishedNames.Add(user.DistinguishedName)
         Next
-        result &= " " & String.Format(Resources.RecipientIsActiveDirectoryUser, """" & String.Join(" " & Resources._Or & " ", distinguishedNames.ToArray()) & """")
+        result &= " " & String.Format(My.Resources.RecipientIsActiveDirectoryUser, """" & String.Join(" " & My.Resources._Or & " ", distinguishedNames.ToArray()) & """")
       End If
 
       If filter.ADGroups.Count > 0 Then
         If Not String.IsNullOrEmpty(result) Then
-          result &= Resources._Or
+          result &= My.Resources._Or
         End If
         Dim distinguishedNames As New List(Of String)
         For Each group In filter.ADGroups
           distinguishedNames.Add(group.DistinguishedName)
         Next
-        result &= " " & String.Format(Resources.RecipientIsMemberOfActiveDirectoryGroup, """" & String.Join(" " & Resources._Or & " ", distinguishedNames.ToArray()) & """")
+        result &= " " & String.Format(My.Resources.RecipientIsMemberOfActiveDirectoryGroup, """" & String.Join(" " & My.Resources._Or & " ", distinguishedNames.ToArray()) & """")
       End If
 
       If filter.ADOrgUnits.Count > 0 Then
         If Not String.IsNullOrEmpty(result) Then
-          result &= Resources._Or
+          result &= My.Resources._Or
         End If
         Dim distinguishedNames As New List(Of String)
         For Each ou In filter.ADOrgUnits
           distinguishedNames.Add(ou.DistinguishedName)
         Next
-        result &= " " & String.Format(Resources.RecipientIsInOU, """" & String.Join(" " & Resources._Or & " ", distinguishedNames.ToArray()) & """")
+        result &= " " & String.Format(My.Resources.RecipientIsInOU, """" & String.Join(" " & My.Resources._Or & " ", distinguishedNames.ToArray()) & """")
       End If
 
       ' A filter with no entries still returns the start text, formatted with an empty string.
-      Return String.Format(Resources.UserFilterDescription_StartPart, result)
+      Return String.Format(My.Resources.UserFilterDescription_StartPart, result)
     End Function
 
 #End Region

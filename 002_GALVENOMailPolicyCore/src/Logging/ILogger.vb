@@ -10,6 +10,9 @@ Public Enum LogLevel
     Warning
     [Error]
     Fatal
+    None
+    Info = Information
+    Warn = Warning
 End Enum
 <System.Runtime.InteropServices.ComVisible(False)>
 Public Interface ILogFactory
