@@ -25,6 +25,15 @@ Public Enum ProcessState
     <Runtime.Serialization.EnumMemberAttribute()> _
     ServerNonOperational
 
+    ' The names the server's message processing uses for the same states.
+    Start = ReadyToProcessMessage
+    IsDemoMode = LincenseExpired
+    Skip = SkipMessage
+    OK = Processed
+    FinishProcess = Processed
+    [Error] = ProcessFailed
+    ProcessInternalError = ProcessFailed
+
 End Enum
 
 <Runtime.Serialization.DataContractAttribute()> _
@@ -68,6 +77,21 @@ Public Enum MessageDirection
 
     <Runtime.Serialization.EnumMemberAttribute()> _
     Routed = 64
+
+    ' The names the server's rule processing uses for the same directions.
+    None = Unknown
+    Internal = InternallySent
+    Out = ExternallySent
+    Outgoing = ExternallySent
+    Outbound = ExternallySent
+    InFromUnknown = InternallyReceived
+    OrganizationToInternal = InternallyReceived
+    [In] = ExternallyReceived
+    Incoming = ExternallyReceived
+    Inbound = ExternallyReceived
+    Transit = Routed
+    ExternalToExternal = Routed
+    External = Routed
 
 End Enum
 

@@ -10,6 +10,11 @@ Public Enum AddressLocation
 	External
 	Domain
 	Local
+	' The server's names: Internal is a directory object, Organization an address of the own
+	' domains, Unknown an address whose place could not be told.
+	Unknown
+	Internal = Local
+	Organization = Domain
 End Enum
 Public Enum ActionResult
 	[Nothing]

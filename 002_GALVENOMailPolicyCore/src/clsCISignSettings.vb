@@ -217,6 +217,7 @@ Public Class clsCISignSettings
 
     Public INI_Version4_strAccountName() As String
     Public INI_Version4_strSignatureName() As String
+    Public INI_Version4_strSignatureRFName() As String
 
     Public AdAttributeLength As Integer = 10
     Public OwnVariablesLength As Integer = 9

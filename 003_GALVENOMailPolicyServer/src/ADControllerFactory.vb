@@ -184,7 +184,7 @@ Public Class ADControllerFactory
         If (Not String.IsNullOrEmpty(Settings.Instance.SchemaMachine)) Then
             Dim adress As System.Net.IPHostEntry
             adress = System.Net.Dns.GetHostEntry(Settings.Instance.SchemaMachine)
-            result = ADController.GetAdController(Settings.Instance.SchemaUserDomain, Settings.Instance.SchemaUser, Settings.Instance.SchemaUserPassword, _adCache, Settings.Instance.SchemaMachine)
+            result = ADController.GetAdController(Settings.Instance.SchemaUserDomain, Settings.Instance.SchemaUser, Settings.Instance.SchemaUserPassword, _adCache, {Settings.Instance.SchemaMachine})
         Else
             result = ADController.GetAdController(Settings.Instance.SchemaUserDomain, Settings.Instance.SchemaUser, Settings.Instance.SchemaUserPassword, _adCache)
         End If

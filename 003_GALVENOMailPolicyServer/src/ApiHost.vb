@@ -151,22 +151,22 @@ Public Class ApiHost
     End Sub
 
     Public Class ServiceStackLogFactory
-        Implements ILogFactory
-        Public Function GetLogger(typeName As String) As ILog _
-            Implements ILogFactory.GetLogger
+        Implements ServiceStack.Logging.ILogFactory
+        Public Function GetLogger(typeName As String) As ServiceStack.Logging.ILog _
+            Implements ServiceStack.Logging.ILogFactory.GetLogger
             Return New ServiceStackLogWrapper(Global.GALVENO.MailPolicy.Core.Logging.LogManager.GetLogger("ApiHost-" & typeName))
         End Function
 
 
-        Public Function GetLogger(type As Type) As ILog _
-            Implements ILogFactory.GetLogger
+        Public Function GetLogger(type As Type) As ServiceStack.Logging.ILog _
+            Implements ServiceStack.Logging.ILogFactory.GetLogger
             Return New ServiceStackLogWrapper(Global.GALVENO.MailPolicy.Core.Logging.LogManager.GetLogger("ApiHost-" & type.Name))
         End Function
     End Class
 
 
     Public Class ServiceStackLogWrapper
-        Implements ILog
+        Implements ServiceStack.Logging.ILog
 
         Private ReadOnly _log As ILogger
 
@@ -175,78 +175,78 @@ Public Class ApiHost
             _log = log
         End Sub
 
-        Public Sub Debug(message As Object) Implements ILog.Debug
+        Public Sub Debug(message As Object) Implements ServiceStack.Logging.ILog.Debug
             _log.Debug(String.Format("{0}", message))
         End Sub
 
-        Public Sub Debug(message As Object, exception As Exception) Implements ILog.Debug
+        Public Sub Debug(message As Object, exception As Exception) Implements ServiceStack.Logging.ILog.Debug
             _log.Debug(exception, String.Format("{0}", message))
         End Sub
 
         Public Sub DebugFormat(format As String, ParamArray args() As Object) _
-            Implements ILog.DebugFormat
+            Implements ServiceStack.Logging.ILog.DebugFormat
             _log.Debug(format, args)
         End Sub
 
-        Public Sub [Error](message As Object) Implements ILog.Error
+        Public Sub [Error](message As Object) Implements ServiceStack.Logging.ILog.Error
             _log.Error(String.Format("{0}", message))
         End Sub
 
         Public Sub [Error](message As Object, exception As Exception) _
-            Implements ILog.Error
+            Implements ServiceStack.Logging.ILog.Error
             _log.Error(exception, String.Format("{0}", message))
         End Sub
 
         Public Sub ErrorFormat(format As String, ParamArray args() As Object) _
-            Implements ILog.ErrorFormat
+            Implements ServiceStack.Logging.ILog.ErrorFormat
             _log.Error(format, args)
         End Sub
 
-        Public Sub Fatal(message As Object) Implements ILog.Fatal
+        Public Sub Fatal(message As Object) Implements ServiceStack.Logging.ILog.Fatal
             _log.Fatal(String.Format("{0}", message))
         End Sub
 
         Public Sub Fatal(message As Object, exception As Exception) _
-            Implements ILog.Fatal
+            Implements ServiceStack.Logging.ILog.Fatal
             _log.Fatal(exception, String.Format("{0}", message))
         End Sub
 
         Public Sub FatalFormat(format As String, ParamArray args() As Object) _
-            Implements ILog.FatalFormat
+            Implements ServiceStack.Logging.ILog.FatalFormat
             _log.Fatal(format, args)
         End Sub
 
-        Public Sub Info(message As Object) Implements ILog.Info
+        Public Sub Info(message As Object) Implements ServiceStack.Logging.ILog.Info
             _log.Debug(String.Format("{0}", message))
         End Sub
 
         Public Sub Info(message As Object, exception As Exception) _
-            Implements ILog.Info
+            Implements ServiceStack.Logging.ILog.Info
             _log.Debug(exception, String.Format("{0}", message))
         End Sub
 
         Public Sub InfoFormat(format As String, ParamArray args() As Object) _
-            Implements ILog.InfoFormat
+            Implements ServiceStack.Logging.ILog.InfoFormat
             _log.[Debug](format, args)
         End Sub
 
-        ReadOnly Property IsDebugEnabled() As Boolean Implements ILog.IsDebugEnabled
+        ReadOnly Property IsDebugEnabled() As Boolean Implements ServiceStack.Logging.ILog.IsDebugEnabled
             Get
                 Return True
             End Get
         End Property
 
-        Public Sub Warn(message As Object) Implements ILog.Warn
+        Public Sub Warn(message As Object) Implements ServiceStack.Logging.ILog.Warn
             _log.Warn(String.Format("{0}", message))
         End Sub
 
         Public Sub Warn(message As Object, exception As Exception) _
-            Implements ILog.Warn
+            Implements ServiceStack.Logging.ILog.Warn
             _log.Warn(exception, String.Format("{0}", message))
         End Sub
 
         Public Sub WarnFormat(format As String, ParamArray args() As Object) _
-            Implements ILog.WarnFormat
+            Implements ServiceStack.Logging.ILog.WarnFormat
             _log.Warn(format, args)
         End Sub
     End Class

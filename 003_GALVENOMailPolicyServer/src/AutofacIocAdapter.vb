@@ -10,9 +10,9 @@ Imports ServiceStack.Configuration
 ''' </summary>
 Public Class AutofacIocAdapter
     Implements IContainerAdapter
-    Private ReadOnly _container As IContainer
+    Private ReadOnly _container As ILifetimeScope
 
-    Sub New(container As IContainer)
+    Sub New(container As ILifetimeScope)
         _container = container
     End Sub
 

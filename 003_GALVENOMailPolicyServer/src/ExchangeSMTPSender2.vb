@@ -385,7 +385,7 @@ Public Class ExchangeSMTPSender2
     Private _port As Integer
     Private _user As String
     Private _password As String
-    Private Shared Log As ILogger = Logging.LogManager.GetLogger("ExchangeSMTPSender2")
+    Private Shared Log As ILogger = Core.Logging.LogManager.GetLogger("ExchangeSMTPSender2")
     Public Sub New(ByVal host As String, ByVal port As Integer, ByVal user As String, ByVal password As String)
         _host = host
         _port = port

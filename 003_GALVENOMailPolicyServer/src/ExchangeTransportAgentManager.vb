@@ -7,7 +7,7 @@ Imports GALVENO.MailPolicy.Core.Logging
 ''' </summary>
 Public Class ExchangeTransportAgentManager
     Implements ITransportAgentManager
-    Private Shared Log As ILogger = Logging.LogManager.GetLogger("TransportAgentManager")
+    Private Shared Log As ILogger = Core.Logging.LogManager.GetLogger("TransportAgentManager")
     Public Sub Disable() Implements ITransportAgentManager.Disable
         Log.Info("Attempting to disable Transport Agent")
         Exchange.Powershell.DisableTransportAgent(Nothing)

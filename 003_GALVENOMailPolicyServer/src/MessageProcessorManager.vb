@@ -453,7 +453,7 @@ Public Class MessageProcessorManager
                 reportMessage.SetHeaderValue("Subject", "Message report")
 
                 ' GetAndClean hands over the collected log for this message and clears it.
-                Dim a = MessageProcessor2.PackTextAsAttachment("Details.log", Logging.MessageLog.Instance().GetAndClean(_messageTracker.GetItemPropertyAs(Of IMessage)(processID, "OriginalMessage").MessageId))
+                Dim a = MessageProcessor2.PackTextAsAttachment("Details.log", Logging.MessageLog.Instance.GetAndClean(_messageTracker.GetItemPropertyAs(Of IMessage)(processID, "OriginalMessage").MessageId))
                 reportMessage.Attachments.Add(a)
             Catch ex As Exception
                 Log.Error(ex, My.Resources.GenerateMessageReportFailed)

@@ -58,7 +58,7 @@ Friend Class MessageProcessorSettingsProvider
     ''' </summary>
     Public Function GetUserFilters() As System.Collections.Generic.IEnumerable(Of UserFilter) Implements ISettingsProvider.GetUserFilters
         Dim result As New List(Of UserFilter)
-        For Each filter In Settings.Instance.UserFilters
+        For Each filter As UserFilter In Settings.Instance.UserFilters
             result.Add(filter.Clone)
         Next
         Return result
@@ -69,7 +69,7 @@ Friend Class MessageProcessorSettingsProvider
     ''' </summary>
     Public Function GetWordFilters() As System.Collections.Generic.IEnumerable(Of WordFilter) Implements ISettingsProvider.GetWordFilters
         Dim result As New List(Of WordFilter)
-        For Each filter In Settings.Instance.WordFilters
+        For Each filter As WordFilter In Settings.Instance.WordFilters
             result.Add(filter.Clone)
         Next
         Return result

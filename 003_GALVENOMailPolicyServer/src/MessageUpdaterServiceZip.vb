@@ -329,7 +329,7 @@ Public Class MessageUpdaterServiceZip
 			message.HtmlBody = report.GenerateReport(xslTransform)
 			Core.HtmlHelper.ReplaceImageSourcesWithAttachments(message, reportDirectory)
 			message.SetHeaderValue("Subject", "Sent Items Update Report")
-			Dim mimeMessage = MimeMessage.CreateReportMessage(message, "delivery-status")
+			Dim mimeMessage = Global.GALVENO.MailPolicy.Server.MimeMessage.CreateReportMessage(message, "delivery-status")
 			' Reports with errors or warnings are sent with every common high-priority header
 			' set.
 			If report.HasErrors Or report.HasWarnings Then

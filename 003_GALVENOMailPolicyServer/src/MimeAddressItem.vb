@@ -83,7 +83,7 @@ Friend Class MimeAddressItem
     ''' bare email. The setter swaps in a newly parsed recipient, which cuts the link to any
     ''' recipient passed to the constructor.
     ''' </summary>
-    Public Property SmtpAddress As String
+    Public Property SmtpAddress As String Implements IAddressItem.SmtpAddress
         Get
             Using memoryStream As New IO.MemoryStream()
                 Me._mimeRecipient.WriteTo(memoryStream)

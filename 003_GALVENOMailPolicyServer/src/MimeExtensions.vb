@@ -6,6 +6,7 @@ Module MimeExtensions
     ''' address header with no plain value is rebuilt from its parsed addresses. No match gives
     ''' an empty string.
     ''' </summary>
+    <Runtime.CompilerServices.Extension()>
     Function GetHeaderValue(mimePart As Microsoft.Exchange.Data.Mime.MimePart, headerName As String) As String
         For Each header As Microsoft.Exchange.Data.Mime.Header In mimePart.Headers
             If String.Compare(header.Name, headerName, True) <> 0 Then
@@ -26,6 +27,7 @@ Module MimeExtensions
     ''' Gives the value of the first header with this id, or an empty string when the part has
     ''' none.
     ''' </summary>
+    <Runtime.CompilerServices.Extension()>
     Function GetHeaderValue(ByVal mimePart As Microsoft.Exchange.Data.Mime.MimePart, ByVal headerId As Microsoft.Exchange.Data.Mime.HeaderId) As String
         Dim headers() As Microsoft.Exchange.Data.Mime.Header = mimePart.Headers.FindAll(headerId)
         Dim i As Integer = 0

@@ -138,7 +138,7 @@ Public Class MimeMessage
 
     Public Shared Function ParseAddressHeader(header As AddressHeader) As String
         Dim addresses As New List(Of String)
-        For Each item As AddressItem In header
+        For Each item As Microsoft.Exchange.Data.Mime.AddressItem In header
 
             If TypeOf item Is MimeRecipient Then
 
@@ -182,7 +182,7 @@ Public Class MimeMessage
         End If
     End Function
 
-    Public Sub SetHeaderValue(ByVal header As String, ByVal value As String)
+    Public Sub SetHeaderValue(ByVal header As String, ByVal value As String) Implements IMessage.SetHeaderValue
         If _headerPropContainer Is Nothing Then _headerPropContainer = New PropertyContainer(False, True)
         _headerPropContainer.UpdateStringProperty(header, value)
     End Sub

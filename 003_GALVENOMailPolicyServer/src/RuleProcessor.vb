@@ -28,7 +28,7 @@ Public Class RuleProcessor
     ''' instance and carry over between calls.
     ''' </summary>
     Public Sub ProcessRulesForRecipient(ByVal rules As System.Collections.Generic.List(Of Rule), ByVal context As IRuleContext)
-        Dim _logger As Logging.ILogger = context.MessageReport
+        Dim _logger As Core.Logging.ILogger = context.MessageReport
         Using t As Core.Stopwatcher = New Core.Stopwatcher(Sub(elapsed As TimeSpan) _logger.Debug("Processed rules for recipient {0}. Time:{1:0.00}", context.CurrentRecipient.Address, elapsed.TotalSeconds))
             Dim macroWasUsed As Boolean = False
             Try

@@ -239,7 +239,7 @@ Friend Class TnefAttachment
 
             'Get all attachment flag properties marked as rendered in body
             Dim rows As List(Of TnefProperty) = (From rw As TnefAttribute In attributes From prop As TnefProperty In rw.Properties Where prop.PropertyTag.Id = TnefPropertyId.AttachFlags _
-             AndAlso (CInt(prop.PropertyValue) And 4) = 4).ToList
+             AndAlso (CInt(prop.PropertyValue) And 4) = 4 Select prop).ToList
 
             Return rows.Any
 

@@ -5,7 +5,6 @@ Imports Microsoft.Exchange.Data.Mime
 Namespace Microsoft.Exchange.Data.Mime.Encoders
 
     Public MustInherit Class ByteEncoder
-        Implements IDisposable
 
         Friend MustOverride Function Transform(data As Byte()) As Byte()
 
@@ -24,9 +23,6 @@ Namespace Microsoft.Exchange.Data.Mime.Encoders
                 Dim result = Transform(data.ToArray())
                 destinationStream.Write(result, 0, result.Length)
             End Using
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 

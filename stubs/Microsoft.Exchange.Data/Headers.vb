@@ -13,9 +13,7 @@ Namespace Microsoft.Exchange.Data.Mime
         Private Shared ReadOnly Ids As New Dictionary(Of String, HeaderId)(StringComparer.OrdinalIgnoreCase) From {
             {"Message-ID", HeaderId.MessageId}, {"Content-Type", HeaderId.ContentType}, {"Content-Disposition", HeaderId.ContentDisposition},
             {"Content-Transfer-Encoding", HeaderId.ContentTransferEncoding}, {"Content-ID", HeaderId.ContentId},
-            {"Content-Description", HeaderId.ContentDescription}, {"From", HeaderId.From}, {"Sender", HeaderId.Sender},
-            {"Reply-To", HeaderId.ReplyTo}, {"To", HeaderId.To}, {"Cc", HeaderId.Cc}, {"Bcc", HeaderId.Bcc},
-            {"Subject", HeaderId.Subject}, {"Date", HeaderId.Date}, {"MIME-Version", HeaderId.MimeVersion}}
+            {"Content-Description", HeaderId.ContentDescription}, {"MIME-Version", HeaderId.MimeVersion}}
 
         Private Shared ReadOnly AddressNames As New HashSet(Of String)({"From", "Sender", "Reply-To", "To", "Cc", "Bcc", "Resent-From",
             "Resent-Sender", "Resent-Reply-To", "Resent-To", "Resent-Cc", "Resent-Bcc", "Disposition-Notification-To"}, StringComparer.OrdinalIgnoreCase)
@@ -24,12 +22,16 @@ Namespace Microsoft.Exchange.Data.Mime
         Private _source As Byte()
 
         Protected Sub New(name As String)
-            If String.IsNullOrEmpty(name) OrElse name.Any(Function(c) c <= " "c OrElse c > "~"c OrElse c = ":"c) Then Throw New ArgumentException("Invalid header name.", NameOf(name))
+            If String.IsNullOrEmpty(name) OrElse name.Any(Function(c) c <= " "c OrElse c = ":"c) Then Throw New ArgumentException("Invalid header name.", NameOf(name))
             Me.Name = name
+            HeaderId = IdOf(name)
+        End Sub
+
+        Friend Shared Function IdOf(name As String) As HeaderId
             Dim id As HeaderId
             Ids.TryGetValue(name, id)
-            HeaderId = id
-        End Sub
+            Return id
+        End Function
 
         Public ReadOnly Property Name As String
         Public ReadOnly Property HeaderId As HeaderId
@@ -44,9 +46,9 @@ Namespace Microsoft.Exchange.Data.Mime
             Return Create(name)
         End Function
 
-        Public Shared Function Create(name As String) As Header
+        Friend Shared Function Create(name As String) As Header
             If AddressNames.Contains(name) Then Return New AddressHeader(name)
-            Select Case Ids.FirstOrDefault(Function(p) String.Equals(p.Key, name, StringComparison.OrdinalIgnoreCase)).Value
+            Select Case IdOf(name)
                 Case HeaderId.ContentType : Return New ContentTypeHeader()
                 Case HeaderId.ContentDisposition : Return New ContentDispositionHeader()
             End Select

@@ -31,50 +31,29 @@ Namespace Microsoft.Exchange.Data.Mime
             End Get
         End Property
 
-        Public ReadOnly Property LastChild As MimeNode
-            Get
-                Return Children.LastOrDefault()
-            End Get
-        End Property
-
         Public ReadOnly Property NextSibling As MimeNode
             Get
-                Return Sibling(1)
+                If _parent Is Nothing Then Return Nothing
+                Dim i = _parent.Children.IndexOf(Me) + 1
+                Return If(i < _parent.Children.Count, _parent.Children(i), Nothing)
             End Get
         End Property
-
-        Public ReadOnly Property PreviousSibling As MimeNode
-            Get
-                Return Sibling(-1)
-            End Get
-        End Property
-
-        Private Function Sibling(offset As Integer) As MimeNode
-            If _parent Is Nothing Then Return Nothing
-            Dim i = _parent.Children.IndexOf(Me) + offset
-            Return If(i >= 0 AndAlso i < _parent.Children.Count, _parent.Children(i), Nothing)
-        End Function
 
         Public Function AppendChild(newChild As MimeNode) As MimeNode
-            Detach(newChild)
+            Adopt(newChild)
             Return InsertAt(Children.Count, newChild)
         End Function
 
         Public Function PrependChild(newChild As MimeNode) As MimeNode
-            Detach(newChild)
+            Adopt(newChild)
             Return InsertAt(0, newChild)
         End Function
 
         Public Function InsertBefore(newChild As MimeNode, refChild As MimeNode) As MimeNode
             If refChild Is Nothing Then Return AppendChild(newChild)
-            Detach(newChild)
-            Return InsertAt(IndexOfChild(refChild), newChild)
-        End Function
-
-        Public Function InsertAfter(newChild As MimeNode, refChild As MimeNode) As MimeNode
-            If refChild Is Nothing Then Return PrependChild(newChild)
-            Detach(newChild)
-            Return InsertAt(IndexOfChild(refChild) + 1, newChild)
+            If Not Children.Contains(refChild) Then Throw New ArgumentException("The reference node is not a child of this node.", NameOf(refChild))
+            Adopt(newChild)
+            Return InsertAt(Children.IndexOf(refChild), newChild)
         End Function
 
         Public Function RemoveChild(oldChild As MimeNode) As MimeNode
@@ -85,7 +64,7 @@ Namespace Microsoft.Exchange.Data.Mime
             Return oldChild
         End Function
 
-        Public Sub RemoveAll()
+        Friend Sub RemoveAll()
             For Each child In Children.ToList()
                 RemoveChild(child)
             Next
@@ -113,24 +92,19 @@ Namespace Microsoft.Exchange.Data.Mime
             Return Children.Cast(Of T)().ToList().GetEnumerator()
         End Function
 
-        Private Function IndexOfChild(refChild As MimeNode) As Integer
-            Dim i = Children.IndexOf(refChild)
-            If i < 0 Then Throw New ArgumentException("The reference node is not a child of this node.", NameOf(refChild))
-            Return i
-        End Function
-
-        Private Shared Sub Detach(node As MimeNode)
+        ' A node that already has a parent is moved: it leaves its old place first.
+        Private Sub Adopt(node As MimeNode)
             If node Is Nothing Then Throw New ArgumentNullException(NameOf(node))
+            If Not CanHold(node) Then Throw New ArgumentException(String.Format("A {0} cannot hold a {1}.", [GetType]().Name, node.GetType().Name))
+            Dim ancestor = Me
+            While ancestor IsNot Nothing
+                If ancestor Is node Then Throw New ArgumentException("A node cannot hold itself or an ancestor.")
+                ancestor = ancestor._parent
+            End While
             If node._parent IsNot Nothing Then node._parent.RemoveChild(node)
         End Sub
 
         Private Function InsertAt(index As Integer, newChild As MimeNode) As MimeNode
-            If Not CanHold(newChild) Then Throw New ArgumentException(String.Format("A {0} cannot hold a {1}.", [GetType]().Name, newChild.GetType().Name))
-            Dim ancestor = Me
-            While ancestor IsNot Nothing
-                If ancestor Is newChild Then Throw New ArgumentException("A node cannot hold itself or an ancestor.")
-                ancestor = ancestor._parent
-            End While
             Children.Insert(index, newChild)
             newChild._parent = Me
             Invalidate()
@@ -289,7 +263,7 @@ Namespace Microsoft.Exchange.Data.Mime
             Return copy
         End Function
 
-        Public Sub WriteTo(stream As Stream)
+        Friend Sub WriteTo(stream As Stream)
             Dim boundary As String = Nothing
             If IsMultipart Then
                 Dim ct = DirectCast(_headers.FindFirst(HeaderId.ContentType), ContentTypeHeader)
@@ -301,22 +275,26 @@ Namespace Microsoft.Exchange.Data.Mime
                 boundary = p.Value
             End If
             For Each h In _headers
+                ' Base64 or quoted-printable is not allowed on a multipart (RFC 2045), as when a single part became multipart/mixed.
+                If boundary IsNot Nothing AndAlso h.HeaderId = HeaderId.ContentTransferEncoding AndAlso Not Transfer.IsIdentity(Transfer.FromName(h.Value)) Then Continue For
                 h.WriteTo(stream)
             Next
-            Transfer.WriteAscii(stream, vbCrLf)
+            Transfer.WriteText(stream, vbCrLf)
             If boundary Is Nothing Then
                 Dim data = EncodedContent()
                 stream.Write(data, 0, data.Length)
                 Return
             End If
-            If Not String.IsNullOrEmpty(Preamble) Then Transfer.WriteAscii(stream, Preamble.TrimEnd(ControlChars.Cr, ControlChars.Lf) & vbCrLf)
+            ' As MimeKit parses them, the preamble ends with the line end before the first boundary and the epilogue
+            ' may start with the line end of the closing boundary.
+            If Not String.IsNullOrEmpty(Preamble) Then Transfer.WriteText(stream, If(Preamble.EndsWith(vbLf), Preamble, Preamble & vbCrLf))
             For Each child In Me
-                Transfer.WriteAscii(stream, "--" & boundary & vbCrLf)
+                Transfer.WriteText(stream, "--" & boundary & vbCrLf)
                 child.WriteTo(stream)
-                Transfer.WriteAscii(stream, vbCrLf)
+                Transfer.WriteText(stream, vbCrLf)
             Next
-            Transfer.WriteAscii(stream, "--" & boundary & "--" & vbCrLf)
-            If Not String.IsNullOrEmpty(Epilogue) Then Transfer.WriteAscii(stream, Epilogue)
+            Dim rest = If(Epilogue, "")
+            Transfer.WriteText(stream, "--" & boundary & "--" & If(rest.StartsWith(vbCr) OrElse rest.StartsWith(vbLf), rest, vbCrLf & rest))
         End Sub
 
         Private Class ContentWriteStream
@@ -398,7 +376,9 @@ Namespace Microsoft.Exchange.Data.Mime
         End Function
 
         Public Sub WriteTo(stream As Stream)
-            If RootPart IsNot Nothing Then RootPart.WriteTo(stream)
+            If RootPart Is Nothing Then Return
+            If RootPart.Headers.FindFirst(HeaderId.MimeVersion) Is Nothing Then Transfer.WriteText(stream, "MIME-Version: 1.0" & vbCrLf)
+            RootPart.WriteTo(stream)
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -470,8 +450,9 @@ Namespace Microsoft.Exchange.Data.Mime
             End Using
         End Function
 
-        Friend Sub WriteAscii(stream As Stream, text As String)
-            Dim bytes = Encoding.ASCII.GetBytes(text)
+        Friend Sub WriteText(stream As Stream, text As String)
+            Dim bytes = Encoding.UTF8.GetBytes(text)
+            bytes = Crlf(bytes, bytes.Length)
             stream.Write(bytes, 0, bytes.Length)
         End Sub
     End Module

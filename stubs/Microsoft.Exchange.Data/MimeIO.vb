@@ -13,14 +13,6 @@ Namespace Microsoft.Exchange.Data.Mime
         ContentTransferEncoding
         ContentId
         ContentDescription
-        From
-        Sender
-        ReplyTo
-        [To]
-        Cc
-        Bcc
-        Subject
-        [Date]
         MimeVersion
     End Enum
 
@@ -72,19 +64,14 @@ Namespace Microsoft.Exchange.Data.Mime
     Public Class EncodingOptions
         Public Sub New(charsetName As String, cultureName As String, encodingFlags As EncodingFlags)
             Me.CharsetName = charsetName
-            Me.CultureName = cultureName
-            Me.EncodingFlags = encodingFlags
         End Sub
 
         Public ReadOnly Property CharsetName As String
-        Public ReadOnly Property CultureName As String
-        Public ReadOnly Property EncodingFlags As EncodingFlags
     End Class
 
     ' MimeKit reads whole messages into memory, so there are no limits to set.
     Public Class MimeLimits
         Public Shared ReadOnly Property Unlimited As New MimeLimits()
-        Public Shared ReadOnly Property [Default] As MimeLimits = Unlimited
     End Class
 
     ' Reads the parts of a message in document order (embedded messages included) and the headers of each.
@@ -157,7 +144,7 @@ Namespace Microsoft.Exchange.Data.Mime
 
         Public ReadOnly Property HeaderId As HeaderId
             Get
-                Return Header.Create(Name).HeaderId
+                Return Header.IdOf(Name)
             End Get
         End Property
 
@@ -177,10 +164,6 @@ Namespace Microsoft.Exchange.Data.Mime
         Private ReadOnly _charset As Encoding = Encoding.UTF8
         Private _inPart As Boolean
 
-        Public Sub New(data As Stream)
-            _stream = data
-        End Sub
-
         Public Sub New(data As Stream, forceMime As Boolean, encodingOptions As EncodingOptions)
             _stream = data
             If Not String.IsNullOrEmpty(encodingOptions?.CharsetName) Then _charset = Encoding.GetEncoding(encodingOptions.CharsetName)
@@ -188,10 +171,6 @@ Namespace Microsoft.Exchange.Data.Mime
 
         Public Sub StartPart()
             _inPart = True
-        End Sub
-
-        Public Sub EndPart()
-            _inPart = False
         End Sub
 
         Public Sub WriteHeader(header As Header)
@@ -220,9 +199,5 @@ Namespace Microsoft.Exchange.Data.Globalization
         End Sub
 
         Public ReadOnly Property Name As String
-
-        Public Function GetEncoding() As Encoding
-            Return Encoding.GetEncoding(Name)
-        End Function
     End Class
 End Namespace

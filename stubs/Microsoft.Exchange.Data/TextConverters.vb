@@ -13,12 +13,6 @@ Namespace Microsoft.Exchange.Data.TextConverters
     End Enum
 
     Public MustInherit Class TextConverter
-        Protected Sub New(mode As TextExtractionMode)
-            Me.TextExtractionMode = mode
-        End Sub
-
-        Public ReadOnly Property TextExtractionMode As TextExtractionMode
-
         Friend MustOverride Function ToText(input As String) As String
 
         Protected MustOverride ReadOnly Property InputEncoding As Encoding
@@ -50,12 +44,7 @@ Namespace Microsoft.Exchange.Data.TextConverters
         Private Shared ReadOnly Hidden As New HashSet(Of String)({"script", "style", "title", "head"})
         Private Shared ReadOnly Blocks As New HashSet(Of String)({"p", "div", "tr", "li", "ul", "ol", "table", "h1", "h2", "h3", "h4", "h5", "h6", "blockquote", "pre", "hr", "dl", "dt", "dd", "address", "center", "form"})
 
-        Public Sub New()
-            MyBase.New(TextExtractionMode.NormalConversion)
-        End Sub
-
-        Public Sub New(mode As TextExtractionMode)
-            MyBase.New(mode)
+        Public Sub New(Optional mode As TextExtractionMode = TextExtractionMode.NormalConversion)
         End Sub
 
         Protected Overrides ReadOnly Property InputEncoding As Encoding
@@ -103,12 +92,7 @@ Namespace Microsoft.Exchange.Data.TextConverters
             "latentstyles", "datastore", "xmlnstbl", "filetbl", "revtbl", "fldinst", "mmathPr", "pgdsctbl"})
         Private Shared ReadOnly Tokens As New Regex("\\'([0-9a-fA-F]{2})|\\([a-zA-Z]+)(-?\d+)? ?|\\([^a-zA-Z])|[{}]|[\r\n]+|[^\\{}\r\n]+")
 
-        Public Sub New()
-            MyBase.New(TextExtractionMode.NormalConversion)
-        End Sub
-
-        Public Sub New(mode As TextExtractionMode)
-            MyBase.New(mode)
+        Public Sub New(Optional mode As TextExtractionMode = TextExtractionMode.NormalConversion)
         End Sub
 
         Protected Overrides ReadOnly Property InputEncoding As Encoding

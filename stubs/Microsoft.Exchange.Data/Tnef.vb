@@ -222,17 +222,14 @@ Namespace Microsoft.Exchange.Data.ContentTypes.Tnef
         Private ReadOnly _reader As MimeKit.Tnef.TnefReader
 
         Public Sub New(inputStream As Stream)
-            Me.New(New MimeKit.Tnef.TnefReader(inputStream, 0, MimeKit.Tnef.TnefComplianceMode.Loose))
-        End Sub
-
-        Friend Sub New(reader As MimeKit.Tnef.TnefReader)
-            _reader = reader
-            PropertyReader = New TnefPropertyReader(reader)
+            _reader = New MimeKit.Tnef.TnefReader(inputStream, 0, MimeKit.Tnef.TnefComplianceMode.Loose)
+            PropertyReader = New TnefPropertyReader(_reader)
         End Sub
 
         Public ReadOnly Property PropertyReader As TnefPropertyReader
 
         Public Function ReadNextAttribute() As Boolean
+            PropertyReader.Reset()
             Return _reader.ReadNextAttribute()
         End Function
 
@@ -266,27 +263,26 @@ Namespace Microsoft.Exchange.Data.ContentTypes.Tnef
             End Get
         End Property
 
-        Public ReadOnly Property TnefVersion As Integer
-            Get
-                Return _reader.TnefVersion
-            End Get
-        End Property
-
-        Public Sub Close()
-            _reader.Close()
-        End Sub
-
         Public Sub Dispose() Implements IDisposable.Dispose
             _reader.Dispose()
         End Sub
     End Class
 
-    ' The properties of the current attribute, or the rows of a recipient table and the properties of each row.
+    ' The properties of the current attribute, or the rows of a recipient table and the properties of each row. An attribute from
+    ' before MAPI gives one property: its data as AttachDataBin, AttachFilename or MessageClass, or else as raw bytes tagged Null.
     Public Class TnefPropertyReader
         Private ReadOnly _reader As MimeKit.Tnef.TnefReader
+        Private _legacyState As Integer
+        Private _legacyTag As TnefPropertyTag
+        Private _legacyValue As Object
 
         Friend Sub New(reader As MimeKit.Tnef.TnefReader)
             _reader = reader
+        End Sub
+
+        Friend Sub Reset()
+            _legacyState = 0
+            _legacyValue = Nothing
         End Sub
 
         Private ReadOnly Property Inner As MimeKit.Tnef.TnefPropertyReader
@@ -295,21 +291,51 @@ Namespace Microsoft.Exchange.Data.ContentTypes.Tnef
             End Get
         End Property
 
+        Private ReadOnly Property IsLegacy As Boolean
+            Get
+                Dim tag = _reader.AttributeTag
+                Return tag <> MimeKit.Tnef.TnefAttributeTag.MapiProperties AndAlso tag <> MimeKit.Tnef.TnefAttributeTag.Attachment AndAlso tag <> MimeKit.Tnef.TnefAttributeTag.RecipientTable
+            End Get
+        End Property
+
         Public Function ReadNextProperty() As Boolean
-            Return Inner.ReadNextProperty()
+            If Not IsLegacy Then Return Inner.ReadNextProperty()
+            _legacyState += 1
+            If _legacyState > 1 Then Return False
+            Dim raw(_reader.AttributeRawValueLength - 1) As Byte
+            Dim done = 0
+            While done < raw.Length
+                Dim n = _reader.ReadAttributeRawValue(raw, done, raw.Length - done)
+                If n <= 0 Then Exit While
+                done += n
+            End While
+            Dim text = Function() Encoding.GetEncoding(If(_reader.MessageCodepage > 0, _reader.MessageCodepage, 1252)).GetString(raw).TrimEnd(ChrW(0))
+            Select Case CType(CInt(_reader.AttributeTag), TnefAttributeTag)
+                Case TnefAttributeTag.AttachData
+                    _legacyTag = TnefPropertyTag.AttachDataBin
+                    _legacyValue = raw
+                Case TnefAttributeTag.AttachTitle
+                    _legacyTag = New TnefPropertyTag(TnefPropertyId.AttachFilename, TnefPropertyType.String8)
+                    _legacyValue = text()
+                Case TnefAttributeTag.MessageClass
+                    _legacyTag = New TnefPropertyTag(TnefPropertyId.MessageClass, TnefPropertyType.String8)
+                    _legacyValue = text()
+                Case Else
+                    _legacyTag = New TnefPropertyTag(0, TnefPropertyType.Binary)
+                    _legacyValue = raw
+            End Select
+            Return True
         End Function
 
         Public Function ReadNextRow() As Boolean
             Return Inner.ReadNextRow()
         End Function
 
-        Public Function ReadNextValue() As Boolean
-            Return Inner.ReadNextValue()
-        End Function
-
         Public ReadOnly Property PropertyTag As TnefPropertyTag
             Get
-                Return New TnefPropertyTag(CInt(Inner.PropertyTag))
+                If _legacyState > 0 Then Return _legacyTag
+                Dim tag = Inner.PropertyTag
+                Return New TnefPropertyTag(CType(CInt(tag.Id) And &HFFFF, TnefPropertyId), CType(CInt(tag.TnefType), TnefPropertyType))
             End Get
         End Property
 
@@ -322,19 +348,7 @@ Namespace Microsoft.Exchange.Data.ContentTypes.Tnef
 
         Public ReadOnly Property IsNamedProperty As Boolean
             Get
-                Return Inner.IsNamedProperty
-            End Get
-        End Property
-
-        Public ReadOnly Property IsMultiValuedProperty As Boolean
-            Get
-                Return Inner.IsMultiValuedProperty
-            End Get
-        End Property
-
-        Public ReadOnly Property IsEmbeddedMessage As Boolean
-            Get
-                Return Inner.IsEmbeddedMessage
+                Return _legacyState = 0 AndAlso Inner.IsNamedProperty
             End Get
         End Property
 
@@ -346,51 +360,18 @@ Namespace Microsoft.Exchange.Data.ContentTypes.Tnef
             End Get
         End Property
 
-        Public ReadOnly Property PropertyCount As Integer
-            Get
-                Return Inner.PropertyCount
-            End Get
-        End Property
-
-        Public ReadOnly Property RowCount As Integer
-            Get
-                Return Inner.RowCount
-            End Get
-        End Property
-
-        Public ReadOnly Property ValueCount As Integer
-            Get
-                Return Inner.ValueCount
-            End Get
-        End Property
-
         Public Function ReadValue() As Object
-            Return Inner.ReadValue()
+            Return If(_legacyState > 0, _legacyValue, Inner.ReadValue())
         End Function
 
         Public Function ReadValueAsString() As String
-            Return Inner.ReadValueAsString()
+            Return If(_legacyState > 0, System.Convert.ToString(_legacyValue), Inner.ReadValueAsString())
         End Function
 
         Public Function ReadValueAsBytes() As Byte()
-            Return Inner.ReadValueAsBytes()
+            Return If(_legacyState > 0, TryCast(_legacyValue, Byte()), Inner.ReadValueAsBytes())
         End Function
 
-        Public Function ReadValueAsInt32() As Integer
-            Return Inner.ReadValueAsInt32()
-        End Function
-
-        Public Function ReadValueAsBoolean() As Boolean
-            Return Inner.ReadValueAsBoolean()
-        End Function
-
-        Public Function ReadValueAsDateTime() As Date
-            Return Inner.ReadValueAsDateTime()
-        End Function
-
-        Public Function GetEmbeddedMessageReader() As TnefReader
-            Return New TnefReader(Inner.GetEmbeddedMessageReader())
-        End Function
     End Class
 
     ' Attributes are gathered in memory and written with their length and checksum when the next one starts or on Close.
@@ -408,7 +389,7 @@ Namespace Microsoft.Exchange.Data.ContentTypes.Tnef
         Private _tag As TnefAttributeTag = TnefAttributeTag.Null
         Private _level As TnefAttributeLevel
         Private ReadOnly _rows As New List(Of List(Of PendingProperty))
-        Private _raw As MemoryStream
+        Private _inRows As Boolean
 
         Public Sub New(outputStream As Stream, attachmentKey As Short)
             Me.New(outputStream, attachmentKey, 1252)
@@ -429,12 +410,14 @@ Namespace Microsoft.Exchange.Data.ContentTypes.Tnef
             EndAttribute()
             _tag = attributeTag
             _level = attributeLevel
+            _inRows = False
             _rows.Add(New List(Of PendingProperty))
         End Sub
 
         Public Sub StartRow()
             If _tag <> TnefAttributeTag.RecipientTable Then Throw New InvalidOperationException("Rows belong to a recipient table.")
-            If _rows.Count = 1 AndAlso _rows(0).Count = 0 Then _rows.Clear()
+            If Not _inRows Then _rows.Clear()
+            _inRows = True
             _rows.Add(New List(Of PendingProperty))
         End Sub
 
@@ -468,18 +451,9 @@ Namespace Microsoft.Exchange.Data.ContentTypes.Tnef
             WritePropertyValue(value)
         End Sub
 
-        Public Sub WriteAttributeRawValue(buffer As Byte(), offset As Integer, count As Integer)
-            If _raw Is Nothing Then _raw = New MemoryStream()
-            _raw.Write(buffer, offset, count)
-        End Sub
-
-        Public Sub Flush()
+        Public Sub Close()
             EndAttribute()
             _stream.Flush()
-        End Sub
-
-        Public Sub Close()
-            Flush()
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -491,9 +465,7 @@ Namespace Microsoft.Exchange.Data.ContentTypes.Tnef
             Dim data As Byte()
             Using body As New MemoryStream()
                 Dim w As New BinaryWriter(body)
-                If _raw IsNot Nothing Then
-                    _raw.WriteTo(body)
-                ElseIf _tag = TnefAttributeTag.RecipientTable Then
+                If _tag = TnefAttributeTag.RecipientTable Then
                     w.Write(_rows.Count)
                     _rows.ForEach(Sub(row) WriteProperties(w, row))
                 ElseIf _tag = TnefAttributeTag.MapiProperties OrElse _tag = TnefAttributeTag.Attachment Then
@@ -504,6 +476,12 @@ Namespace Microsoft.Exchange.Data.ContentTypes.Tnef
                 w.Flush()
                 data = body.ToArray()
             End Using
+            If data.Length > 0 OrElse _tag = TnefAttributeTag.MapiProperties OrElse _tag = TnefAttributeTag.Attachment OrElse _tag = TnefAttributeTag.RecipientTable Then WriteAttribute(data)
+            _tag = TnefAttributeTag.Null
+            _rows.Clear()
+        End Sub
+
+        Private Sub WriteAttribute(data As Byte())
             Dim header As New BinaryWriter(_stream)
             header.Write(CByte(_level))
             header.Write(CInt(_tag))
@@ -511,9 +489,6 @@ Namespace Microsoft.Exchange.Data.ContentTypes.Tnef
             header.Write(data)
             header.Write(CUShort(data.Sum(Function(b) CLng(b)) And &HFFFF))
             header.Flush()
-            _tag = TnefAttributeTag.Null
-            _rows.Clear()
-            _raw = Nothing
         End Sub
 
         Private Sub WriteProperties(w As BinaryWriter, properties As List(Of PendingProperty))
@@ -570,7 +545,7 @@ Namespace Microsoft.Exchange.Data.ContentTypes.Tnef
             w.Write(New Byte((4 - bytes.Length Mod 4) Mod 4 - 1) {})
         End Sub
 
-        ' The attributes of TNEF before MAPI carry one value each, laid out by the attribute type in the tag's high word.
+        ' The attributes from before MAPI carry one value each: text ends with NUL, dates are seven 16-bit fields, numbers are sized by the type in the tag's high word.
         Private Sub WriteLegacy(w As BinaryWriter, properties As List(Of PendingProperty))
             Dim value = properties.SelectMany(Function(p) p.Values).FirstOrDefault()
             If TypeOf value Is Byte() Then
@@ -592,22 +567,20 @@ Namespace Microsoft.Exchange.Data.ContentTypes.Tnef
                     w.Write(If(value Is Nothing, &H10000, System.Convert.ToInt32(value)))
                     Return
             End Select
-            If value Is Nothing Then Return
-            Select Case (CInt(_tag) >> 16) And &HFFFF
-                Case 1, 2
-                    w.Write(_codepage.GetBytes(System.Convert.ToString(value) & vbNullChar))
-                Case 3
-                    Dim d = System.Convert.ToDateTime(value)
-                    For Each part In {d.Year, d.Month, d.Day, d.Hour, d.Minute, d.Second, CInt(d.DayOfWeek)}
-                        w.Write(CShort(part))
-                    Next
-                Case 4, 7
-                    w.Write(System.Convert.ToInt16(value))
-                Case 6
-                    w.Write(System.Convert.ToByte(value))
-                Case Else
-                    w.Write(System.Convert.ToInt32(value))
-            End Select
+            If TypeOf value Is String Then
+                w.Write(_codepage.GetBytes(DirectCast(value, String) & vbNullChar))
+            ElseIf TypeOf value Is Date Then
+                Dim d = DirectCast(value, Date)
+                For Each part In {d.Year, d.Month, d.Day, d.Hour, d.Minute, d.Second, CInt(d.DayOfWeek)}
+                    w.Write(CShort(part))
+                Next
+            ElseIf value IsNot Nothing Then
+                Select Case (CInt(_tag) >> 16) And &HFFFF
+                    Case 4, 7 : w.Write(System.Convert.ToInt16(value))
+                    Case 6 : w.Write(System.Convert.ToByte(value))
+                    Case Else : w.Write(System.Convert.ToInt32(value))
+                End Select
+            End If
         End Sub
     End Class
 End Namespace

@@ -147,3 +147,14 @@ Namespace ServiceStack
         End Function
     End Module
 End Namespace
+
+Namespace ServiceStack.Common
+    Public Module DictionaryExtensions
+        <System.Runtime.CompilerServices.Extension()>
+        Public Function GetValueOrDefault(Of TKey, TValue)(dictionary As Dictionary(Of TKey, TValue), key As TKey) As TValue
+            Dim value As TValue = Nothing
+            dictionary.TryGetValue(key, value)
+            Return value
+        End Function
+    End Module
+End Namespace

@@ -83,6 +83,21 @@ Public Class ADCache
         End SyncLock
     End Sub
 
+    ''' <summary>
+    ''' Reads a cache that SerializeJson wrote; entries already held stay as they are.
+    ''' </summary>
+    Public Sub LoadFromJson(stream As Stream)
+        Dim res As CacheContainer
+        Using reader As New JsonTextReader(New StreamReader(stream))
+            res = New JsonSerializer().Deserialize(Of CacheContainer)(reader)
+        End Using
+        SyncLock _syncRoot
+            For Each key In res.PropDictionary.Keys
+                If Not _container.PropDictionary.ContainsKey(key) Then AddToCacheInternal(key, String.Empty, res.PropDictionary.Item(key), False, True)
+            Next
+        End SyncLock
+    End Sub
+
     Public Sub SerializeBin(stream As Stream)
         SyncLock _syncRoot
             _serializer.Serialize(stream, _container)

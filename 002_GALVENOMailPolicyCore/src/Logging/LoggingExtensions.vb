@@ -14,6 +14,9 @@ Namespace Logging
         <Extension()> Public Sub Trace(log As ILogger, exception As Exception, format As String, ParamArray args() As Object)
             log.LogMessage(LogLevel.Trace, exception, format, args)
         End Sub
+        <Extension()> Public Sub Debug(log As ILogger, message As Object)
+            log.LogMessage(LogLevel.Debug, Nothing, "{0}", message)
+        End Sub
         <Extension()> Public Sub Debug(log As ILogger, format As String, ParamArray args() As Object)
             log.LogMessage(LogLevel.Debug, Nothing, format, args)
         End Sub
@@ -31,6 +34,9 @@ Namespace Logging
         End Sub
         <Extension()> Public Sub Warn(log As ILogger, exception As Exception, format As String, ParamArray args() As Object)
             log.LogMessage(LogLevel.Warning, exception, format, args)
+        End Sub
+        <Extension()> Public Sub [Error](log As ILogger, message As Object)
+            log.LogMessage(LogLevel.Error, Nothing, "{0}", message)
         End Sub
         <Extension()> Public Sub [Error](log As ILogger, format As String, ParamArray args() As Object)
             log.LogMessage(LogLevel.Error, Nothing, format, args)

@@ -153,7 +153,7 @@ Namespace Exchange
                 ' queues is never empty here, because CheckQueue returns before this point when
                 ' nothing matched, so Max cannot fail.
                 sb.AppendLine(String.Format("Queue of Server {0} has reached max {1} of max {2}.",
-                                             Environment.MachineName,
+                                             System.Environment.MachineName,
                                              queues.Max(Function(f) CInt(f.Properties("MessageCount").Value)),
                                              Settings.Instance.MaxQueue))
                 sb.AppendLine(String.Format("Mail-Policy will skip Messages until Queue is on value {0}", Settings.Instance.MinQueue))
@@ -167,7 +167,7 @@ Namespace Exchange
                 Dim message = New SimpleMessage
                 Dim [to] As IAddressItem = New AddressItem(Settings.Instance.ReportEmail)
                 message.MessageId = GenerateMessageID(String.Format("<{0}@mailpolicy.example>", Guid.NewGuid), 1)
-                message.SetHeaderValue("X-GALVENO-MailPolicy-Key", GenerateMailPolicyHeader(message.MessageId, "MessageReport", Environment.MachineName))
+                message.SetHeaderValue("X-GALVENO-MailPolicy-Key", GenerateMailPolicyHeader(message.MessageId, "MessageReport", System.Environment.MachineName))
                 message.SetHeaderValue("Subject", "GALVENO-Mail-Policy Rules OFF")
                 message.SetHeaderValue("TO", [to].Email)
                 message.SetHeaderValue("FROM", String.Format("""GALVENO-Mail-Policy Queue Monitor"" <{0}>", Settings.Instance.ReportFromEmail))
@@ -206,7 +206,7 @@ Namespace Exchange
                 'Prepare message
                 Dim sb As New Text.StringBuilder
                 sb.AppendLine(String.Format("Queue has reached Min-Level {1} on Server {0}, after MaxValue has reached.",
-                                             Environment.MachineName,
+                                             System.Environment.MachineName,
                                              queues.Max(Function(f) CInt(f.Properties("MessageCount").Value)),
                                              Settings.Instance.MaxQueue))
                 sb.AppendLine(String.Format("Mail-Policy is back in normal state and processing messages", Settings.Instance.MinQueue))
@@ -219,7 +219,7 @@ Namespace Exchange
                 Dim message = New SimpleMessage
                 Dim [to] As IAddressItem = New AddressItem(Settings.Instance.ReportEmail)
                 message.MessageId = GenerateMessageID(String.Format("<{0}@mailpolicy.example>", Guid.NewGuid), 1)
-                message.SetHeaderValue("X-GALVENO-MailPolicy-Key", GenerateMailPolicyHeader(message.MessageId, "MessageReport", Environment.MachineName))
+                message.SetHeaderValue("X-GALVENO-MailPolicy-Key", GenerateMailPolicyHeader(message.MessageId, "MessageReport", System.Environment.MachineName))
                 message.SetHeaderValue("Subject", "GALVENO-Mail-Policy Rules ON")
                 message.SetHeaderValue("TO", [to].Email)
                 message.SetHeaderValue("FROM", String.Format("""GALVENO-Mail-Policy Queue Monitor"" <{0}>", Settings.Instance.ReportFromEmail))

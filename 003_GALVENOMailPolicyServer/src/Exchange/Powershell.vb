@@ -30,8 +30,8 @@ Public Class Powershell
     Private Shared _lock As Object = New Object
 
     Public Shared Sub LogInvoke(result As IEnumerable(Of PSObject))
-        For Each info In result
-            Log.Debug(info)
+        For Each info As PSObject In result
+            Log.Debug("{0}", info)
         Next
     End Sub
 
@@ -599,10 +599,19 @@ Public Class Powershell
         End Try
     End Sub
 
+    ' Mono lists no services (GetServices throws NotImplementedException): none is found then.
+    Private Shared Function FindService(service As String) As ServiceController
+        Try
+            Return ServiceController.GetServices().Where(Function(f) String.Compare(f.ServiceName, service, True) = 0).FirstOrDefault()
+        Catch ex As NotImplementedException
+            Return Nothing
+        End Try
+    End Function
+
     Public Shared Sub StopService(service As String)
         ' Service names compare case-insensitively, so "msexchangetransport" matches
         ' "MSExchangeTransport". A missing service only logs a warning.
-        Dim winService As ServiceController = ServiceController.GetServices().Where(Function(f) String.Compare(f.ServiceName, service, True) = 0).FirstOrDefault()
+        Dim winService As ServiceController = FindService(service)
         If winService IsNot Nothing Then
             Try
                 If winService.Status = ServiceControllerStatus.Stopped Then
@@ -631,7 +640,7 @@ Public Class Powershell
     End Sub
 
     Public Shared Sub StartService(service As String)
-        Dim winService As ServiceController = ServiceController.GetServices().Where(Function(f) String.Compare(f.ServiceName, service, True) = 0).FirstOrDefault()
+        Dim winService As ServiceController = FindService(service)
         If winService IsNot Nothing Then
             Try
                 If winService.Status = ServiceControllerStatus.Running Then
@@ -660,7 +669,7 @@ Public Class Powershell
     Public Shared Sub RestartService(myRunSpace As Runspace, service As String)
         Log.Debug("Restarting service {0}", service)
 
-        Dim winService As ServiceController = ServiceController.GetServices().Where(Function(f) String.Compare(f.ServiceName, service, True) = 0).FirstOrDefault()
+        Dim winService As ServiceController = FindService(service)
         If winService IsNot Nothing Then
             Try
                 Log.Debug("Stopping service {0}", service)

@@ -117,9 +117,8 @@ Namespace Smtp
 			''' <param name="data"></param>
 			''' <remarks></remarks>
 			Public Sub SendLine(data As String, Optional logString As String = Nothing)
-				' On .NET Framework for Windows Environment.NewLine is CRLF, the line ending SMTP
-				' requires.
-				Dim bytes() As Byte = Text.Encoding.ASCII.GetBytes(data & Environment.NewLine)
+				' vbCrLf is the line ending SMTP requires on every platform.
+				Dim bytes() As Byte = Text.Encoding.ASCII.GetBytes(data & vbCrLf)
 				Me.Log(">>:{0}", IIf(String.IsNullOrEmpty(logString), data, logString))
 				Me.NetworkStream.Write(bytes, 0, bytes.Length)
 			End Sub
@@ -256,7 +255,7 @@ Namespace Smtp
 						tcp.SendLine("EHLO")
 						response = tcp.ReceiveString()
 
-						Dim capabilities() As String = response.Split({Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
+						Dim capabilities() As String = response.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
 						For Each capability As String In capabilities
 							' Any reply line containing "250", "AUTH" and "LOGIN", such as
 							' "250-AUTH LOGIN PLAIN", enables login; login also needs a non-empty

@@ -94,6 +94,13 @@ Namespace My.Resources
             End Get
         End Property
         
+        Friend ReadOnly Property cisolution() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("cisolution", resourceCulture)
+                Return CType(obj,System.Drawing.Bitmap)
+            End Get
+        End Property
+        
         Friend ReadOnly Property bralaria() As System.Drawing.Bitmap
             Get
                 Dim obj As Object = ResourceManager.GetObject("bralaria", resourceCulture)
