@@ -4,6 +4,7 @@ Imports GALVENO.MailPolicy.Core.Logging
 ''' <summary>
 ''' 附件类，表示每一个邮件附件
 ''' </summary>
+<Serializable()>
 Public Class Attachment
     Implements IAttachment, IMutableDirty
 

@@ -2,6 +2,7 @@
 ''' List wrapper that records whether it changed since the last MakeClean. Only its own flag
 ''' counts; the items' IsDirty is not consulted.
 ''' </summary>
+<Serializable()>
 Public Class IDirtyCollection(Of T As IDirty)
     Implements IList(Of T)
     Implements IMutableDirty

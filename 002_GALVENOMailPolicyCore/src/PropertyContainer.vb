@@ -534,6 +534,7 @@ Public Class PropertyContainer
         End If
     End Sub
 
+    <Serializable()>
     Private Class KeyComparer
         Inherits EqualityComparer(Of String)
 

@@ -1,6 +1,7 @@
 ''' <summary>
 ''' The body flags and plain-text views of IMessage: a body counts as present when it is not empty.
 ''' </summary>
+<Serializable()>
 Partial Public Class SimpleMessage
 
     Public ReadOnly Property ContainsRtfBody As Boolean Implements IMessage.ContainsRtfBody

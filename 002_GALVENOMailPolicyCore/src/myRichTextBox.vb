@@ -13,10 +13,13 @@ Public Class myRichTextBox
             Dim cp As CreateParams
             cp = MyBase.CreateParams
             ' If msftedit.dll loads, the window is created with the newer RICHEDIT50W class;
-            ' otherwise the base class name stays.
-            If LoadLibrary("msftedit.dll") <> IntPtr.Zero Then
-                cp.ClassName = "RICHEDIT50W"
-            End If
+            ' otherwise, and where there is no kernel32 (Mono on Linux), the base class name stays.
+            Try
+                If LoadLibrary("msftedit.dll") <> IntPtr.Zero Then
+                    cp.ClassName = "RICHEDIT50W"
+                End If
+            Catch ex As Exception
+            End Try
             Return cp
         End Get
     End Property

@@ -284,7 +284,13 @@ Public Class MainService
 
 
     Public Shared Function IsMessageUpdaterServiceExist() As Boolean
-        Dim services = ServiceController.GetServices()
+        Dim services As ServiceController()
+        Try
+            services = ServiceController.GetServices()
+        Catch ex As NotImplementedException
+            ' Mono lists no services, so there is no updater service to hand the work to.
+            Return False
+        End Try
         Dim svc = services.FirstOrDefault(Function(f) f.ServiceName = "CIMailPolicyMU")
         Return svc IsNot Nothing
     End Function

@@ -94,9 +94,6 @@ Namespace System.Management.Automation
                         If agents.Elements().Any(Function(e) Matches(e, name)) Then
                             Throw New RuntimeException($"Transport agent '{name}' already exists.")
                         End If
-                        If Not File.Exists(args("AssemblyPath").ToString()) Then
-                            Throw New RuntimeException($"The assembly file '{args("AssemblyPath")}' doesn't exist.")
-                        End If
                         Dim agent = New XElement("TransportAgent", New XAttribute("Identity", name), New XAttribute("Enabled", False),
                                                  New XAttribute("Priority", agents.Elements().Count() + 1),
                                                  New XAttribute("TransportAgentFactory", args("TransportAgentFactory")),

@@ -4,7 +4,6 @@ Namespace Reccurrence
     ''' Represents the recurrence type.
     ''' </summary>
     <Serializable()> _
-    <Runtime.Serialization.DataContractAttribute()> _
     Public Enum RecurrenceType
 
         ''' <summary>
@@ -48,7 +47,6 @@ Namespace Reccurrence
     ''' </summary>
     <Serializable()> _
     <Flags()> _
-    <Runtime.Serialization.DataContractAttribute()> _
     Public Enum ScheduleDayOfWeek
 
         ''' <summary>
@@ -92,7 +90,6 @@ Namespace Reccurrence
     ''' Represents month of the year.
     ''' </summary>
     <Serializable()> _
-    <Runtime.Serialization.DataContractAttribute()> _
     Public Enum Month
 
         ''' <summary>
@@ -166,7 +163,6 @@ Namespace Reccurrence
     ''' Represents occurrence in month when component is relatively scheduled.
     ''' </summary>
     <Serializable()> _
-    <Runtime.Serialization.DataContractAttribute()> _
     Public Enum OccurrenceInMonth
 
         ''' <summary>
@@ -203,7 +199,6 @@ Namespace Reccurrence
     ''' Represents the daily recurrence mode.
     ''' </summary>
     <Serializable()> _
-    <Runtime.Serialization.DataContractAttribute()> _
     Public Enum DailyRecurrenceMode
 
         ''' <summary>

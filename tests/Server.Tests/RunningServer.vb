@@ -1,0 +1,48 @@
+Imports System.IO
+Imports System.Threading
+Imports Microsoft.Win32
+Imports Topshelf
+
+''' <summary>
+''' The server as its Topshelf host runs it, over a settings folder of its own, in Exchange mode
+''' (the product's ExchangeVersion value) with the shell and mailbox stand-ins' files beside it.
+''' </summary>
+Public Class RunningServer
+    Implements IDisposable, HostControl
+
+    Public Shared ReadOnly DataPath As String = Prepare()
+    Public ReadOnly Service As New MainService()
+
+    Private Shared Function Prepare() As String
+        Dim data = Path.Combine(Path.GetTempPath(), "mailpolicy-tests-" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(data)
+        File.WriteAllText(Path.Combine(Settings.AppPath, "SettingsLocation.xml"), $"<Optionen><Option SettingsLocation=""{data}""/></Optionen>")
+        Environment.SetEnvironmentVariable("EXCHANGE_SHELL_STATE", Path.Combine(data, "exchange-state.xml"))
+        Environment.SetEnvironmentVariable("MAILBOX_STORE", Path.Combine(data, "mailboxes"))
+        Registry.LocalMachine.CreateSubKey("SOFTWARE\ci solution\MailPolicy").SetValue("ExchangeVersion", "15.1")
+        Return data
+    End Function
+
+    Public Sub New()
+        Service.Start(Me)
+        Dim until = Date.Now.AddSeconds(60)
+        While Not Service.IsStarted AndAlso Date.Now < until AndAlso Program.ServiceState <> ServiceProcess.ServiceControllerStatus.Stopped
+            Thread.Sleep(200)
+        End While
+        Assert.True(Service.IsStarted, "The server did not start.")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Service.Stop(Me)
+    End Sub
+
+    Public Sub RequestAdditionalTime(timeRemaining As TimeSpan) Implements HostControl.RequestAdditionalTime
+    End Sub
+
+    Public Sub [Stop]() Implements HostControl.Stop
+        Service.Stop(Me)
+    End Sub
+
+    Public Sub Restart() Implements HostControl.Restart
+    End Sub
+End Class
