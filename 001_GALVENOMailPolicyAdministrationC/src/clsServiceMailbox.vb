@@ -1068,7 +1068,7 @@ Public Class clsServiceMailbox
                 sCryptoProvider.Key = keyHash
 
                 ' Set CryptoStream-Objekte 
-                Dim csDecrypted As New Security.Cryptography.CryptoStream(msDecrypt, sCryptoProvider.CreateDecryptor(), Security.Cryptography.CryptoStreamMode.Read)
+                Dim csDecrypted As New System.Security.Cryptography.CryptoStream(msDecrypt, sCryptoProvider.CreateDecryptor(), System.Security.Cryptography.CryptoStreamMode.Read)
 
                 Dim arrCleartext(CType(msDecrypt.Length - blockSize, Int32)) As Byte
                 Dim iAnzahlDecrypted As Integer = csDecrypted.Read(arrCleartext, 0, arrCleartext.Length)
@@ -1103,7 +1103,7 @@ Public Class clsServiceMailbox
         Dim msEncrypt As New System.IO.MemoryStream
         msEncrypt.Write(iVector, 0, iVector.Length) 'the generated iVector will be added into the MemoryStream - important for decryption 
 
-        Dim csEncrypted As New Security.Cryptography.CryptoStream(msEncrypt, sCryptoProvider.CreateEncryptor(), Security.Cryptography.CryptoStreamMode.Write)
+        Dim csEncrypted As New System.Security.Cryptography.CryptoStream(msEncrypt, sCryptoProvider.CreateEncryptor(), System.Security.Cryptography.CryptoStreamMode.Write)
 
         Dim cleartextByte() As Byte = System.Text.UTF8Encoding.UTF8.GetBytes(sEnCrypted)
         csEncrypted.Write(cleartextByte, 0, cleartextByte.Length) 'encrypt from message 
@@ -1127,7 +1127,7 @@ Public Class clsServiceMailbox
 
             If Directory.Exists(strPath) Then
                 File.Copy(Path.Combine(Settings.SettingsPath, "settings.xml"), Path.Combine(sPath, "settings.xml"), True)
-                File.Copy(Path.Combine(Settings.SettingsPath, "ci-sign.xml"), Path.Combine(sPath, "ci-sign.xml"), True)
+                File.Copy(Path.Combine(Settings.SettingsPath, "GALVENO-Sign.xml"), Path.Combine(sPath, "GALVENO-Sign.xml"), True)
 
                 Call Service_Template_Delete_All("_ci-mail-policy-settingfile_")
                 Call Service_Template_Delete_All("_ci-mail-policy-mastertemplate_")
@@ -1305,7 +1305,7 @@ Public Class clsServiceMailbox
                         'Get the collection of attachments
                         Dim AttachmentCol As IList(Of AttachmentInfo) = foundAppointment.Attachments
                         For k As Integer = 0 To AttachmentCol.Count - 1
-                            Dim erAttachments As Attachment = myServiceService.GetAttachment(AttachmentCol(k).Id)
+                            Dim erAttachments As Independentsoft.Exchange.Attachment = myServiceService.GetAttachment(AttachmentCol(k).Id)
 
                             If TypeOf (erAttachments) Is FileAttachment Then
 

@@ -616,7 +616,7 @@ Public Class frmConfigure_EWS
                         AddMsg("GALVENO-Mail-Policy Process not found... Check if Installed")
 
                         ' Request Services.
-                        Dim services() As ServiceController = ServiceController.GetServices()
+                        Dim services() As ServiceController = GetInstalledServices()
                         Dim service As ServiceController
                         Dim name As String
                         Dim dName As String

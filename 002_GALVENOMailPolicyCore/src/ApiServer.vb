@@ -104,7 +104,7 @@ Public Class ApiServer
     End Sub
 
     Public Function TestDisclaimer(test As TestDisclaimerOptions) As Boolean Implements IMyServer.TestDisclaimer
-        _client.Put(Of Boolean)(New TestDisclaimerRequest() With {.Data = test})
+        Return _client.Put(Of Boolean)(New TestDisclaimerRequest() With {.Data = test})
     End Function
 
     Public Function GetTransportAgentInfo() As TransportAgentInfo Implements IMyServer.GetTransportAgentInfo

@@ -487,7 +487,7 @@ Public Class MacroStringBuilder
 
     ''' <summary>
     ''' Placeholders are found in the plain text of the RTF. Their positions index that text,
-    ''' and RtfHelper.AppendRtf copies the surrounding text with its formatting. Returns False
+    ''' where they are replaced in place, so the text around keeps its formatting. Returns False
     ''' with source unchanged when there is no placeholder.
     ''' </summary>
     Public Function BuildRtfString(ByVal source As String, ByRef result As String) As Boolean
@@ -512,107 +512,82 @@ Public Class MacroStringBuilder
                 Return BuildRtfStringSimpleReplace(source, result)
             End If
 
-            Dim index As Integer = 0
+            ' Placeholders are replaced in place, last first, so the positions found in txt stay valid
+            ' and the text around them keeps its formatting: copying the pieces into a second box
+            ' loses their line ends under Mono.
+            Dim replacements As New List(Of Tuple(Of Integer, Integer, String))
+            Do
+                Dim index As Integer = match.Index + match.Length
 
-            Using rtf2 As New RichTextBox()
-
-                Do
-                    If match.Index <> index Then
-                        RtfHelper.AppendRtf(rtf1, rtf2, index, match.Index - index)
+                ' Ignore variable if it is within curly brackets
+                If Not (match.Index > 0 AndAlso txt.Substring(match.Index - 1, 3) = "{##") Then
+                    Dim macro As String = match.Groups(3).Value
+                    If String.IsNullOrEmpty(macro) Then
+                        macro = match.Groups(5).Value
                     End If
-                    index = match.Index + match.Length
+                    Dim macroFunc = match.Groups(7).Value
+                    Dim macroFuncParams = match.Groups(8).Value
 
-                    ' Ignore variable if it is within curly brackets
-                    If match.Index > 0 AndAlso txt.Substring(match.Index - 1, 3) = "{##" Then
-                        RtfHelper.AppendRtf(rtf1, rtf2, match.Index, match.Length)
+                    Dim value As String = ""
+
+                    If macro = "info" Then
+                        value = GetMacro(macro).Replace(Environment.NewLine, " ")
+                    ElseIf macro.EndsWith("info_Enter") Then
+                        value = GetMacro(macro.Substring(0, macro.Length - "_Enter".Length)).Replace(Environment.NewLine, Environment.NewLine)
                     Else
-
-                        Dim macro As String = match.Groups(3).Value
-                        If String.IsNullOrEmpty(macro) Then
-                            macro = match.Groups(5).Value
-                        End If
-                        Dim macroFunc = match.Groups(7).Value
-                        Dim macroFuncParams = match.Groups(8).Value
-
-                        Dim value As String = ""
-
-                        If macro = "info" Then
-                            value = GetMacro(macro).Replace(Environment.NewLine, " ")
-                        ElseIf macro.EndsWith("info_Enter") Then
-                            value = GetMacro(macro.Substring(0, macro.Length - "_Enter".Length)).Replace(Environment.NewLine, Environment.NewLine)
-                        Else
-                            value = GetMacro(macro)
-                        End If
-
-
-                        If Not String.IsNullOrEmpty(macroFunc) Then
-                            Try
-                                value = BuildMacroFunction(value, macroFunc, macroFuncParams)
-                            Catch ex As Exception
-                                value = ""
-                            End Try
-                        End If
-
-                        If (Not String.IsNullOrEmpty(value)) Then
-                            rtf2.AppendText(value)
-                            rtf2.DeselectAll()
-
-                            rtf1.DeselectAll()
-                            ' The inserted value takes the font and color of the first
-                            ' character of the placeholder.
-                            rtf1.SelectionStart = match.Index
-                            rtf1.SelectionLength = 1
-                            rtf2.SelectionStart = rtf2.TextLength - value.Length
-                            rtf2.SelectionLength = value.Length
-                            rtf2.SelectionFont = rtf1.SelectionFont
-                            rtf2.SelectionColor = rtf1.SelectionColor
-                            rtf2.DeselectAll()
-                        Else
-                            If match.Value.StartsWith("##") Then
-                                'Append GUID in case insert macro wouldn't be replaced
-                                rtf2.AppendText(rowGuid)
-                            ElseIf match.Value.StartsWith("@@") Then
-                                'Remove the space for @@ tags which are not replaced
-                                If (txt.Length > index AndAlso txt(index) = " ") Then
-                                    ' As in BuildTextString, the space after an unresolved @@
-                                    ' name is skipped.
-                                    index += 1
-                                End If
-                            End If
-                        End If
+                        value = GetMacro(macro)
                     End If
-                    match = match.NextMatch()
-                Loop While match.Success
 
-                If index < rtf1.TextLength Then
-                    RtfHelper.AppendRtf(rtf1, rtf2, index, rtf1.TextLength - index)
+
+                    If Not String.IsNullOrEmpty(macroFunc) Then
+                        Try
+                            value = BuildMacroFunction(value, macroFunc, macroFuncParams)
+                        Catch ex As Exception
+                            value = ""
+                        End Try
+                    End If
+
+                    If (Not String.IsNullOrEmpty(value)) Then
+                        replacements.Add(Tuple.Create(match.Index, match.Length, value))
+                    ElseIf match.Value.StartsWith("##") Then
+                        'Insert GUID in case insert macro wouldn't be replaced
+                        replacements.Add(Tuple.Create(match.Index, match.Length, rowGuid))
+                    ElseIf match.Value.StartsWith("@@") Then
+                        'Remove the space for @@ tags which are not replaced, as BuildTextString does
+                        replacements.Add(Tuple.Create(match.Index, If(txt.Length > index AndAlso txt(index) = " ", match.Length + 1, match.Length), ""))
+                    End If
                 End If
+                match = match.NextMatch()
+            Loop While match.Success
 
-                ' rtf1 is emptied and reused as the output of the line filter.
-                rtf1.Clear()
+            For Each item In Enumerable.Reverse(replacements)
+                ' The inserted value takes the font and color of the first character of the
+                ' placeholder.
+                rtf1.Select(item.Item1, 1)
+                Dim font = rtf1.SelectionFont
+                Dim color = rtf1.SelectionColor
+                rtf1.Select(item.Item1, item.Item2)
+                rtf1.SelectedText = item.Item3
+                If item.Item3.Length > 0 Then
+                    rtf1.Select(item.Item1, item.Item3.Length)
+                    rtf1.SelectionFont = font
+                    rtf1.SelectionColor = color
+                End If
+            Next
 
-                'Remove all lines containing any ##macros which couldn't get replaced
-                Using sr As New StringReader(rtf2.Text)
+            'Remove all lines containing any ##macros which couldn't get replaced
+            Dim guidAt = rtf1.Text.LastIndexOf(rowGuid)
+            Do While guidAt >= 0
+                Dim plain = rtf1.Text
+                Dim lineStart = plain.LastIndexOf(ChrW(10), guidAt) + 1
+                Dim lineEnd = plain.IndexOf(ChrW(10), guidAt)
+                rtf1.Select(lineStart, If(lineEnd < 0, plain.Length, lineEnd + 1) - lineStart)
+                rtf1.SelectedText = ""
+                guidAt = rtf1.Text.LastIndexOf(rowGuid)
+            Loop
 
-                    'Character counter for the reading process
-                    Dim lineStart As Integer = 0
-                    Do
-                        Dim line = sr.ReadLine()
-                        If (line Is Nothing) Then Exit Do
-                        If (Not line.Contains(rowGuid)) Then
-                            ' The copied length includes one break character, so a kept line
-                            ' keeps its line end. lineStart assumes exactly one break
-                            ' character per line.
-                            RtfHelper.AppendRtf(rtf2, rtf1, lineStart, line.Length + 1)
-                        End If
-                        lineStart += line.Length + 1
-                    Loop
-
-                End Using
-
-                result = rtf1.Rtf
-                Return True
-            End Using
+            result = rtf1.Rtf
+            Return True
         End Using
     End Function
 

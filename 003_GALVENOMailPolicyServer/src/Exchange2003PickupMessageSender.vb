@@ -176,7 +176,7 @@ Friend Class Exchange2003PickupMessageSender
     ''' </summary>
     Public Sub TestConnection() Implements IMessageSender.TestConnection
         Using hubEntry = _controller.GetDirectoryEntry(_smtpServer.DistinguishedName)
-            _smtpServer = ADSmtpServer.GetSmtpServer(hubEntry, _controller.ADCache, hubEntry.Guid)
+            _smtpServer = ADSmtpServer.GetSmtpServer(hubEntry, _controller.ADCache, hubEntry.GetObjectGuid())
         End Using
     End Sub
 End Class

@@ -115,7 +115,7 @@ Friend Class Exchange2007PickupMessageSender
     Public Sub TestConnection() Implements IMessageSender.TestConnection
         Using hubEntry = _controller.GetDirectoryEntry(_server.DistinguishedName)
             ' CType throws if the directory entry no longer resolves to a 2007 server.
-            _server = CType(ADExchangeServer.GetExchangeServer(hubEntry, _controller.ADCache, hubEntry.Guid), ADExchangeServer2007)
+            _server = CType(ADExchangeServer.GetExchangeServer(hubEntry, _controller.ADCache, hubEntry.GetObjectGuid()), ADExchangeServer2007)
         End Using
     End Sub
 End Class

@@ -1064,7 +1064,7 @@ tnef:
                             Try
                                 Dim memberUser As ADUser
                                 Using entry As DirectoryServices.DirectoryEntry = ADController.GetDirectoryEntry(member)
-                                    memberUser = ADUser.GetUser(entry, ADController.ADCache, entry.Guid)
+                                    memberUser = ADUser.GetUser(entry, ADController.ADCache, entry.GetObjectGuid())
                                 End Using
                                 Dim memberItem As New MessageUpdateWorkItem
                                 memberItem.ItemLog.LogToGeneral = True

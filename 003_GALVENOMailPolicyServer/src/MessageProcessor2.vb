@@ -931,7 +931,7 @@ Public Class MessageProcessor2 : Implements IMacroStringBuilderProvider
                                 SettingsProvider.MaxDistribGroupMembersCount)
                                 Try
                                     Dim st = ADController.GetDirectoryEntry(ownerEmail)
-                                    Dim adItem As ActiveDirectory.ADUser = ActiveDirectory.ADUser.GetUser(st, ADController.ADCache, st.Guid)
+                                    Dim adItem As ActiveDirectory.ADUser = ActiveDirectory.ADUser.GetUser(st, ADController.ADCache, ActiveDirectory.ActiveDirectoryExtensions.GetObjectGuid(st))
                                     Dim updateItem As New MessageUpdateWorkItem()
                                     updateItem.ItemLog.LogToGeneral = True
                                     updateItem.Attempts = 0
@@ -1459,7 +1459,7 @@ Public Class MessageProcessor2 : Implements IMacroStringBuilderProvider
                                 ADController.UseGlobalCatalog = True
                                 report.Debug("Trying read ad object by DN taken from GC AD({0})", address.ADProperties("distinguishedName"))
                                 Using de = ADController.GetDirectoryEntry(address.ADProperties("distinguishedName"))
-                                    result = ActiveDirectory.ADObjectFactory.GetADObject(de, ADController.ADCache, de.Guid)
+                                    result = ActiveDirectory.ADObjectFactory.GetADObject(de, ADController.ADCache, ActiveDirectory.ActiveDirectoryExtensions.GetObjectGuid(de))
                                 End Using
 
 
@@ -1484,7 +1484,7 @@ Public Class MessageProcessor2 : Implements IMacroStringBuilderProvider
                             Try
                                 report.Debug("Trying read ad object by DN taken from AD({0})", address.ADProperties("distinguishedName"))
                                 Using de = ADController.GetDirectoryEntry(address.ADProperties("distinguishedName"))
-                                    result = ActiveDirectory.ADObjectFactory.GetADObject(de, ADController.ADCache, de.Guid)
+                                    result = ActiveDirectory.ADObjectFactory.GetADObject(de, ADController.ADCache, ActiveDirectory.ActiveDirectoryExtensions.GetObjectGuid(de))
                                 End Using
 
 
@@ -1694,7 +1694,7 @@ Public Class MessageProcessor2 : Implements IMacroStringBuilderProvider
                 If Not String.IsNullOrEmpty(senderDn) Then
                     Try
                         Using directoryEntry = ADController.GetDirectoryEntry(senderDn)
-                            adObject = ActiveDirectory.ADObjectFactory.GetADObject(directoryEntry, ADController.ADCache, directoryEntry.Guid)
+                            adObject = ActiveDirectory.ADObjectFactory.GetADObject(directoryEntry, ADController.ADCache, ActiveDirectory.ActiveDirectoryExtensions.GetObjectGuid(directoryEntry))
                             addressLocation = AddressLocation.Internal
                         End Using
                     Catch ex As Exception

@@ -288,7 +288,7 @@ Public Class MessageProcessorManager
             ' one file.
             If endProcessRequest IsNot Nothing AndAlso Not endProcessRequest.DisableMessageUpdate AndAlso updateInfo IsNot Nothing AndAlso updateContainer IsNot Nothing AndAlso updateContainer.Files.Any Then
                 Using sw As New IO.StringWriter
-                    ServiceStack.Text.XmlSerializer.SerializeToWriter(updateInfo, sw)
+                    sw.Write(ServiceStack.Text.XmlSerializer.SerializeToString(updateInfo))
                     updateContainer.AddEntry("", "updateInfo.xml", Utils.BytesToMemoryStream(System.Text.Encoding.UTF8.GetBytes(sw.GetStringBuilder.ToString)))
                 End Using
                 Using m As New IO.MemoryStream

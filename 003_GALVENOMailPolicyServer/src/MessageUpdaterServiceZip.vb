@@ -185,7 +185,7 @@ Public Class MessageUpdaterServiceZip
 									For Each member As String In CType(senderAD, Core.ActiveDirectory.ADGroup).Members.Take(SettingsProvider.MaxDistribGroupMembersCount)
 										Dim adUser As ADUser
 										Using mem As System.DirectoryServices.DirectoryEntry = crctr.GetDirectoryEntry(member)
-											adUser = ADUser.GetUser(mem, crctr.ADCache, mem.Guid)
+											adUser = ADUser.GetUser(mem, crctr.ADCache, mem.GetObjectGuid())
 										End Using
 										updaterContext.Mailbox = adUser.Mail
 										If _messageUpdater.UpdateMessage(updaterContext) Then

@@ -17,7 +17,7 @@ Public Class Program
     Public Shared ServiceState As ServiceControllerStatus = ServiceControllerStatus.Stopped
     Public Shared TestLogTarget As NLog.Targets.Target
     Public Shared TestModule As Autofac.Module
-    Private Shared Log As ILogger
+    Private Shared Log As ILogger = LogManager.GetLogger("Program")
     Public Shared EventViewerLog As ILogger
     Public Shared Args As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     Public Shared Result As Integer = 0
@@ -108,6 +108,26 @@ Public Class Program
                 End If
                 If Args.ContainsKey("Build-ExchangeTransportAgent") Then
                     Exchange.AgentManager.Build(Args.Item("AssemblyPath"))
+                End If
+                If {"Install-TransportAgent", "Uninstall-TransportAgent", "ReInstall-TransportAgent", "Build-ExchangeTransportAgent"}.Any(AddressOf Args.ContainsKey) Then
+                    Dim manager = ProgramContainer.Resolve(Of ITransportAgentManager)
+                    Console.WriteLine("Installed={0} Enabled={1}", manager.Installed, manager.IsEnabled)
+                End If
+                If Args.ContainsKey(CommandNames.GetExchangeVersion) Then Console.WriteLine(Exchange.Environment.GetExchangeVersion())
+                If Args.ContainsKey(CommandNames.GetFDQNCommand) Then Console.WriteLine(Exchange.Environment.GetFQDN())
+                If Args.ContainsKey(CommandNames.GetTransportAgentCommand) Then Exchange.Powershell.GetTransportAgents().ToList().ForEach(Sub(a) Console.WriteLine("{0} Enabled={1}", a.Properties("Identity").Value, a.Properties("Enabled").Value))
+                If Args.ContainsKey(CommandNames.RemoveReceiveConnectorCommand) Then Exchange.Powershell.RemoveReceiveConnector()
+                If Args.ContainsKey(CommandNames.NewReceiveConnectorCommand) Then Exchange.Powershell.NewReceiveConnector(CInt(Args(CommandNames.Port)))
+                If Args.ContainsKey(CommandNames.NewReceiveConnectorCommand) OrElse Args.ContainsKey(CommandNames.RemoveReceiveConnectorCommand) Then
+                    Exchange.Powershell.GetReceiveConnectors().ForEach(Sub(c) Console.WriteLine("{0} Bindings={1}", c.Properties("Identity").Value, c.Properties("Bindings").Value))
+                End If
+                ' Runs Stop-/Start-Service in a plain shell when the service manager can't do it.
+                If Args.ContainsKey(CommandNames.RestartMailPolicyServerCommand) Then
+                    Using rs = System.Management.Automation.Runspaces.RunspaceFactory.CreateRunspace(System.Management.Automation.Runspaces.RunspaceConfiguration.Create())
+                        rs.Open()
+                        Exchange.Powershell.RestartService(rs, "CIMailPolicy")
+                        Console.WriteLine("Restarted CIMailPolicy")
+                    End Using
                 End If
             End If
         Catch ex As Exception
@@ -200,6 +220,7 @@ Public Class Program
 
     Public Shared Sub SetDefaultArgs()
         SetDefaultArg(CommandNames.AssemblyPath, Settings.AgentPath)
+        SetDefaultArg(CommandNames.Port, "{0}", Settings.Instance.ReceiveConnectorPort)
     End Sub
 
     ''' <summary>

@@ -38,7 +38,7 @@ Public Class Settings
     <DataMember()> Public Property Rules As New List(Of Rule)
     <DataMember()> Public Property UserFilters As New List(Of UserFilter)
     <DataMember()> Public Property WordFilters As New List(Of WordFilter)
-    <DataMember()> Public Property DisclaimerOptions As New DisclaimerOptions
+    <DataMember()> Public Property DisclaimerOptions As New DisclaimerOptions With {.Path = Path.Combine(SettingsPath, "Disclaimer")}
     <DataMember()> Public Property QueueCount As Integer = 2
     <DataMember()> Public Property MaxProcessTime As Integer = 120
     <DataMember()> Public Property LogMaxDays As Integer = 30
@@ -319,7 +319,6 @@ Public Class Settings
 
     Public Shared ReadOnly Property DisclaimerPath As String
         Get
-            If String.IsNullOrEmpty(Instance.DisclaimerOptions.Path) Then Instance.DisclaimerOptions.Path = Folder("Disclaimer")
             Return Instance.DisclaimerOptions.Path
         End Get
     End Property

@@ -112,7 +112,9 @@ Namespace System.Management.Automation
                         Need(args, "Name")
                         Dim services = Container(doc, "Services").Elements().Where(Function(e) String.Equals(e.@Name, args("Name").ToString(), StringComparison.OrdinalIgnoreCase)).ToList()
                         If services.Count = 0 Then Throw New RuntimeException($"Cannot find any service with service name '{args("Name")}'.")
-                        services.ForEach(Sub(e) e.SetAttributeValue("Status", If(cmdlet.StartsWith("Stop", StringComparison.OrdinalIgnoreCase), "Stopped", "Running")))
+                        Dim stopping = cmdlet.StartsWith("Stop", StringComparison.OrdinalIgnoreCase)
+                        services.ForEach(Sub(e) e.SetAttributeValue("Status", If(stopping, "Stopped", "Running")))
+                        If Not stopping Then services.ForEach(Sub(e) e.SetAttributeValue("StartTime", Date.Now.ToString("o")))
                 End Select
                 If Not cmdlet.StartsWith("Get-", StringComparison.OrdinalIgnoreCase) Then doc.Save(StatePath)
                 Return If(found Is Nothing, New List(Of PSObject), found.Select(AddressOf ToPSObject).ToList())
@@ -128,11 +130,14 @@ Namespace System.Management.Automation
                 Catch ex As Exception
                 End Try
                 Dim domain = If(fqdn.Contains("."), fqdn.Substring(fqdn.IndexOf("."c) + 1), fqdn)
+                ' The server runs the Exchange version the machine's registry names for the product; without one there is no Exchange (version 0.0, no snap-in).
+                Dim version = If(Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\ci solution\MailPolicy")?.GetValue("ExchangeVersion"), "0.0")
                 Dim state = New XDocument(
                     <ExchangeShellState>
-                        <Server Name=<%= host %> Fqdn=<%= fqdn %> Version="15.1.2507.6"/>
+                        <Server Name=<%= host %> Fqdn=<%= fqdn %> Version=<%= version %>/>
                         <Services>
                             <Service Name="MSExchangeTransport" Status="Running"/>
+                            <Service Name="CIMailPolicy" Status="Running"/>
                         </Services>
                         <Queues>
                             <Queue Identity=<%= host & "\Submission" %> DeliveryType="Undefined" Status="Ready" MessageCount="0" NextHopDomain="Submission"/>

@@ -20,6 +20,12 @@ Public Class RunningServer
         Environment.SetEnvironmentVariable("EXCHANGE_SHELL_STATE", Path.Combine(data, "exchange-state.xml"))
         Environment.SetEnvironmentVariable("MAILBOX_STORE", Path.Combine(data, "mailboxes"))
         Registry.LocalMachine.CreateSubKey("SOFTWARE\ci solution\MailPolicy").SetValue("ExchangeVersion", "15.1")
+        ' The directory stand-in that stubs/ActiveDirectory/start-slapd runs.
+        Settings.Instance.SchemaUserDomain = "corp.example"
+        Settings.Instance.SchemaUser = "CN=svc-mailpolicy,CN=Users,DC=corp,DC=example"
+        Settings.Instance.SchemaUserPassword = "Passw0rd!MailPolicy"
+        Settings.Instance.SchemaMachine = "localhost"
+        Settings.Save()
         Return data
     End Function
 

@@ -111,6 +111,14 @@ Namespace ActiveDirectory
         ''' controller's ordering.
         ''' </summary>
         Public Shared PreferredControllers As New List(Of String)
+
+        Friend Shared ReadOnly OnMono As Boolean = Type.GetType("Mono.Runtime") IsNot Nothing
+
+        ''' <summary>
+        ''' Mono's DirectoryEntry sends "RootDSE" to the server as a search base, which LDAP servers
+        ''' reject; there the root DSE is read through the empty DN.
+        ''' </summary>
+        Public Shared ReadOnly RootDse As String = If(OnMono, "", "RootDSE")
 #End Region
 
         ''' <summary>
@@ -130,7 +138,7 @@ Namespace ActiveDirectory
 
             ' Connects through the domain name itself. RootDSE then supplies the naming contexts
             ' and the controller list.
-            Using rootDSEObject As DirectoryServices.DirectoryEntry = GetEntry(String.Format("LDAP://{0}/RootDSE", domain), domain, userName, password)
+            Using rootDSEObject As DirectoryServices.DirectoryEntry = GetEntry(String.Format("LDAP://{0}/{1}", domain, RootDse), domain, userName, password)
                 rootDSEObject.RefreshCache()
                 controller.UpdateRootDSEValues(rootDSEObject)
             End Using
@@ -166,7 +174,7 @@ Namespace ActiveDirectory
             ' Failures are collected and reported together only if every controller fails.
             For Each dn As String In domainControllers
                 Try
-                    Using rootDSEObject As DirectoryServices.DirectoryEntry = GetEntry(String.Format("LDAP://{0}/RootDSE", dn), domain, userName, password)
+                    Using rootDSEObject As DirectoryServices.DirectoryEntry = GetEntry(String.Format("LDAP://{0}/{1}", dn, RootDse), domain, userName, password)
                         rootDSEObject.RefreshCache()
                         controller.UpdateRootDSEValues(rootDSEObject)
                     End Using
@@ -407,7 +415,7 @@ Namespace ActiveDirectory
                 Using searchResult As DirectoryServices.SearchResultCollection = Search(configDirectoryObject, sql, DirectoryServices.SearchScope.Subtree)
                     For Each sr As DirectoryServices.SearchResult In searchResult
                         Using de As DirectoryServices.DirectoryEntry = GetDirectoryEntryFromSearchResult(sr)
-                            exchangeServers.Add(ADExchangeServer.GetExchangeServer(de, Me.ADCache, de.Guid))
+                            exchangeServers.Add(ADExchangeServer.GetExchangeServer(de, Me.ADCache, de.GetObjectGuid()))
                         End Using
                     Next
                 End Using
@@ -483,7 +491,7 @@ Namespace ActiveDirectory
                     Using stw As New Stopwatcher(Sub(m)
                                                      Log.Debug("GetEntry (pdup): Read: {0:0.00}s; Path:'{1}'", m.Elapsed.TotalSeconds, path)
                                                  End Sub)
-                        Dim root As New DirectoryServices.DirectoryEntry(path, domain & "\" & userName, password, auth.Item2)
+                        Dim root As New ClosingDirectoryEntry(path, BindName(domain, userName), password, auth.Item2)
                         root.RefreshCache()
                         ChangeAuthTypeOrder(auth.Item1)
                         Return root
@@ -516,6 +524,14 @@ Namespace ActiveDirectory
         ''' <remarks></remarks>
         Public Shared ErrorsSkip As Integer() = {-2147023570, -2147016656}
 
+        ''' <summary>
+        ''' A user given as a distinguished name binds as it is: LDAP servers other than AD (such as
+        ''' the slapd stand-in) take no DOMAIN\user names.
+        ''' </summary>
+        Private Shared Function BindName(ByVal domain As String, ByVal userName As String) As String
+            Return If(userName IsNot Nothing AndAlso userName.Contains("="), userName, domain & "\" & userName)
+        End Function
+
 
         Private Function GetEntry(ByVal path As String) As DirectoryServices.DirectoryEntry
             ' for external proxy we need to replace path to first DC name
@@ -523,8 +539,10 @@ Namespace ActiveDirectory
                 Dim ldapUrl As New Uri(path)
                 Call String.IsNullOrEmpty(ldapUrl.Host)
             Catch ex As Exception
-                If _domainControllers IsNot Nothing AndAlso _domainControllers.Any AndAlso path.StartsWith("ldap://", StringComparison.InvariantCultureIgnoreCase) Then
-                    path = String.Format("LDAP://{0}/{1}", _domainControllers(0), path.Substring(7))
+                ' Before any controller is known the domain name serves as the server: Mono has no
+                ' serverless binding.
+                If path.StartsWith("ldap://", StringComparison.InvariantCultureIgnoreCase) Then
+                    path = String.Format("LDAP://{0}/{1}", If(_domainControllers IsNot Nothing AndAlso _domainControllers.Any, _domainControllers(0), _domain), path.Substring(7))
                 End If
             End Try
             For Each auth As Tuple(Of String, DirectoryServices.AuthenticationTypes) In AuthTypes
@@ -532,7 +550,7 @@ Namespace ActiveDirectory
                     Using stw As New Stopwatcher(Sub(m)
                                                      Log.Debug("GetEntry (path): Read: {0:0.00}s; Path:'{1}'", m.Elapsed.TotalSeconds, path)
                                                  End Sub)
-                        Dim root As New DirectoryServices.DirectoryEntry(path, Me._domain & "\" & Me._userName, Me._password, auth.Item2)
+                        Dim root As New ClosingDirectoryEntry(path, BindName(Me._domain, Me._userName), Me._password, auth.Item2)
                         root.RefreshCache()
                         ChangeAuthTypeOrder(auth.Item1)
                         Return root
@@ -728,12 +746,14 @@ Namespace ActiveDirectory
                     ds.PageSize = 100
                     Dim sw = Stopwatch.StartNew()
                     sr = ds.FindAll()
+                    DetachResults(ds, sr.Cast(Of DirectoryServices.SearchResult)(), searchRoot)
                     Log.Debug("AD search '{0}'; Time:{4:0.00} sec; Found:{3} items; Root: {1}; Scope:{2}", filter, searchRoot.Path, searchScope, sr.Count, sw.Elapsed.TotalSeconds)
                     ' The caller owns the returned collection and must dispose it, as every caller
                     ' here does with Using.
                     Return sr
                 Catch ex As Exception
                     Log.Debug(ex, "Error on AD search '{0}'. Root: {1}. Scope:{2}", filter, searchRoot.Path, searchScope)
+                    If OnMono Then Disconnect(ds, GetType(DirectoryServices.DirectorySearcher))
                     Throw
                 End Try
             End Using
@@ -750,14 +770,68 @@ Namespace ActiveDirectory
                     ' Returns Nothing when nothing matches. With several matches, one of them is
                     ' returned.
                     Dim sr As DirectoryServices.SearchResult = ds.FindOne()
+                    DetachResults(ds, {sr}, searchRoot)
                     Log.Debug("AD search '{0}'; Time:{4:0.00} sec; Found:{3}; Root: {1}; Scope:{2}", filter, searchRoot.Path, searchScope, sr IsNot Nothing, sw.Elapsed.TotalSeconds)
                     Return sr
                 Catch ex As Exception
                     Log.Debug(ex, "Error on AD search '{0}'. Root: {1}. Scope:{2}", filter, searchRoot.Path, searchScope)
+                    If OnMono Then Disconnect(ds, GetType(DirectoryServices.DirectorySearcher))
                     Throw
                 End Try
             End Using
         End Function
+
+        ''' <summary>
+        ''' Mono's search-result entries share the searcher's connection, which the first of them to be
+        ''' disposed closes; there each result gets an entry of its own and the searcher's connection is
+        ''' closed here.
+        ''' </summary>
+        Private Shared Sub DetachResults(ByVal ds As DirectoryServices.DirectorySearcher, ByVal results As IEnumerable(Of DirectoryServices.SearchResult), ByVal searchRoot As DirectoryServices.DirectoryEntry)
+            If Not OnMono Then Return
+            Dim password As String = CStr(GetType(DirectoryServices.DirectoryEntry).GetField("_Password", PrivateField).GetValue(searchRoot))
+            For Each sr As DirectoryServices.SearchResult In results.Where(Function(f) f IsNot Nothing)
+                GetType(DirectoryServices.SearchResult).GetField("_Entry", PrivateField).SetValue(sr, New ClosingDirectoryEntry(sr.GetDirectoryEntry().Path, searchRoot.Username, password, searchRoot.AuthenticationType))
+            Next
+            Disconnect(ds, GetType(DirectoryServices.DirectorySearcher))
+        End Sub
+
+        Private Const PrivateField As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+
+        ''' <summary>
+        ''' Closes a Mono connection ahead of Dispose. Novell's Disconnect aborts the connection's reader
+        ''' thread, which races with that thread and can crash Mono 6.8; a socket shut down instead ends
+        ''' the reader, which then closes the connection itself.
+        ''' </summary>
+        Private Shared Sub Disconnect(ByVal owner As Object, ByVal ownerType As Type)
+            Dim field = ownerType.GetField("_conn", PrivateField)
+            Dim conn As Object = field.GetValue(owner)
+            field.SetValue(owner, Nothing)
+            Try
+                If conn Is Nothing OrElse Not conn.Connected Then Return
+                Dim inner As Object = conn.GetType().GetField("conn", PrivateField).GetValue(conn)
+                Dim tcp = TryCast(inner.GetType().GetField("socket", PrivateField).GetValue(inner), Net.Sockets.TcpClient)
+                Dim socket = If(tcp IsNot Nothing, tcp.Client, TryCast(inner.GetType().GetField("sock", PrivateField).GetValue(inner), Net.Sockets.Socket))
+                socket.Shutdown(Net.Sockets.SocketShutdown.Both)
+            Catch ex As Exception
+                Log.Debug(ex, "Error on closing an LDAP connection")
+            End Try
+        End Sub
+
+        ''' <summary>
+        ''' The entries this class opens: on Mono their connection is closed through Disconnect.
+        ''' </summary>
+        Private Class ClosingDirectoryEntry
+            Inherits DirectoryServices.DirectoryEntry
+
+            Public Sub New(ByVal path As String, ByVal userName As String, ByVal password As String, ByVal authenticationType As DirectoryServices.AuthenticationTypes)
+                MyBase.New(path, userName, password, authenticationType)
+            End Sub
+
+            Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+                If disposing AndAlso OnMono Then Disconnect(Me, GetType(DirectoryServices.DirectoryEntry))
+                MyBase.Dispose(disposing)
+            End Sub
+        End Class
 
         ''' <summary>
         ''' Escapes a value for use inside an LDAP search filter
@@ -834,6 +908,10 @@ Namespace ActiveDirectory
                     Try
                         ' A cast that fails, such as a multi-valued attribute read as a scalar, is
                         ' logged, and defaultValue is returned.
+                        If GetType(T) Is GetType(DateTime) AndAlso TypeOf ret.Value Is String Then
+                            ' Mono hands GeneralizedTime over as text, e.g. "20240301120000.0Z".
+                            Return CType(CType(DateTime.ParseExact(CStr(ret.Value), "yyyyMMddHHmmss.0Z", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AssumeUniversal Or Globalization.DateTimeStyles.AdjustToUniversal), Object), T)
+                        End If
                         Return CType(ret.Value, T)
                     Catch ex As Exception
                         Log.Debug(ex, "Error on casting value to {0}. Actual type: {1} ({2})", GetType(T), ret.Value.GetType(), ret.Value.ToString())
@@ -898,14 +976,14 @@ Namespace ActiveDirectory
                 Return Nothing
             Else
                 Using de As DirectoryServices.DirectoryEntry = GetDirectoryEntryFromSearchResult(sr)
-                    Return ADObjectFactory.GetADObject(de, adCache, de.Guid)
+                    Return ADObjectFactory.GetADObject(de, adCache, de.GetObjectGuid())
                 End Using
             End If
         End Function
 
         Public Function GetObjectByPath(path As String) As ADObject
             Using de As DirectoryServices.DirectoryEntry = Me.GetDirectoryEntryByPath(path)
-                Return ADObjectFactory.GetADObject(de, Me.ADCache, de.Guid)
+                Return ADObjectFactory.GetADObject(de, Me.ADCache, de.GetObjectGuid())
             End Using
         End Function
 
@@ -949,14 +1027,14 @@ Namespace ActiveDirectory
                             If controllers.Count <> 1 Then Exit Try
                             If Not pass Then Exit Do
                             Using dirEntry = Me.GetDirectoryEntry(Me.ADCache.GetProperty(Of String)(controllers.First(), "distinguishedName"))
-                                ret = ADObjectFactory.GetADObject(dirEntry, Me.ADCache, dirEntry.Guid)
+                                ret = ADObjectFactory.GetADObject(dirEntry, Me.ADCache, dirEntry.GetObjectGuid())
                             End Using
                         Loop
 
                         ' Any failure here, including a stale distinguishedName, is logged and
                         ' falls back to the directory search.
                         Using dirEntry = Me.GetDirectoryEntry(Me.ADCache.GetProperty(Of String)(controllers.First(), "distinguishedName"))
-                            ret = ADObjectFactory.GetADObject(dirEntry, Me.ADCache, dirEntry.Guid)
+                            ret = ADObjectFactory.GetADObject(dirEntry, Me.ADCache, dirEntry.GetObjectGuid())
                         End Using
 
                     Catch ex As Exception
@@ -998,7 +1076,7 @@ Namespace ActiveDirectory
                 Return Nothing
             Else
                 Using de As DirectoryServices.DirectoryEntry = GetDirectoryEntryFromSearchResult(sr)
-                    Dim obj As ADObject = ADObjectFactory.GetADObject(de, adCache, de.Guid)
+                    Dim obj As ADObject = ADObjectFactory.GetADObject(de, adCache, de.GetObjectGuid())
                     ' Objects that are not mail recipients are returned as Nothing, the same as no
                     ' match.
                     If TypeOf obj Is IADMailRecipient Then
@@ -1093,7 +1171,7 @@ Namespace ActiveDirectory
                     For Each srItem As DirectoryServices.SearchResult In searchResult
                         Try
                             Using de As DirectoryServices.DirectoryEntry = GetDirectoryEntryFromSearchResult(srItem)
-                                Dim user = ADUser.GetUser(de, Me.ADCache, de.Guid)
+                                Dim user = ADUser.GetUser(de, Me.ADCache, de.GetObjectGuid())
 
                                 ' A throwing readAction counts as a failed item: it is logged,
                                 ' passed to errorAction and not added.
@@ -1128,7 +1206,7 @@ Namespace ActiveDirectory
                     For Each srItem As DirectoryServices.SearchResult In searchResult
                         Try
                             Using de As DirectoryServices.DirectoryEntry = GetDirectoryEntryFromSearchResult(srItem)
-                                Dim group = ADGroup.GetGroup(de, Me.ADCache, de.Guid)
+                                Dim group = ADGroup.GetGroup(de, Me.ADCache, de.GetObjectGuid())
                                 If readAction IsNot Nothing Then
                                     readAction(group)
                                 End If
@@ -1158,7 +1236,7 @@ Namespace ActiveDirectory
                     For Each srItem As DirectoryServices.SearchResult In searchResult
                         Try
                             Using de As DirectoryServices.DirectoryEntry = GetDirectoryEntryFromSearchResult(srItem)
-                                Dim ou As ADOrganizationalUnit = ADOrganizationalUnit.GetOrganizationalUnit(de, Me.ADCache, de.Guid)
+                                Dim ou As ADOrganizationalUnit = ADOrganizationalUnit.GetOrganizationalUnit(de, Me.ADCache, de.GetObjectGuid())
                                 If readAction IsNot Nothing Then
                                     readAction(ou)
                                 End If
@@ -1189,7 +1267,7 @@ Namespace ActiveDirectory
                     ' call.
                     For Each srItem As DirectoryServices.SearchResult In searchResult
                         Using de As DirectoryServices.DirectoryEntry = GetDirectoryEntryFromSearchResult(srItem)
-                            usersLst.Add(ADUser.GetUser(de, Me.ADCache, de.Guid))
+                            usersLst.Add(ADUser.GetUser(de, Me.ADCache, de.GetObjectGuid()))
                         End Using
                         counter += 1
                     Next
@@ -1207,7 +1285,7 @@ Namespace ActiveDirectory
                     Return Nothing
                 Else
                     Using de As DirectoryServices.DirectoryEntry = GetDirectoryEntryFromSearchResult(sr)
-                        Return ADGroup.GetGroup(de, Me.ADCache, de.Guid)
+                        Return ADGroup.GetGroup(de, Me.ADCache, de.GetObjectGuid())
                     End Using
                 End If
             End Using
@@ -1224,7 +1302,7 @@ Namespace ActiveDirectory
                     Return Nothing
                 Else
                     Using de As DirectoryServices.DirectoryEntry = GetDirectoryEntryFromSearchResult(sr)
-                        Return ADUser.GetUser(de, Me.ADCache, de.Guid)
+                        Return ADUser.GetUser(de, Me.ADCache, de.GetObjectGuid())
                     End Using
                 End If
             End Using
@@ -1239,7 +1317,7 @@ Namespace ActiveDirectory
                     Return Nothing
                 Else
                     Using de As DirectoryServices.DirectoryEntry = GetDirectoryEntryFromSearchResult(sr)
-                        Return ADUser.GetUser(de, Me.ADCache, de.Guid)
+                        Return ADUser.GetUser(de, Me.ADCache, de.GetObjectGuid())
                     End Using
                 End If
             End Using
@@ -1255,7 +1333,7 @@ Namespace ActiveDirectory
                 Using searchResults As DirectoryServices.SearchResultCollection = Search(rootDO, filter, DirectoryServices.SearchScope.Subtree)
                     For Each sr As DirectoryServices.SearchResult In searchResults
                         Using item As DirectoryServices.DirectoryEntry = GetDirectoryEntryFromSearchResult(sr)
-                            objects.Add(ADObjectFactory.GetADObject(item, Me.ADCache, item.Guid))
+                            objects.Add(ADObjectFactory.GetADObject(item, Me.ADCache, item.GetObjectGuid()))
                         End Using
                     Next
                 End Using
@@ -1274,7 +1352,7 @@ Namespace ActiveDirectory
                 ' Only direct children are read, and objects that are not containers are skipped.
                 For Each item As DirectoryServices.DirectoryEntry In rootDO.Children
 
-                    Dim obj As ADObject = ADObjectFactory.GetADObject(item, Me.ADCache, item.Guid)
+                    Dim obj As ADObject = ADObjectFactory.GetADObject(item, Me.ADCache, item.GetObjectGuid())
                     If TypeOf obj Is ADContainer Then
                         lst.Add(DirectCast(obj, ADContainer))
                     End If

@@ -21,7 +21,7 @@ Namespace ActiveDirectory
           For Each proto As DirectoryEntry In entry.Children
             If proto.Name = "CN=SMTP" Then
               For Each smtp As DirectoryEntry In proto.Children
-                _smtpServers.Add(ADSmtpServer.GetSmtpServer(smtp, cache, smtp.Guid))
+                _smtpServers.Add(ADSmtpServer.GetSmtpServer(smtp, cache, smtp.GetObjectGuid()))
               Next
               Exit Sub
             End If

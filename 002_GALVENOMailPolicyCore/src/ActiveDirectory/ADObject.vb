@@ -163,7 +163,7 @@ Namespace ActiveDirectory
         Public Shared Function GetObject(de As DirectoryServices.DirectoryEntry) As ADObject
             Dim newObject As New ADObject()
             ' de must not be Nothing. The GUID comes from the entry and no cache is used.
-            newObject.Fetch(de, Nothing, de.Guid)
+            newObject.Fetch(de, Nothing, de.GetObjectGuid())
 
             Return newObject
         End Function
@@ -185,7 +185,7 @@ Namespace ActiveDirectory
 
 		Public Sub Fetch(ByVal de As DirectoryServices.DirectoryEntry)
             ' de must not be Nothing.
-            Fetch(de, Nothing, de.Guid)
+            Fetch(de, Nothing, de.GetObjectGuid())
 		End Sub
 
         Protected Sub FetchCustomAttributes(ByVal de As DirectoryServices.DirectoryEntry)

@@ -4,6 +4,21 @@ Imports GALVENO.MailPolicy.Core.Logging
 Namespace ActiveDirectory
     Public Module ActiveDirectoryExtensions
         Private Log As GALVENO.MailPolicy.Core.Logging.ILogger = GALVENO.MailPolicy.Core.Logging.LogManager.GetLogger("ActiveDirectoryExtensions")
+        ''' <summary>
+        ''' The entry's GUID. Mono's DirectoryEntry.Guid throws NotImplementedException, so there it is read
+        ''' from objectGUID (bytes or text), or made from the distinguished name when that is missing.
+        ''' </summary>
+        <Runtime.CompilerServices.Extension()>
+        Public Function GetObjectGuid(de As DirectoryServices.DirectoryEntry) As Guid
+            If Not ADController.OnMono Then Return de.Guid
+            Dim value As Object = de.Properties("objectGUID").Value
+            If TypeOf value Is Byte() Then Return New Guid(DirectCast(value, Byte()))
+            Dim result As Guid
+            If value IsNot Nothing AndAlso Guid.TryParse(value.ToString(), result) Then Return result
+            Using md5 As New Security.Cryptography.MD5CryptoServiceProvider
+                Return New Guid(md5.ComputeHash(Text.Encoding.UTF8.GetBytes(CStr(If(de.Properties("distinguishedName").Value, de.Path)).ToLowerInvariant())))
+            End Using
+        End Function
 
         ''' <summary>
         ''' Builds a new profile from a directory user. It also blanks the first AdAttributeLength

@@ -298,7 +298,7 @@ Public Class WordFilter
         _id = Guid.NewGuid.ToString()
     End Sub
 
-    <Xml.Serialization.XmlAttribute("Id")>
+    <DataMember(), Xml.Serialization.XmlAttribute("Id")>
     Public Property Id As String
         Get
             Return _id
@@ -316,7 +316,7 @@ Public Class WordFilter
 
     End Property
 
-    <Xml.Serialization.XmlAttribute("Name")>
+    <DataMember(), Xml.Serialization.XmlAttribute("Name")>
     Public Property Name() As String
         Get
             Return _name
@@ -330,6 +330,7 @@ Public Class WordFilter
     ''' <summary>
     ''' List of words for search
     ''' </summary>
+    <DataMember()>
     Public Property Items() As BindingList(Of WordFilterItem)
         Get
             Return _items
@@ -342,6 +343,7 @@ Public Class WordFilter
     ''' <summary>
     ''' Should filter use word score calculation
     ''' </summary>
+    <DataMember()>
     Public Property WordScoreEnabled() As Boolean
         Get
             Return _wordScoreEnabled
@@ -354,6 +356,7 @@ Public Class WordFilter
     ''' <summary>
     ''' What driver for quarantine if word score passed
     ''' </summary>
+    <DataMember()>
     Public Property WordScore() As Integer
         Get
             Return _wordScore
@@ -382,6 +385,7 @@ Public Class WordFilterItem
     ''' <summary>
     ''' Word to find
     ''' </summary>
+    <DataMember()>
     Public Property Word() As String
         Get
             Return _word
@@ -395,6 +399,7 @@ Public Class WordFilterItem
     ''' <summary>
     ''' Should search case sensitive
     ''' </summary>
+    <DataMember()>
     Public Property CaseSensitive() As Boolean
         Get
             Return _caseSensitive
@@ -408,6 +413,7 @@ Public Class WordFilterItem
     ''' <summary>
     ''' What score should get filter if this word founds. Can be zero or less, thus word will "good"
     ''' </summary>
+    <DataMember()>
     Public Property Score() As Integer
         Get
             Return _score
@@ -421,6 +427,7 @@ Public Class WordFilterItem
     ''' <summary>
     ''' Should word found multiple times add score for all found repeats
     ''' </summary>
+    <DataMember()>
     Public Property MultipleCount() As Boolean
         Get
             Return _multipleCount

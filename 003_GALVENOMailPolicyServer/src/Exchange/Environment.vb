@@ -135,6 +135,8 @@ Public Class Environment
     End Function
     Public Shared Function GetFQDN() As String
         Dim DomainName As String = IPGlobalProperties.GetIPGlobalProperties().DomainName
+        ' Mono reports an unset Linux domain name as "(none)".
+        If DomainName = "(none)" Then DomainName = ""
         Dim strHostName As String = Dns.GetHostName()
         Dim FQDN As String = ""
         ' This is a case-sensitive substring test; for example, host "mx1" and domain
