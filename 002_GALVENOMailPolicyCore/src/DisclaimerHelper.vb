@@ -323,18 +323,19 @@ Public Class DisclaimerHelper
                 Select Case disclaimer.Position
 
                     Case DisclaimerPosition.Bottom
-                        RichDisclaimer.SelectionStart = 0
-                        RichDisclaimer.SelectionLength = 0
-                        ' The body is inserted at position 0 of the disclaimer control. The result
-                        ' is the body followed by the disclaimer, produced by that control.
-                        RichDisclaimer.SelectedRtf = RichBody.Rtf
-                        Return RichDisclaimer.Rtf
-
-                    Case DisclaimerPosition.Top
-                        RichBody.SelectionStart = 0
+                        ' The disclaimer is pasted at the end of the body: Mono's RichTextBox puts
+                        ' the first of several pasted paragraphs into the line at the caret, so
+                        ' only a paste at the end keeps the lines apart.
+                        RichBody.SelectionStart = RichBody.TextLength
                         RichBody.SelectionLength = 0
                         RichBody.SelectedRtf = RichDisclaimer.Rtf
                         Return RichBody.Rtf
+
+                    Case DisclaimerPosition.Top
+                        RichDisclaimer.SelectionStart = RichDisclaimer.TextLength
+                        RichDisclaimer.SelectionLength = 0
+                        RichDisclaimer.SelectedRtf = RichBody.Rtf
+                        Return RichDisclaimer.Rtf
 
                     Case DisclaimerPosition.TextReplace
                         ' The marker is found in the plain text and replaced by the disclaimer's

@@ -220,7 +220,7 @@ Public Class MessageUpdaterServiceZip
 						If attempts IsNot Nothing Then
 							attempts.Attempts.Add(currentTime, Core.Logging.LogManager.FormatExceptionString(ex, True, True, True))
 						End If
-						Log.Error("Error on updating item {0}", datafile)
+						Log.Error(ex, "Error on updating item {0}", datafile)
 					Finally
 						If attempts IsNot Nothing Then
 							' Each failed pass adds one attempt. Once a job has more than 10,

@@ -437,16 +437,11 @@ Public Class MimeMessage
     Public Shared Sub WritePartBody(part As MimePart, body As String)
         Dim partEncoding = GetPartEncoding(part)
 
-        Using xmlStream As New MemoryStream
-            Using sw As New StreamWriter(xmlStream, partEncoding)
-                sw.Write(body)
-                sw.Flush()
-                xmlStream.Position = 0
-
-                ' The body is always stored as Base64, whatever its earlier transfer encoding. It
-                ' is copied because the memory stream is disposed right after.
-                part.SetContentStream(ContentTransferEncoding.Base64, xmlStream, CachingMode.Copy)
-            End Using
+        ' GetBytes, unlike a StreamWriter, puts no byte order mark in front of the text.
+        Using xmlStream As New MemoryStream(partEncoding.GetBytes(If(body, "")))
+            ' The body is always stored as Base64, whatever its earlier transfer encoding. It
+            ' is copied because the memory stream is disposed right after.
+            part.SetContentStream(ContentTransferEncoding.Base64, xmlStream, CachingMode.Copy)
         End Using
     End Sub
 

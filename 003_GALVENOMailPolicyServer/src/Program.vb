@@ -438,6 +438,7 @@ Public Class Program
             ' Reads all standard output before the exit code is read. Standard error is not
             ' captured.
             output = proc.StandardOutput.ReadToEnd()
+            proc.WaitForExit()
             Return proc.ExitCode
         Catch ex As Exception
             Throw
@@ -458,6 +459,7 @@ Public Class Program
             Dim proc = System.Diagnostics.Process.Start(start)
 
             output = proc.StandardOutput.ReadToEnd()
+            proc.WaitForExit()
             Return proc.ExitCode
         Catch ex As Exception
             Throw

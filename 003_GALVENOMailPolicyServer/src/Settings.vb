@@ -306,10 +306,14 @@ Public Class Settings
 
     Public Shared ReadOnly Property SettingsPath As String
         Get
-            Dim pointer = Path.Combine(AppPath, "SettingsLocation.xml")
-            Return EnsureDirectoryExist(If(File.Exists(pointer), MPSettingsPathXMLReader(pointer), ProgramDataPath))
+            If _settingsPath Is Nothing Then
+                Dim pointer = Path.Combine(AppPath, "SettingsLocation.xml")
+                _settingsPath = If(File.Exists(pointer), MPSettingsPathXMLReader(pointer), ProgramDataPath)
+            End If
+            Return EnsureDirectoryExist(_settingsPath)
         End Get
     End Property
+    Private Shared _settingsPath As String
 
     Public Shared ReadOnly Property Location As String
         Get
@@ -390,7 +394,7 @@ Public Class Settings
     Public Const AdCacheFileSearchPattern As String = "adcache_*.zip"
 
     Public Shared Function AdCacheFilename(time As Date) As String
-        Return "adcache_" & time.ToString("yyyyMMddHHmmss") & ".zip"
+        Return Path.Combine(AdCacheFileDirectory, "adcache_" & time.ToString("yyyyMMddHHmmss") & ".zip")
     End Function
 
     ''' <summary>

@@ -19,7 +19,10 @@ Public Class RunningServer
         File.WriteAllText(Path.Combine(Settings.AppPath, "SettingsLocation.xml"), $"<Optionen><Option SettingsLocation=""{data}""/></Optionen>")
         Environment.SetEnvironmentVariable("EXCHANGE_SHELL_STATE", Path.Combine(data, "exchange-state.xml"))
         Environment.SetEnvironmentVariable("MAILBOX_STORE", Path.Combine(data, "mailboxes"))
-        Registry.LocalMachine.CreateSubKey("SOFTWARE\ci solution\MailPolicy").SetValue("ExchangeVersion", "15.1")
+        Using product = Registry.LocalMachine.CreateSubKey("SOFTWARE\ci solution\MailPolicy")
+            product.SetValue("ExchangeVersion", "15.1")
+            product.Flush()
+        End Using
         ' The directory stand-in that stubs/ActiveDirectory/start-slapd runs.
         Settings.Instance.SchemaUserDomain = "corp.example"
         Settings.Instance.SchemaUser = "CN=svc-mailpolicy,CN=Users,DC=corp,DC=example"
