@@ -163,10 +163,10 @@ Public Class ewsADController
         _password = password
         _exchangeServer = exchangeServer
 
-        ' After this step _userName always holds a backslash, for example "jdoe" on
-        ' "corp.example.com" becomes "corp.example.com\jdoe". GetUserByDistinguishedName branches
-        ' on that backslash.
-        If Not _userName.IndexOf("\") > -1 Then
+        ' After this step _userName holds a backslash, for example "jdoe" on "corp.example.com"
+        ' becomes "corp.example.com\jdoe", unless it is a distinguished name, which binds as it is.
+        ' GetUserByDistinguishedName branches on that backslash.
+        If Not _userName.IndexOf("\") > -1 AndAlso Not _userName.Contains("=") Then
             _userName = _domainName & "\" & _userName
         End If
 
@@ -1440,8 +1440,12 @@ Public Class ewsADController
         search.PageSize = 9000
         search.SearchRoot = Entry
 
-        search.Sort.PropertyName = "sn"
-        search.Sort.Direction = SortDirection.Ascending
+        ' Mono's DirectorySearcher has no Sort (NotImplementedException); the order does not matter here.
+        Try
+            search.Sort.PropertyName = "sn"
+            search.Sort.Direction = SortDirection.Ascending
+        Catch ex As NotImplementedException
+        End Try
 
 
         ' Drops the time of day, so the search starts at midnight of the given day.
@@ -1917,8 +1921,12 @@ Public Class ewsADController
         search.PageSize = 9000
         search.SearchRoot = Entry
 
-        search.Sort.PropertyName = "sn"
-        search.Sort.Direction = SortDirection.Ascending
+        ' Mono's DirectorySearcher has no Sort (NotImplementedException); the order does not matter here.
+        Try
+            search.Sort.PropertyName = "sn"
+            search.Sort.Direction = SortDirection.Ascending
+        Catch ex As NotImplementedException
+        End Try
 
 
         newerthen = DateSerial(newerthen.Year, newerthen.Month, newerthen.Day)

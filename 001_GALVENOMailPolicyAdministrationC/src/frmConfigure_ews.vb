@@ -679,7 +679,7 @@ Public Class frmConfigure_EWS
       ' branch below.
       If Not Settings.DisclaimerPath.EndsWith(EWSModePath) Then
         filesystemPath = Path.Combine(filesystemPath, DateAndTime.Now.Year.ToString("0000") & DateAndTime.Now.Month.ToString("00") & DateAndTime.Now.Day.ToString("00") & DateAndTime.Now.Hour.ToString("00") & DateAndTime.Now.Minute.ToString("00")) & "\"
-        sFileSystemTemp = Path.Combine(Settings.SettingsPath, EWSModePath)
+        sFileSystemTemp = Path.Combine(Settings.SettingsPath, EWSModePath) & "\"
       End If
 
 
