@@ -15,14 +15,21 @@ Public Class SetupTests
     Private Const Domain = "corp.example", User = "svc-mailpolicy", Password = "Passw0rd!MailPolicy"
     Private ReadOnly logConfig As NLog.Config.LoggingConfiguration = NLog.LogManager.Configuration
     Private ReadOnly messages As New List(Of String)
+    Private ReadOnly schemaUser, schemaMachine As String
 
     Public Sub New()
         ' Points the settings at the tests' folder and the AD stand-in, in Exchange mode.
         Assert.NotNull(RunningServer.DataPath)
+        schemaUser = Settings.Instance.SchemaUser
+        schemaMachine = Settings.Instance.SchemaMachine
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         NLog.LogManager.Configuration = logConfig
+        ' A good login saves its own schema user; the other tests go on with the fixture's.
+        Settings.Instance.SchemaUser = schemaUser
+        Settings.Instance.SchemaMachine = schemaMachine
+        Settings.Save()
     End Sub
 
     ''' <summary>
@@ -78,6 +85,23 @@ Public Class SetupTests
             .Domain = Domain
         End With
         Click(form, "btOk")
+    End Sub
+
+    <Fact>
+    Public Sub GoodLoginListsTheGroupsSavesTheSchemaUserAndTakesTheServiceUser()
+        Dim installer = Install(Sub(f) LogIn(f, User, Password),
+                                Sub(f)
+                                    DirectCast(f.Controls.Find("rbUser", True).Single(), RadioButton).Checked = True
+                                    DirectCast(f, SelectServiceUserForm).User = Domain & "\" & User
+                                    DirectCast(f, SelectServiceUserForm).Pass = Password
+                                    Click(f, "Button1")
+                                End Sub)
+        Assert.Empty(messages)
+        Assert.Contains("MemberOf: CN=Exchange Servers,OU=Groups,DC=corp,DC=example", SetupLog())
+        Assert.Equal(User, Settings.Instance.SchemaUser)
+        Assert.Contains("<SchemaUser>svc-mailpolicy</SchemaUser>", File.ReadAllText(Path.Combine(Settings.SettingsPath, "settings.xml")))
+        Assert.Equal(ServiceAccount.User, installer.ProcessInstaller.Account)
+        Assert.Equal(Domain & "\" & User, installer.ProcessInstaller.Username)
     End Sub
 
     <Fact>

@@ -526,10 +526,22 @@ Namespace ActiveDirectory
 
         ''' <summary>
         ''' A user given as a distinguished name binds as it is: LDAP servers other than AD (such as
-        ''' the slapd stand-in) take no DOMAIN\user names.
+        ''' the slapd stand-in) take no DOMAIN\user names. On Mono an account name is first looked up
+        ''' anonymously for its distinguished name; AD, which refuses that search, takes DOMAIN\user.
         ''' </summary>
         Private Shared Function BindName(ByVal domain As String, ByVal userName As String) As String
-            Return If(userName IsNot Nothing AndAlso userName.Contains("="), userName, domain & "\" & userName)
+            If userName Is Nothing OrElse userName.Contains("=") Then Return userName
+            If OnMono Then
+                Try
+                    Using root As New ClosingDirectoryEntry(String.Format("LDAP://{0}/{1}", domain, GetAdDomainString(domain)), Nothing, Nothing, DirectoryServices.AuthenticationTypes.Anonymous)
+                        Dim sr As DirectoryServices.SearchResult = SearchOne(root, "(sAMAccountName=" & EscapeLdapFilterValue(userName) & ")", DirectoryServices.SearchScope.Subtree)
+                        If sr IsNot Nothing Then Return CStr(sr.Properties("distinguishedName")(0))
+                    End Using
+                Catch ex As Exception
+                    Log.Debug(ex, "No distinguished name found for {0}", userName)
+                End Try
+            End If
+            Return domain & "\" & userName
         End Function
 
 
