@@ -38,7 +38,6 @@ Public Class clsCISignSettings
     Public INI_AddSignatureVText As String = "1.0"
     Public INI_AddSignatureVComputername As Boolean = False
     Public INI_SetOWA As Boolean = False
-    Public INI_ExitIfExchangehaveWrongVersion As Boolean = False
     Public INI_ExchangeServer As String = String.Empty
     Public INI_UseAutoDiscover As Boolean = False
     Public INI_AutoDiscoverUrl As String = String.Empty
@@ -56,14 +55,8 @@ Public Class clsCISignSettings
     Public INI_4_UpdateOoFHeader As String = String.Empty
     Public INI_4_CreateMacInfoFile As Boolean = False
     Public INI_4_SetContact As Boolean = False
-    Public INI_OWASetFonts As Boolean = False
     Public INI_DeleteRegKeySendPicturesWithDocument As Boolean = True
     Public INI_Office2013SendPicturesWithDocument As Boolean = True
-    Public INI_HandleImageProblem2016 As Boolean = True
-    Public INI_OWAcomposefontname As String = String.Empty
-    Public INI_OWAcomposefontsize As String = String.Empty
-    Public INI_OWAcomposefontcolor As String = String.Empty
-    Public INI_OWAcomposefontflag As String = String.Empty
     Public INI_AllowUserData As Boolean = False
     Public INI_UserDataPath As String = String.Empty
     Public INI_UserExchangeAccount As String = "@@mail"
@@ -99,15 +92,6 @@ Public Class clsCISignSettings
     Public INI_OWAJustForGroup As String = String.Empty
     Public INI_DoNotDeleteOWASig As Boolean = False
 
-    Public INI_SetBB As Boolean = False
-    Public INI_BBHeader As String = String.Empty
-    Public INI_BBExecutable As String = String.Empty
-    Public INI_BBServer As String = String.Empty
-    Public INI_BBUser As String = String.Empty
-    Public INI_BBPass As String = String.Empty
-    Public INI_BBAccount As String = String.Empty
-    Public INI_BBJustForGroup As String = String.Empty
-    Public INI_3_DefRacbB As New List(Of String)
     Public INI_OnScreenDebug As Boolean = False
     Public INI_OSDTime As String = "10"
 
@@ -164,7 +148,6 @@ Public Class clsCISignSettings
     Public INI_Racf As String = String.Empty
 
     Public INI_RtfTag As String = "\line"
-    Public INI_GroupName As String = "ci-Mg_"
     Public INI_Logfile As String = String.Empty
     Public INI_OtherDomain As String = String.Empty
     Public INI_ExternalPicturePath As String = String.Empty
@@ -178,22 +161,7 @@ Public Class clsCISignSettings
     Public INI_3_Delete_NewStationery As Boolean = False
     Public INI_3_Delete_NewTheme As Boolean = False
     Public INI_3_RegFontKey As New List(Of String)
-    Public INI_SetCloud As Boolean = False
-    Public INI_CloudHostName As String = String.Empty
-    Public INI_CloudUserExchangeAccount As String = "@@mail"
-    Public INI_CloudDomain As String = String.Empty
-    Public INI_CloudJustForGroup As String = String.Empty
-    Public INI_CloudAutoDiscover As Boolean = True
-    Public INI_CloudImpersonate As Boolean = True
-    Public INI_CloudUser As String = String.Empty
-    Public INI_CloudPass As String = String.Empty
 
-    Public INI_SetGMail As Boolean = False
-    Public INI_GMailAccount As String = "@@mail"
-    Public INI_GMailDomain As String = String.Empty
-    Public INI_GMailJustForGroup As String = String.Empty
-    Public INI_GMailUser As String = String.Empty
-    Public INI_GMailPass As String = String.Empty
     Public INI_FixExchangeVersion As Integer = -1
     Public INI_EWSWhileUserNotinAD As Boolean = False
     Public INI_EWSIsConfigured As Boolean = False
