@@ -527,22 +527,30 @@ Namespace ActiveDirectory
         ''' <summary>
         ''' A user given as a distinguished name binds as it is: LDAP servers other than AD (such as
         ''' the slapd stand-in) take no DOMAIN\user names. On Mono an account name is first looked up
-        ''' anonymously for its distinguished name; AD, which refuses that search, takes DOMAIN\user.
+        ''' anonymously for its distinguished name, once per process; AD, which refuses that search,
+        ''' takes DOMAIN\user.
         ''' </summary>
         Private Shared Function BindName(ByVal domain As String, ByVal userName As String) As String
             If userName Is Nothing OrElse userName.Contains("=") Then Return userName
-            If OnMono Then
-                Try
-                    Using root As New ClosingDirectoryEntry(String.Format("LDAP://{0}/{1}", domain, GetAdDomainString(domain)), Nothing, Nothing, DirectoryServices.AuthenticationTypes.Anonymous)
-                        Dim sr As DirectoryServices.SearchResult = SearchOne(root, "(sAMAccountName=" & EscapeLdapFilterValue(userName) & ")", DirectoryServices.SearchScope.Subtree)
-                        If sr IsNot Nothing Then Return CStr(sr.Properties("distinguishedName")(0))
-                    End Using
-                Catch ex As Exception
-                    Log.Debug(ex, "No distinguished name found for {0}", userName)
-                End Try
-            End If
-            Return domain & "\" & userName
+            Dim ntName As String = domain & "\" & userName
+            Dim dn As String = Nothing
+            If Not OnMono OrElse BindNames.TryGetValue(ntName, dn) Then Return If(dn, ntName)
+            Try
+                Using root As New ClosingDirectoryEntry(String.Format("LDAP://{0}/{1}", domain, GetAdDomainString(domain)), Nothing, Nothing, DirectoryServices.AuthenticationTypes.Anonymous)
+                    Dim sr As DirectoryServices.SearchResult = SearchOne(root, "(sAMAccountName=" & EscapeLdapFilterValue(userName) & ")", DirectoryServices.SearchScope.Subtree)
+                    If sr IsNot Nothing Then
+                        dn = CStr(sr.Properties("distinguishedName")(0))
+                        BindNames(ntName) = dn
+                        Return dn
+                    End If
+                End Using
+            Catch ex As Exception
+                Log.Debug(ex, "No distinguished name found for {0}", userName)
+            End Try
+            Return ntName
         End Function
+
+        Private Shared ReadOnly BindNames As New ConcurrentDictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
 
         Private Function GetEntry(ByVal path As String) As DirectoryServices.DirectoryEntry
