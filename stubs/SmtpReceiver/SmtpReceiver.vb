@@ -11,6 +11,7 @@ Public Class SmtpReceiver
     Private ReadOnly _password As String
     Private ReadOnly _folder As String
     Private ReadOnly _anonymous As Boolean
+    Private ReadOnly _sessions As New List(Of TcpClient)
 
     ''' <summary>
     ''' Usage: SmtpReceiver port user password folder [anonymous]. Mail needs AUTH LOGIN as user,
@@ -42,6 +43,9 @@ Public Class SmtpReceiver
                                 Try
                                     Do
                                         Dim client = _listener.AcceptTcpClient()
+                                        SyncLock _sessions
+                                            _sessions.Add(client)
+                                        End SyncLock
                                         Dim session As New Thread(Sub() Serve(client)) With {.IsBackground = True}
                                         session.Start()
                                     Loop
@@ -52,8 +56,20 @@ Public Class SmtpReceiver
         t.Start()
     End Sub
 
+    ''' <summary>
+    ''' Stops listening and ends the open sessions, as a stopped server does: a sender that keeps its
+    ''' connection open then reconnects to whatever listens next.
+    ''' </summary>
     Public Sub [Stop]()
         _listener.Stop()
+        SyncLock _sessions
+            For Each client In _sessions
+                Try
+                    client.Client.Shutdown(SocketShutdown.Both)
+                Catch ex As SocketException
+                End Try
+            Next
+        End SyncLock
     End Sub
 
     Private Sub Serve(client As TcpClient)
@@ -125,6 +141,10 @@ Public Class SmtpReceiver
                     End Select
                 Loop
             Catch ex As IOException
+            Finally
+                SyncLock _sessions
+                    _sessions.Remove(client)
+                End SyncLock
             End Try
         End Using
     End Sub
