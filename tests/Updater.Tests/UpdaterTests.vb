@@ -125,6 +125,23 @@ Public Class UpdaterTests
         Updated(item)
     End Sub
 
+    ''' <summary>After a restart the updater works on the AD cache the last run saved.</summary>
+    <Fact>
+    Public Sub RestartWorksOnTheSavedADCache()
+        Settings.Instance.AutoDiscoverUrl = "mail.corp.example"
+        SentItem("alice@corp.example", "<cache-1@corp.example>", "Saved")
+        DataFile("alice@corp.example", "<cache-1@corp.example>", "Saved", Date.Now.AddMinutes(-1))
+        RunUpdater(Function() Directory.Exists(Settings.AdCacheFileDirectory) AndAlso Directory.GetFiles(Settings.AdCacheFileDirectory, Settings.AdCacheFileSearchPattern).Any())
+        ' A new process: an empty cache, loaded from the newest file.
+        Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static
+        GetType(ADControllerFactory).GetField("_adCache", flags).SetValue(Nothing, New ActiveDirectory.ADCache())
+        GetType(ADControllerFactory).GetMethod("LoadAdControllerCache", flags).Invoke(Nothing, Nothing)
+        Dim item = SentItem("alice@corp.example", "<cache-2@corp.example>", "Loaded")
+        Dim data = DataFile("alice@corp.example", "<cache-2@corp.example>", "Loaded", Date.Now.AddMinutes(-1))
+        RunUpdater(Function() Not File.Exists(data))
+        Updated(item)
+    End Sub
+
     ''' <summary>A package waits 30 s after the mail's start time and 15 s after its latest attempt.</summary>
     <Fact>
     Public Sub PackagesWaitForTheMailAndBetweenAttempts()

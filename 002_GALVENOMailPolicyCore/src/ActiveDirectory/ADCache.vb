@@ -84,13 +84,20 @@ Public Class ADCache
     End Sub
 
     ''' <summary>
-    ''' Reads a cache that SerializeJson wrote; entries already held stay as they are.
+    ''' Reads a cache that SerializeJson wrote; entries already held stay as they are. JSON keeps no
+    ''' types: lists come back as String() and objectGUID as Guid, as read from the directory.
     ''' </summary>
     Public Sub LoadFromJson(stream As Stream)
         Dim res As CacheContainer
         Using reader As New JsonTextReader(New StreamReader(stream))
             res = New JsonSerializer().Deserialize(Of CacheContainer)(reader)
         End Using
+        For Each properties In res.PropDictionary.Values
+            For Each name In properties.Keys.ToList()
+                If TypeOf properties(name) Is Linq.JArray Then properties(name) = CType(properties(name), Linq.JArray).ToObject(Of String())()
+                If name = "objectGUID" AndAlso TypeOf properties(name) Is String Then properties(name) = Guid.Parse(CStr(properties(name)))
+            Next
+        Next
         SyncLock _syncRoot
             For Each key In res.PropDictionary.Keys
                 If Not _container.PropDictionary.ContainsKey(key) Then AddToCacheInternal(key, String.Empty, res.PropDictionary.Item(key), False, True)
