@@ -2,7 +2,7 @@
 #End Region
 
 Public Class clsReplace
-    Shared Log As Global.GALVENO.MailPolicy.Core.Logging.ILog = Global.GALVENO.MailPolicy.Core.Logging.LogManager.GetLogger("clsReplace")
+    Shared Log As Global.GALVENO.MailPolicy.Core.Logging.ILogger = Global.GALVENO.MailPolicy.Core.Logging.LogManager.GetLogger("clsReplace")
 
 #Region "Parameters"
 

@@ -244,12 +244,6 @@ Namespace DevComponents.DotNetBar.Controls
             AddHandler Items.Changed, Sub() RecreateItems()
         End Sub
 
-        Public ReadOnly Property SelectedItem As SideNavItem
-            Get
-                Return _selected
-            End Get
-        End Property
-
         Public Sub ToggleExpanded()
             strip.Width = If(strip.Width = ExpandedWidth, 44, ExpandedWidth)
         End Sub

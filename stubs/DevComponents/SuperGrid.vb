@@ -340,16 +340,6 @@ Namespace DevComponents.DotNetBar.SuperGrid
             End Set
         End Property
 
-        ''' <summary>The current row: an unbound row, or a row whose DataItem is the bound object.</summary>
-        Public ReadOnly Property ActiveRow As GridRow
-            Get
-                Dim current = owner.Grid.CurrentRow
-                If current Is Nothing Then Return Nothing
-                If _dataSource IsNot Nothing Then Return New GridRow() With {.Panel = Me, .DataItem = current.DataBoundItem}
-                Return If(current.Index < Rows.Count, Rows(current.Index), Nothing)
-            End Get
-        End Property
-
         ''' <summary>Applies settings, columns and rows to the grid once the control exists.</summary>
         Public Sub Refresh()
             Dim g = owner.Grid

@@ -398,7 +398,6 @@ Namespace Independentsoft.Exchange
     End Class
 
     Public Class Response
-        Public Property ResponseCode As String = "NoError"
     End Class
 
     Public Class FindItemResponse

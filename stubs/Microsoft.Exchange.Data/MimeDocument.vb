@@ -31,14 +31,6 @@ Namespace Microsoft.Exchange.Data.Mime
             End Get
         End Property
 
-        Public ReadOnly Property NextSibling As MimeNode
-            Get
-                If _parent Is Nothing Then Return Nothing
-                Dim i = _parent.Children.IndexOf(Me) + 1
-                Return If(i < _parent.Children.Count, _parent.Children(i), Nothing)
-            End Get
-        End Property
-
         Public Function AppendChild(newChild As MimeNode) As MimeNode
             Adopt(newChild)
             Return InsertAt(Children.Count, newChild)

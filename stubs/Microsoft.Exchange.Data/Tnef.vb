@@ -446,11 +446,6 @@ Namespace Microsoft.Exchange.Data.ContentTypes.Tnef
             End If
         End Sub
 
-        Public Sub WriteProperty(propertyTag As TnefPropertyTag, value As Object)
-            StartProperty(propertyTag)
-            WritePropertyValue(value)
-        End Sub
-
         Public Sub Close()
             EndAttribute()
             _stream.Flush()

@@ -28,7 +28,6 @@ Namespace ServiceStack.ServiceInterface.Auth
         Public Property Email As String
         Public Property DisplayName As String
         Public Property PasswordHash As String
-        Public Property Salt As String
     End Class
 
     Public Interface IUserAuthRepository

@@ -200,10 +200,6 @@ Namespace ServiceStack.WebHost.Endpoints
         Public ReadOnly Property Config As New EndpointHostConfig()
         Public ReadOnly Property Plugins As New List(Of IPlugin)()
 
-        Public Sub SetConfig(config As EndpointHostConfig)
-            _Config = config
-        End Sub
-
         Public MustOverride Sub Configure(container As Funq.Container)
 
         Friend Sub RegisterService(serviceType As Type)

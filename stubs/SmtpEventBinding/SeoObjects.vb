@@ -39,12 +39,6 @@ Public Class SeoCollection
         End Get
     End Property
 
-    Public ReadOnly Property Count As Integer
-        Get
-            Return _items.Count
-        End Get
-    End Property
-
     Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
         Return _items.GetEnumerator()
     End Function
@@ -158,12 +152,6 @@ Public Class SeoBinding
         End Get
     End Property
 
-    Public ReadOnly Property SinkProperties As SeoProperties
-        Get
-            Return New SeoProperties(Element, "SinkProperty")
-        End Get
-    End Property
-
     Public Sub Save()
         If Element.Parent Is Nothing Then _source.Add(Element)
         Store.Save(_source.Document)
@@ -178,18 +166,6 @@ Public Class SeoProperties
         _binding = binding
         _tag = tag
     End Sub
-
-    Default Public ReadOnly Property Item(ByVal name As String) As Object
-        Get
-            Return _binding.Elements(_tag).Where(Function(e) e.@Name = name).Select(Function(e) e.@Value).FirstOrDefault()
-        End Get
-    End Property
-
-    Public ReadOnly Property Count As Integer
-        Get
-            Return _binding.Elements(_tag).Count()
-        End Get
-    End Property
 
     Public Sub Add(ByVal name As String, ByVal value As Object)
         _binding.Elements(_tag).Where(Function(e) e.@Name = name).Remove()

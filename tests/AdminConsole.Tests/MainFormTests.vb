@@ -26,7 +26,6 @@ Public Class MainFormTests
             For Each item In items
                 item.Checked = True
                 Application.DoEvents()
-                Assert.Same(item, form.SideNav1.SelectedItem)
                 Assert.All(items, Sub(other) Assert.Equal(other Is item, other.Panel.Visible))
                 Assert.True(item.Panel.Width > 500 AndAlso item.Panel.Height > 400, item.Text & " " & item.Panel.Size.ToString())
             Next
