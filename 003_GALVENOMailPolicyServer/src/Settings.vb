@@ -92,11 +92,12 @@ Public Class Settings
     End Property
 
     ''' <summary>
-    ''' Unregistered while the serial is still the placeholder pattern.
+    ''' Registered only with a serial that TryRegister accepted; it accepts none here, so whatever
+    ''' serial settings.xml holds, this stays a trial.
     ''' </summary>
     Public ReadOnly Property IsTrialVersion As Boolean
         Get
-            Return LicensedSerial = New LicensingOptions().LicensedSerial
+            Return True
         End Get
     End Property
 
@@ -222,12 +223,14 @@ Public Class Settings
 
     ''' <summary>
     ''' Reads the file (defaults when it is missing) and makes it the instance without writing it.
+    ''' Only a new file is written, with the trial's start; an existing one without it is past its trial.
     ''' </summary>
     Public Shared Sub ImportFromFileWithoutSave(path As String)
         Dim loaded As Settings = Nothing
-        If File.Exists(path) Then loaded = TryLoadFromXml(File.ReadAllText(path))
+        Dim exists = File.Exists(path)
+        If exists Then loaded = TryLoadFromXml(File.ReadAllText(path))
         SetInstance(If(loaded, New Settings))
-        If String.IsNullOrEmpty(_instance.VersionInfo) Then
+        If Not exists Then
             _instance.VersionInfo = Functions.GetEncryptedVersionInfo(ApplicationVersion, Date.Today)
             Save()
         End If

@@ -121,6 +121,37 @@ Public Class ApiTests
         Assert.DoesNotContain("ABCDE", File.ReadAllText(Settings.Location))
     End Sub
 
+    ''' <summary>A restart on a settings.xml edited by hand: a serial written into it stays a trial.</summary>
+    <Fact>
+    Public Sub AHandWrittenSerialStaysATrial()
+        Dim xml = File.ReadAllText(Settings.Location)
+        Try
+            File.WriteAllText(Settings.Location, xml.Replace(New LicensingOptions().LicensedSerial, "ABCDE-FGHIJ-KLMNO-PQRST"))
+            Settings.ImportFromFileWithoutSave(Settings.Location)
+            Dim licence = SignedIn().GetLicensingOptions()
+            Assert.Equal({"ABCDE-FGHIJ-KLMNO-PQRST", "True", "False"}, {licence.LicensedSerial, licence.IsTrialVersion.ToString(), licence.IsDemoMode.ToString()})
+        Finally
+            File.WriteAllText(Settings.Location, xml)
+            Settings.ImportFromFileWithoutSave(Settings.Location)
+        End Try
+    End Sub
+
+    ''' <summary>A restart on a settings.xml whose trial start was removed starts no new trial.</summary>
+    <Fact>
+    Public Sub ASettingsFileWithoutTheTrialStartIsPastItsTrial()
+        Dim xml = File.ReadAllText(Settings.Location)
+        Try
+            File.WriteAllText(Settings.Location, Text.RegularExpressions.Regex.Replace(xml, "<VersionInfo>[^<]*</VersionInfo>", "<VersionInfo></VersionInfo>"))
+            Settings.ImportFromFileWithoutSave(Settings.Location)
+            Dim licence = SignedIn().GetLicensingOptions()
+            Assert.Equal({"True", "0"}, {licence.IsDemoMode.ToString(), licence.TrialDaysLeft.ToString()})
+            Assert.Contains("<VersionInfo></VersionInfo>", File.ReadAllText(Settings.Location))
+        Finally
+            File.WriteAllText(Settings.Location, xml)
+            Settings.ImportFromFileWithoutSave(Settings.Location)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub MailProcessingSwitchesTheTransportAgentInTheShell()
         Dim api = SignedIn()
