@@ -54,6 +54,10 @@ Partial Class MainForm
         tbTenantID.Text = s.CloudTenantId
         tbClientID.Text = s.CloudClientId
         tbClientSecret.Text = s.CloudClientSecret
+        tbAdUser.Text = s.SchemaUser
+        tbAdPass.Text = s.SchemaUserPassword
+        tbAdDomain.Text = s.SchemaUserDomain
+        tbADController.Text = String.Join(Environment.NewLine, s.ADRoots)
 
         cbSendReports.Checked = s.SendReports
         tbReportEmail.Text = s.ReportEmail

@@ -1199,7 +1199,7 @@ Public Class clsServiceMailbox
                             End Select
 
                             If Not (String.IsNullOrEmpty(sImage)) Then
-                                Dim sFileName As String = aFile.FullName.Substring(strPath.Length).Replace("\", "/")
+                                Dim sFileName As String = aFile.FullName.Substring(strPath.Length).Replace("\", "/").TrimStart("/"c)
                                 aList.Add(aFile.Name & ";" & aFile.LastWriteTimeUtc.Day.ToString("00") & "." & aFile.LastWriteTimeUtc.Month.ToString("00") & "." & aFile.LastWriteTimeUtc.Year.ToString("0000") & " " & aFile.LastWriteTimeUtc.Hour.ToString("00") & ":" & aFile.LastWriteTimeUtc.Minute.ToString("00") & ":" & aFile.LastWriteTimeUtc.Second.ToString("00"))
                                 Call Service_Template_Create("_ci-mail-policy_masterimage_", sFileName, sImage)
                             End If
@@ -1238,7 +1238,7 @@ Public Class clsServiceMailbox
                                 End Select
 
                                 If Not (String.IsNullOrEmpty(sImage)) Then
-                                    Dim sFileName As String = aFile.FullName.Substring(strPath.Length).Replace("\", "/")
+                                    Dim sFileName As String = aFile.FullName.Substring(strPath.Length).Replace("\", "/").TrimStart("/"c)
                                     aList.Add(aFile.Name & ";" & aFile.LastWriteTimeUtc.Day.ToString("00") & "." & aFile.LastWriteTimeUtc.Month.ToString("00") & "." & aFile.LastWriteTimeUtc.Year.ToString("0000") & " " & aFile.LastWriteTimeUtc.Hour.ToString("00") & ":" & aFile.LastWriteTimeUtc.Minute.ToString("00") & ":" & aFile.LastWriteTimeUtc.Second.ToString("00"))
                                     Call Service_Template_Create("_ci-mail-policy_masterimage_", sFileName, sImage)
                                 End If

@@ -678,15 +678,15 @@ Public Class frmConfigure_EWS
       ' SettingsPath\EWSModePath. sFileSystemTemp is only set here or by the alternate-folder
       ' branch below.
       If Not Settings.DisclaimerPath.EndsWith(EWSModePath) Then
-        filesystemPath = Path.Combine(filesystemPath, DateAndTime.Now.Year.ToString("0000") & DateAndTime.Now.Month.ToString("00") & DateAndTime.Now.Day.ToString("00") & DateAndTime.Now.Hour.ToString("00") & DateAndTime.Now.Minute.ToString("00")) & "\"
-        sFileSystemTemp = Path.Combine(Settings.SettingsPath, EWSModePath) & "\"
+        filesystemPath = Path.Combine(filesystemPath, DateAndTime.Now.Year.ToString("0000") & DateAndTime.Now.Month.ToString("00") & DateAndTime.Now.Day.ToString("00") & DateAndTime.Now.Hour.ToString("00") & DateAndTime.Now.Minute.ToString("00")) & Path.DirectorySeparatorChar
+        sFileSystemTemp = Path.Combine(Settings.SettingsPath, EWSModePath) & Path.DirectorySeparatorChar
       End If
 
 
       ' With the alternate folder, downloads go to a new "__EWS-Mode__" minute-stamped subfolder
       ' of the chosen path.
       If cbIgnoreAllComplete.Checked Then
-        sFileSystemTemp = Path.Combine(alternateDownloadPath, "__EWS-Mode__" & DateAndTime.Now.Year.ToString("0000") & DateAndTime.Now.Month.ToString("00") & DateAndTime.Now.Day.ToString("00") & DateAndTime.Now.Hour.ToString("00") & DateAndTime.Now.Minute.ToString("00") & "\")
+        sFileSystemTemp = Path.Combine(alternateDownloadPath, "__EWS-Mode__" & DateAndTime.Now.Year.ToString("0000") & DateAndTime.Now.Month.ToString("00") & DateAndTime.Now.Day.ToString("00") & DateAndTime.Now.Hour.ToString("00") & DateAndTime.Now.Minute.ToString("00") & Path.DirectorySeparatorChar)
       End If
 
       ' The previous download folder becomes the comparison base at filesystemPath. Its
@@ -817,7 +817,7 @@ Public Class frmConfigure_EWS
           ' "img/a.png" creates <download>\img and saves <download>\img\a.png. Each folder part is
           ' combined with sFileSystemTemp directly.
           Dim dirs() As String = line.Split("/")
-          Dim sFileSubFolder As String = String.Empty
+          Dim sFileSubFolder As String = sFileSystemTemp
           For i = 0 To dirs.Length - 2
             sFileSubFolder = Path.Combine(sFileSystemTemp, dirs(i))
             If Not Directory.Exists(sFileSubFolder) Then
@@ -854,7 +854,7 @@ Public Class frmConfigure_EWS
 
       Dim filesystemTempSyncFolder As String = Settings.SettingsPath
 
-      Dim ssettingsFileName As String = "Settings.xml"
+      Dim ssettingsFileName As String = "settings.xml"
       Dim siniFileName As String = "GALVENO-Sign.xml"
 
       ' There is one backup folder per day, AutoBackup-yyyy-MM-dd. It is filled only when created,
@@ -938,7 +938,7 @@ Public Class frmConfigure_EWS
   End Function
 
   ''' <summary>
-  ''' Copies recursively and takes each name from the last "\" segment. A subfolder equal to NewPath
+  ''' Copies recursively and keeps each file and folder name. A subfolder equal to NewPath
   ''' is skipped, so a target inside the source is not copied into itself. With OverWrite False, an
   ''' existing target file makes File.Copy throw.
   ''' </summary>
@@ -956,17 +956,17 @@ Public Class frmConfigure_EWS
     ' Delete existing file
     For i As Integer = 0 To Files.Length - 1
       If OverWrite Then
-        If File.Exists(NewPath & "\" & Files(i).ToString.Split("\")(Files(i).ToString.Split("\").Length - 1)) Then
-          File.Delete(NewPath & "\" & Files(i).ToString.Split("\")(Files(i).ToString.Split("\").Length - 1))
+        If File.Exists(IO.Path.Combine(NewPath, IO.Path.GetFileName(Files(i)))) Then
+          File.Delete(IO.Path.Combine(NewPath, IO.Path.GetFileName(Files(i))))
         End If
       End If
-      File.Copy(Files(i).ToString, NewPath & "\" & Files(i).ToString.Split("\")(Files(i).ToString.Split("\").Length - 1))
+      File.Copy(Files(i).ToString, IO.Path.Combine(NewPath, IO.Path.GetFileName(Files(i))))
     Next
 
 
     For i As Integer = 0 To Directories.Length - 1
       If Directories(i) <> NewPath Then
-        CopyFolder(Directories(i), NewPath & "\" & Directories(i).ToString.Split("\")(Directories(i).ToString.Split("\").Length - 1), True)
+        CopyFolder(Directories(i), IO.Path.Combine(NewPath, IO.Path.GetFileName(Directories(i))), True)
       End If
     Next
 

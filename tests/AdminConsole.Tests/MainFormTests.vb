@@ -43,11 +43,12 @@ Public Class MainFormTests
     Public Sub FillViewShowsTheSettingsInUse()
         Using form = ShowMainForm(New Server.Settings)
             Assert.Equal(0, form.ruleSource.Count)
-            Dim s As New Server.Settings With {.LogMaxDays = 12, .QueueCount = 3, .ReportEmail = "audit@example.com", .AutoDiscoverUrl = "mail.example.com", .LicensedUser = "Ann Lee"}
+            Dim s As New Server.Settings With {.LogMaxDays = 12, .QueueCount = 3, .ReportEmail = "audit@example.com", .AutoDiscoverUrl = "mail.example.com", .LicensedUser = "Ann Lee", .SchemaUser = "svc-ad", .SchemaUserPassword = "Pw1", .SchemaUserDomain = "corp.example"}
             s.Rules.Add(New Rule With {.Name = "Footer", .Notes = "all mail"})
             s.Rules.Add(New Rule With {.Name = "Block", .Enabled = False})
             s.UserFilters.Add(New UserFilter With {.Name = "Sales"})
             s.InternalEmails.AddRange({"a@example.com", "b@example.com"})
+            s.ADRoots.AddRange({"dc1.corp.example", "dc2.corp.example"})
             Global.GALVENO.MailPolicy.AdministrationConsole.My.MyProject.Application.Settings = s
             form.FillView()
             form.SideNavRules.Checked = True
@@ -66,6 +67,8 @@ Public Class MainFormTests
             Assert.Equal("mail.example.com", form.tbAutoDiscover.Text)
             Assert.Equal({"a@example.com", "b@example.com"}, form.tbInternalEmails.Lines)
             Assert.Equal("Ann Lee", form.tbUser.Text)
+            Assert.Equal({"svc-ad", "Pw1", "corp.example"}, {form.tbAdUser.Text, form.tbAdPass.Text, form.tbAdDomain.Text})
+            Assert.Equal({"dc1.corp.example", "dc2.corp.example"}, form.tbADController.Lines)
         End Using
     End Sub
 

@@ -51,17 +51,24 @@ Public Class EwsFormTests
         End Using
     End Sub
 
+    Private Shared Sub Png(file As String)
+        Directory.CreateDirectory(Path.GetDirectoryName(file))
+        Using image As New Drawing.Bitmap(3, 2) : image.Save(file, Drawing.Imaging.ImageFormat.Png) : End Using
+    End Sub
+
     <Fact>
-    Public Sub UploadThenDownloadIntoAnEmptyFolderBringsTheFilesBack()
-        Dim settings = Server.Settings.Instance
-        Dim source = Folder("disclaimer", "a.htm", "a.txt", "b.rtf"), target = Folder("empty")
+    Public Sub DownloadBacksUpTheLocalFilesAndRestoresSettingsTemplatesAndImages()
+        Dim settings = Server.Settings.Instance, settingsFile = Path.Combine(Server.Settings.SettingsPath, "settings.xml")
+        Dim source = Folder("disclaimer", "a.htm", "a.txt", "b.rtf"), target = Folder("local", "old.htm")
+        Png(Path.Combine(source, "logo.png")) : Png(Path.Combine(source, "img", "sub.png")) : Png(Path.Combine(target, "img", "old.png"))
         settings.DisclaimerOptions.Path = target
-        Server.Settings.Save(Path.Combine(Server.Settings.SettingsPath, "settings.xml"), settings, False)
+        Server.Settings.Save(settingsFile, settings, False)
         settings.DisclaimerOptions.Path = source
         Dim shown As List(Of String) = Nothing
         Using form = LoggedIn(MailboxTests.Password, shown)
             Invoke(form, "btCheck_Click", form, EventArgs.Empty)
             Assert.Contains("a.htm", modVar.cWServiceMailbox.Service_Template_List_All("_ci-mail-policy-mastertemplate_"))
+            Server.Settings.Save(settingsFile, settings, False)
             settings.DisclaimerOptions.Path = target
             Field(Of CheckBox)(form, "cbDownloadFiles").Checked = True
             Dim result As Object = Nothing
@@ -69,9 +76,15 @@ Public Class EwsFormTests
             Assert.True(0 = CInt(result), Field(Of TextBox)(form, "tblog").Text)
             Assert.Contains("Download complete - restart Administration Console", shown)
         End Using
+        Dim backup = Path.Combine(Server.Settings.SettingsPath, "AutoBackup-" & Today.ToString("yyyy-MM-dd"))
+        Assert.Contains(source, File.ReadAllText(Path.Combine(backup, "settings.xml")))
+        Assert.True(File.Exists(Path.Combine(backup, "old.htm")) AndAlso File.Exists(Path.Combine(backup, "img", "old.png")))
         Assert.Equal(target, Server.Settings.DisclaimerPath)
         For Each f In {"a.htm", "a.txt", "b.rtf"}
-            Assert.Equal(File.ReadAllText(Path.Combine(source, f)), File.ReadAllText(Path.Combine(Server.Settings.DisclaimerPath, f)))
+            Assert.Equal(File.ReadAllText(Path.Combine(source, f)), File.ReadAllText(Path.Combine(target, f)))
+        Next
+        For Each f In {"logo.png", Path.Combine("img", "sub.png")}
+            Using image = Drawing.Image.FromFile(Path.Combine(target, f)) : Assert.Equal(3, image.Width) : End Using
         Next
     End Sub
 
