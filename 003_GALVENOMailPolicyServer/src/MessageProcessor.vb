@@ -923,6 +923,8 @@ tnef:
                 context.UpdateMessageInfo = MessageTracker.GetItemPropertyAs(Of UpdateMessageInfo)(info.ProcessId, Properties.UpdateMessageInfo)
                 context.CurrentRecipientAdObject = currentRecipient.AdObject
                 context.SenderAdObject = senderADObject
+                context.CISignSettings = Settings.CiSignSettings
+                context.Timer = MessageTracker.ProcessTimer(info.ProcessId)
                 Try
                     SyncLock MailFlowItems
                         ' The pair is added before the rules run, so rules reading MailFlowItems
@@ -1143,8 +1145,8 @@ tnef:
     End Function
 
     ''' <summary>
-    ''' Yields only Internal or External. An address matching the internal email list returns at
-    ''' once with no AD lookup, so addressObject keeps the value passed in and no AD macros follow.
+    ''' Yields only Internal or External. An address matching the internal email list is Internal
+    ''' and is still looked up in AD, so that its macros can be filled.
     ''' </summary>
     Private Sub RecognizeAddressLocation(address As IAddressItem, ByRef addressObject As ADObject, ByRef location As AddressLocation, report As MessageReport)
         location = AddressLocation.External
@@ -1152,7 +1154,7 @@ tnef:
             For Each internalEmail In SettingsProvider.GetInternalEmails()
                 If String.Compare(internalEmail, address.Email, True) = 0 Then
                     location = AddressLocation.Internal
-                    Return
+                    Exit For
                 End If
                 ' After the exact comparison, each entry is tried as a case-insensitive regex once
                 ' the UserFilterResolver replacements are applied. An entry that is not a valid
@@ -1164,7 +1166,7 @@ tnef:
                     Next
                     If Regex.Match(address.Email, pattern, RegexOptions.IgnoreCase Or RegexOptions.Singleline).Success Then
                         location = AddressLocation.Internal
-                        Return
+                        Exit For
                     End If
                 Catch ex As Exception
                 End Try

@@ -31,6 +31,7 @@ Public Class TransportAgentService
         End If
         _messageTracker.AddItem(response.ProcessId)
         _messageTracker.SetItemProperty(response.ProcessId, "MessageID", request.MessageId)
+        _messageTracker.SetItemProperty(response.ProcessId, "StartProcessTime", DateTime.Now)
         _messageTracker.SetItemProperty(response.ProcessId, "MessageReport", New MessageReport())
         Try
             Dim message = MessageFactory.Create(New MemoryStream(request.Message))

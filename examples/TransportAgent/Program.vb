@@ -1,4 +1,4 @@
-' Plays the Exchange transport agent: starts the server's own host in-process and hands the mails in mails\ to MessageProcessorServiceWrapper, the class the agent's named pipe dispatches to, in the agent's order.
+' Plays the Exchange transport agent: starts the server's own host in-process and hands the mails in mails\ to MessageProcessorServiceWrapper, the class the agent's named pipe dispatches to, in the agent's order (or, with --one-call, each whole mail to TransportAgentServiceWrapper).
 Imports System.IO
 Imports System.Threading
 Imports GALVENO.MailPolicy.Core
@@ -16,11 +16,12 @@ Public Module Program
     Private ReadOnly Output As TextWriter = Console.Out
 
     ''' <summary>
-    ''' TransportAgent.exe [--smtp] [data folder]: Exchange mode unless --smtp; the data folder
-    ''' (default: mailpolicy-example in the temp folder) is emptied first.
+    ''' TransportAgent.exe [--smtp] [--one-call] [data folder]: Exchange mode unless --smtp; the data
+    ''' folder (default: mailpolicy-example in the temp folder) is emptied first.
     ''' </summary>
     Public Function Main(args As String()) As Integer
         Dim smtpMode = args.Contains("--smtp")
+        Dim oneCall = args.Contains("--one-call")
         Dim data = Path.GetFullPath(If(args.FirstOrDefault(Function(a) Not a.StartsWith("--")), Path.Combine(Path.GetTempPath(), "mailpolicy-example")))
         If Directory.Exists(data) Then Directory.Delete(data, True)
         Directory.CreateDirectory(data)
@@ -57,7 +58,7 @@ Public Module Program
             Dim mails = Directory.GetFiles(Path.Combine(AppContext.BaseDirectory, "mails"), "*.eml").OrderBy(Function(f) f).ToList()
             Dim processed = 0
             For Each mail In mails
-                If HandOver(agent, mail) Then processed += 1
+                If HandOver(agent, mail, oneCall) Then processed += 1
             Next
 
             ' The finalizer sends one report per processed mail and writes the .data files every 5 s.
@@ -95,15 +96,22 @@ Public Module Program
 
     ''' <summary>
     ''' What the agent does for one mail: start, process, fetch and send each generated message,
-    ''' end. Returns whether the mail was processed.
+    ''' end; with oneCall, the whole mail in one call, the server sending what the rules changed.
+    ''' Returns whether the mail was processed.
     ''' </summary>
-    Private Function HandOver(agent As IMessageProcessorService, file As String) As Boolean
+    Private Function HandOver(agent As IMessageProcessorService, file As String, oneCall As Boolean) As Boolean
         Dim mail = MimeKit.MimeMessage.Load(file)
         Dim sender = If(mail.Sender, mail.From.Mailboxes.First())
         Dim recipients = mail.To.Mailboxes.Concat(mail.Cc.Mailboxes).Select(Function(m) New ServerAddressItem(m.Address)).ToList()
         Output.WriteLine()
         Output.WriteLine($"{Path.GetFileName(file)}: {sender.Address} -> {String.Join(", ", recipients.Select(Function(r) r.Email))}, ""{mail.Subject}""")
         Dim raw = IO.File.ReadAllBytes(file)
+        If oneCall Then
+            Dim response = New TransportAgentServiceWrapper().ProcessMessage(New ProcessMessageRequest With {.MessageId = mail.MessageId, .Message = raw,
+                .Sender = New AddressItem(sender.Address), .Recipients = recipients.Select(Function(r) New AddressItem(r.Email)).ToArray()})
+            Output.WriteLine($"  ProcessMessage: processed {response.Processed}, unchanged for: {If(response.CleanRecipients.Any, String.Join(", ", response.CleanRecipients.Select(Function(r) r.Email)), "-")}, error: {If(String.IsNullOrEmpty(response.ProcessError), "-", response.ProcessError)}")
+            Return response.Processed
+        End If
         Dim headerText = Text.Encoding.ASCII.GetString(raw).Split({vbCrLf & vbCrLf}, 2, StringSplitOptions.None)(0)
 
         Dim start = agent.StartMessageProcess(New StartMessageProcessRequest With {.MessageId = mail.MessageId, .Headers = headerText, .Sender = New ServerAddressItem(sender.Address), .Recipients = recipients})

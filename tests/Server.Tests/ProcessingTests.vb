@@ -111,6 +111,28 @@ Public Class ProcessingTests
     End Sub
 
     ''' <summary>
+    ''' The older endpoint: the whole mail in one call; the rules run per recipient with the sender's AD
+    ''' values, the server sends each version and reports the message.
+    ''' </summary>
+    <Fact>
+    Public Sub TransportAgentServiceProcessesAndSendsTheMail()
+        Dim agent As New TransportAgentServiceWrapper()
+        Assert.Equal(TransportAgentServiceState.Ready, agent.GetState())
+        Dim pickup = New ADControllerFactory().GetADController().GetDomainExchangeServers().OfType(Of ActiveDirectory.ADExchangeServer2007).Single(Function(x) x.Name = Environment.MachineName).PickupDirectory
+        Dim before = Directory.GetFiles(pickup)
+        Dim result = agent.ProcessMessage(New ProcessMessageRequest With {.MessageId = "<ta-1@corp.example>", .Message = Mail("1-plain.eml"),
+            .Sender = New AddressItem("alice@corp.example"), .Recipients = {New AddressItem("bob@corp.example"), New AddressItem("erin@customer.example")}})
+        Assert.Equal({"True", "", "0"}, {result.Processed.ToString(), result.ProcessError, result.CleanRecipients.Length.ToString()})
+        Dim sent = Directory.GetFiles(_received).ToDictionary(Function(f) File.ReadLines(f).ElementAt(1), Function(f) MimeKit.MimeMessage.Load(f))
+        Assert.Equal({"X-Receiver: bob@corp.example", "X-Receiver: erin@customer.example"}, sent.Keys.OrderBy(Function(k) k))
+        Assert.EndsWith("Alice Smith, Sales Manager", sent("X-Receiver: erin@customer.example").TextBody.TrimEnd())
+        Assert.Equal("[Corp] Quarterly figures", sent("X-Receiver: bob@corp.example").Subject)
+        Assert.DoesNotContain("Sales Manager", sent("X-Receiver: bob@corp.example").TextBody)
+        Dim report = WaitFor(Function() Directory.GetFiles(pickup).Except(before).FirstOrDefault(), 20)
+        Assert.Contains("Subject: Message report", File.ReadAllText(report))
+    End Sub
+
+    ''' <summary>
     ''' Recipients that end on the same message version share one generated mail; unchanged ones are clean.
     ''' Post-actions run once per message.
     ''' </summary>
