@@ -121,35 +121,34 @@ Public Class ApiTests
         Assert.DoesNotContain("ABCDE", File.ReadAllText(Settings.Location))
     End Sub
 
-    ''' <summary>A restart on a settings.xml edited by hand: a serial written into it stays a trial.</summary>
-    <Fact>
-    Public Sub AHandWrittenSerialStaysATrial()
+    ''' <summary>A restart on settings.xml as edit leaves it; check gets the licence then, and the file is put back.</summary>
+    Private Shared Sub RestartOnEditedSettings(edit As Func(Of String, String), check As Action(Of LicensingOptions))
         Dim xml = File.ReadAllText(Settings.Location)
         Try
-            File.WriteAllText(Settings.Location, xml.Replace(New LicensingOptions().LicensedSerial, "ABCDE-FGHIJ-KLMNO-PQRST"))
+            File.WriteAllText(Settings.Location, edit(xml))
             Settings.ImportFromFileWithoutSave(Settings.Location)
-            Dim licence = SignedIn().GetLicensingOptions()
-            Assert.Equal({"ABCDE-FGHIJ-KLMNO-PQRST", "True", "False"}, {licence.LicensedSerial, licence.IsTrialVersion.ToString(), licence.IsDemoMode.ToString()})
+            check(SignedIn().GetLicensingOptions())
         Finally
             File.WriteAllText(Settings.Location, xml)
             Settings.ImportFromFileWithoutSave(Settings.Location)
         End Try
     End Sub
 
+    ''' <summary>A restart on a settings.xml edited by hand: a serial written into it stays a trial.</summary>
+    <Fact>
+    Public Sub AHandWrittenSerialStaysATrial()
+        RestartOnEditedSettings(Function(xml) xml.Replace(New LicensingOptions().LicensedSerial, "ABCDE-FGHIJ-KLMNO-PQRST"),
+            Sub(licence) Assert.Equal({"ABCDE-FGHIJ-KLMNO-PQRST", "True", "False"}, {licence.LicensedSerial, licence.IsTrialVersion.ToString(), licence.IsDemoMode.ToString()}))
+    End Sub
+
     ''' <summary>A restart on a settings.xml whose trial start was removed starts no new trial.</summary>
     <Fact>
     Public Sub ASettingsFileWithoutTheTrialStartIsPastItsTrial()
-        Dim xml = File.ReadAllText(Settings.Location)
-        Try
-            File.WriteAllText(Settings.Location, Text.RegularExpressions.Regex.Replace(xml, "<VersionInfo>[^<]*</VersionInfo>", "<VersionInfo></VersionInfo>"))
-            Settings.ImportFromFileWithoutSave(Settings.Location)
-            Dim licence = SignedIn().GetLicensingOptions()
-            Assert.Equal({"True", "0"}, {licence.IsDemoMode.ToString(), licence.TrialDaysLeft.ToString()})
-            Assert.Contains("<VersionInfo></VersionInfo>", File.ReadAllText(Settings.Location))
-        Finally
-            File.WriteAllText(Settings.Location, xml)
-            Settings.ImportFromFileWithoutSave(Settings.Location)
-        End Try
+        RestartOnEditedSettings(Function(xml) Text.RegularExpressions.Regex.Replace(xml, "<VersionInfo>[^<]*</VersionInfo>", "<VersionInfo></VersionInfo>"),
+            Sub(licence)
+                Assert.Equal({"True", "0"}, {licence.IsDemoMode.ToString(), licence.TrialDaysLeft.ToString()})
+                Assert.Contains("<VersionInfo></VersionInfo>", File.ReadAllText(Settings.Location))
+            End Sub)
     End Sub
 
     <Fact>
