@@ -262,7 +262,7 @@ Public Class MainService
                 saveFlag = True
             End If
 
-            fileName = $"{disclaimerPath}\bralaria.jpg"
+            fileName = IO.Path.Combine(disclaimerPath, "bralaria.jpg")
             If Not File.Exists(fileName) Then
                 My.Resources.bralaria.Save(fileName, System.Drawing.Imaging.ImageFormat.Jpeg)
                 saveFlag = True

@@ -16,6 +16,7 @@ Public Class ServiceTests
             Assert.False(File.Exists(queued))
             Assert.False(File.Exists(oldLog))
             Assert.True(File.Exists(Path.Combine(Settings.DisclaimerPath, "Disclaimer.htm")))
+            Assert.True(File.Exists(Path.Combine(Settings.DisclaimerPath, "bralaria.jpg")))
             Dim api As New ApiServer()
             Assert.True(api.Login("http://localhost:32345/", "admin", "admin"))
             Dim info = api.GetServerInfo()
