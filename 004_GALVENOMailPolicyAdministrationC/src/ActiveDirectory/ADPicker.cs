@@ -169,7 +169,14 @@ namespace GALVENO.MailPolicy.AdministrationConsole.Controls.ActiveDirectory
             if (m_MustInit)
             {
                 // 初始化
-                m_Picker.Initialize(ref m_Options);
+                unsafe
+                {
+                    fixed (dsopScopeInitInfo* m_Scope2 = &m_Scope)
+                    {
+                        m_Options.aDsScopeInfos = m_Scope2;
+                        m_Picker.Initialize(ref m_Options);
+                    }
+                }
                 m_MustInit = false;
             }
 
@@ -212,11 +219,12 @@ namespace GALVENO.MailPolicy.AdministrationConsole.Controls.ActiveDirectory
                 if (ptrString != IntPtr.Zero)
                 {
                     // The first Int32 is the number of selected entries; each value is read as a
-                    // pointer at a format-specific offset plus cc * 24.
+                    // pointer at a format-specific offset plus cc times the entry size.
                     int iItems = (int)Marshal.ReadInt32(ptrString);
                     m_dsObject = new object[iItems];
                     // Pointer width decides the offsets of the ADsPath, class and UPN fields.
                     bool is64Bit = !(Marshal.SizeOf(typeof(IntPtr)) == Marshal.SizeOf(typeof(Int32)));
+                    int stride = (is64Bit ? 48 : 24);
 
                     int offset = 0;
                     for (int cc = 0; cc < iItems; cc++)
@@ -225,26 +233,26 @@ namespace GALVENO.MailPolicy.AdministrationConsole.Controls.ActiveDirectory
                         switch (m_ReturnFormat)
                         {
                             case adPickerReturnFormat.ADsPath:
-                                // For ADsPath on 64-bit, entry 2 is read at 16 + 2 * 24 = 64; on
-                                // 32-bit at 12 + 48 = 60.
+                                // For ADsPath on 64-bit, entry 2 is read at 16 + 2 * 48 = 112; on
+                                // 32-bit at 12 + 2 * 24 = 60.
                                 offset = (is64Bit ? 16 : 12);
-                                m_dsObject[cc] = Marshal.PtrToStringUni(Marshal.ReadIntPtr(ptrString, offset + cc * 24));
+                                m_dsObject[cc] = Marshal.PtrToStringUni(Marshal.ReadIntPtr(ptrString, offset + cc * stride));
                                 break;
                             case adPickerReturnFormat.Class:
                                 offset = (is64Bit ? 24 : 16);
-                                m_dsObject[cc] = Marshal.PtrToStringUni(Marshal.ReadIntPtr(ptrString, offset + cc * 24));
+                                m_dsObject[cc] = Marshal.PtrToStringUni(Marshal.ReadIntPtr(ptrString, offset + cc * stride));
                                 break;
                             case adPickerReturnFormat.Name:
                                 // Name uses offset 8 on both widths.
                                 offset = 8;
-                                m_dsObject[cc] = Marshal.PtrToStringUni(Marshal.ReadIntPtr(ptrString, offset + cc * 24));
+                                m_dsObject[cc] = Marshal.PtrToStringUni(Marshal.ReadIntPtr(ptrString, offset + cc * stride));
                                 break;
                             case adPickerReturnFormat.Object:
                                 // Object reads the ADsPath first, then opens it; if opening fails
                                 // the entry keeps the path string, so results may mix strings and
                                 // objects.
                                 offset = (is64Bit ? 16 : 12);
-                                m_dsObject[cc] = Marshal.PtrToStringUni(Marshal.ReadIntPtr(ptrString, offset + cc * 24));
+                                m_dsObject[cc] = Marshal.PtrToStringUni(Marshal.ReadIntPtr(ptrString, offset + cc * stride));
                                 try
                                 {
                                     object ADsObject = null;
@@ -256,7 +264,7 @@ namespace GALVENO.MailPolicy.AdministrationConsole.Controls.ActiveDirectory
                                 break;
                             case adPickerReturnFormat.UPN:
                                 offset = (is64Bit ? 32 : 20);
-                                m_dsObject[cc] = Marshal.PtrToStringUni(Marshal.ReadIntPtr(ptrString, offset + cc * 24));
+                                m_dsObject[cc] = Marshal.PtrToStringUni(Marshal.ReadIntPtr(ptrString, offset + cc * stride));
                                 break;
                             // An unlisted format leaves every entry null while the count still
                             // makes the run succeed.
