@@ -197,9 +197,10 @@ namespace GALVENO.MailPolicy.AdministrationConsole.Controls
             // replace links
             rule = Regex.Replace(rule, "<\\[>.*?<\\]>", " <[><]> ", RegexOptions.IgnoreCase | RegexOptions.Singleline);
 
-            // Cleared for each item drawn, so the list holds only the link rectangles of the item
-            // painted last.
-            _linksRectangles.Clear();
+            // Rectangles inside this item's bounds are replaced on each draw, so the list holds the
+            // link rectangles of every painted item.
+            Rectangle itemBounds = e.Bounds;
+            _linksRectangles.RemoveAll(delegate(LinkRectangle r) { return r.Rectangle.IntersectsWith(itemBounds); });
 
             // Text starts at X 20, leaving the check box column that OnMouseClick tests with X
             // below 20.
@@ -351,12 +352,12 @@ namespace GALVENO.MailPolicy.AdministrationConsole.Controls
         #region override
         // when click, invoke ItemChecked event
         /// <summary>
-        /// Raises the <see cref="E:System.Windows.Forms.Control.MouseDoubleClick"></see> event.
+        /// Raises the <see cref="E:System.Windows.Forms.Control.MouseClick"></see> event.
         /// </summary>
         /// <param name="e">A <see cref="T:System.Windows.Forms.MouseEventArgs"></see> that contains the event data.</param>
         protected override void OnMouseClick(MouseEventArgs e)
         {
-            base.OnMouseDoubleClick(e);
+            base.OnMouseClick(e);
             if (this.DesignMode)
                 return;
             // determines which item is been clicked, we have to check on bounding rectangle of each item
@@ -384,13 +385,14 @@ namespace GALVENO.MailPolicy.AdministrationConsole.Controls
                     for (int j = 0; j < _linksRectangles.Count; j++)
                     {
                         // Tested against the current cursor position rather than e.Location, and
-                        // against the rectangles of the last painted item; the event reports item
+                        // against the stored rectangles of painted items; the event reports item
                         // i with the link whose rectangle contains the cursor. Where rectangles of
-                        // adjacent words overlap, one click raises the event more than once.
+                        // adjacent words overlap, one click raises the event once, for the first.
                         if (_linksRectangles[j].Rectangle.Contains(PointToClient(Cursor.Position)))
                         {
                             // fire item link click event
                             OnItemLinkClick(i, _linksRectangles[j].LinkIndex);
+                            break;
                         }
                     }
                 }                
