@@ -245,7 +245,7 @@ namespace GALVENO.MailPolicy.AdministrationConsole.Controls
         protected override void OnMouseClick(MouseEventArgs e)
         {
             // MouseClick handlers run before any LinkClick. A click where two word rectangles
-            // overlap raises LinkClick once for each.
+            // overlap raises LinkClick once, for the first of them.
             base.OnMouseClick(e);
             // if is a link
             if (IsOnLink())
@@ -256,6 +256,7 @@ namespace GALVENO.MailPolicy.AdministrationConsole.Controls
                     {
                         // fire item link click event
                         OnLinkClick(_linksRectangles[i].LinkIndex);
+                        break;
                     }
                 }                
             }
