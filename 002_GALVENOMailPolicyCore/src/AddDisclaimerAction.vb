@@ -122,7 +122,7 @@ Public Class AddDisclaimerAction
             If context.Message.ContainsTxtBody OrElse (Not context.Message.ContainsTxtBody AndAlso Not context.Message.ContainsHtmlBody AndAlso Not context.Message.ContainsRtfBody) Then
 
                 Try
-                    CType(context.MessageReport, ILogger).Info(My.Resources.MessageHasPlainTextBody)
+                    context.MessageReport.Info(My.Resources.MessageHasPlainTextBody)
 
                     Dim originalTxtDisclaimer As String = String.Empty
                     Dim preparedTxtDisclaimer As String = String.Empty
@@ -135,7 +135,7 @@ Public Class AddDisclaimerAction
 
                         If Not originalTxtDisclaimer.ToLower.EndsWith(".txt") Then originalTxtDisclaimer += ".txt"
                         Me.Disclaimer.TextDisclaimer = Me.Disclaimer.TextDisclaimer.Substring(0, Me.Disclaimer.TextDisclaimer.LastIndexOf("|"))
-                        CType(context.MessageReport, ILogger).Debug("Rename TXT Disclaimer to: " & originalTxtDisclaimer)
+                        context.MessageReport.Debug("Rename TXT Disclaimer to: " & originalTxtDisclaimer)
                     End If
 
                     preparedTxtDisclaimer = cifilecache.ReadAllTextFromCache(Me.Disclaimer.TextDisclaimer, False, Nothing).ContentString
@@ -191,10 +191,10 @@ Public Class AddDisclaimerAction
                     context.ProcessProperties.SetProperty("DisclaimerAlreadyAdded", True)
                     appendedDisclaimer = True
 
-                    CType(context.MessageReport, ILogger).Info(My.Resources.PlainTextDisclaimerAdded, Me.Disclaimer.TextDisclaimer, IO.Path.GetFileNameWithoutExtension(Me.Disclaimer.TextDisclaimer))
+                    context.MessageReport.Info(My.Resources.PlainTextDisclaimerAdded, Me.Disclaimer.TextDisclaimer, IO.Path.GetFileNameWithoutExtension(Me.Disclaimer.TextDisclaimer))
                 Catch ex As Exception
 
-                    CType(context.MessageReport, ILogger).Error(ex, My.Resources.Error_FailedToAddPlainTextDisclaimer)
+                    context.MessageReport.Error(ex, My.Resources.Error_FailedToAddPlainTextDisclaimer)
                     [Log].[Error](ex, "Failed to append text disclaimer to message.")
 
                     ' errors should not prevent message flow
@@ -214,9 +214,9 @@ Public Class AddDisclaimerAction
 
                         If Not originalRTFDisclaimer.ToLower.EndsWith(".rtf") Then originalRTFDisclaimer += ".rtf"
                         Me.Disclaimer.RtfDisclaimer = Me.Disclaimer.RtfDisclaimer.Substring(0, Disclaimer.RtfDisclaimer.LastIndexOf("|"))
-                        CType(context.MessageReport, ILogger).Debug("Rename RTF Disclaimer to: " & originalRTFDisclaimer)
+                        context.MessageReport.Debug("Rename RTF Disclaimer to: " & originalRTFDisclaimer)
                     End If
-                    CType(context.MessageReport, ILogger).Info(My.Resources.MessageHasRtf)
+                    context.MessageReport.Info(My.Resources.MessageHasRtf)
 
 
                     ' The RTF disclaimer is read as ISO-8859-1.
@@ -294,10 +294,10 @@ Public Class AddDisclaimerAction
 
                     appendedDisclaimer = True
 
-                    CType(context.MessageReport, ILogger).Info(My.Resources.RtfDisclaimerAdded, Me.Disclaimer.RtfDisclaimer, IO.Path.GetFileNameWithoutExtension(Me.Disclaimer.RtfDisclaimer))
+                    context.MessageReport.Info(My.Resources.RtfDisclaimerAdded, Me.Disclaimer.RtfDisclaimer, IO.Path.GetFileNameWithoutExtension(Me.Disclaimer.RtfDisclaimer))
                 Catch ex As Exception
 
-                    CType(context.MessageReport, ILogger).Error(ex, My.Resources.Error_FailedToAddRtfDisclaimer)
+                    context.MessageReport.Error(ex, My.Resources.Error_FailedToAddRtfDisclaimer)
                     [Log].[Error](ex, "Failed to append rtf disclaimer to message.")
 
                     ' errors should not prevent message flow
@@ -307,7 +307,7 @@ Public Class AddDisclaimerAction
             If context.Message.ContainsHtmlBody Then
                 Try
                     Try
-                        CType(context.MessageReport, ILogger).Info(My.Resources.MessageHasHtmlBody)
+                        context.MessageReport.Info(My.Resources.MessageHasHtmlBody)
 
                         ' This makes the context available to the image callback, which
                         ' receives only the regex match.
@@ -323,7 +323,7 @@ Public Class AddDisclaimerAction
 
                             If Not originalHTMDisclaimer.ToLower.EndsWith(".htm") Then originalHTMDisclaimer += ".htm"
                             Me.Disclaimer.HtmlDisclaimer = Me.Disclaimer.HtmlDisclaimer.Substring(0, Disclaimer.HtmlDisclaimer.LastIndexOf("|"))
-                            CType(context.MessageReport, ILogger).Debug("Rename HTM Disclaimer to: " & originalHTMDisclaimer)
+                            context.MessageReport.Debug("Rename HTM Disclaimer to: " & originalHTMDisclaimer)
                         End If
                         ' Relative image sources in the HTML disclaimer are resolved against
                         ' this folder.
@@ -336,7 +336,7 @@ Public Class AddDisclaimerAction
                         ' An empty disclaimer only logs a warning. Processing continues with
                         ' the empty string.
                         If String.IsNullOrEmpty(htmSignature) Then
-                            CType(context.MessageReport, ILogger).Warn("Cant parse disclaimer {0}", Me.Disclaimer.HtmlDisclaimer)
+                            context.MessageReport.Warn("Cant parse disclaimer {0}", Me.Disclaimer.HtmlDisclaimer)
                         End If
 
                         context.Message.ReportFiles.GetOrAdd(String.Format("disclaimer_{0}.htm", Path.GetFileNameWithoutExtension(Me.Disclaimer.HtmlDisclaimer)), Encoding.UTF7.GetBytes(htmSignature))
@@ -391,10 +391,10 @@ Public Class AddDisclaimerAction
 
                         appendedDisclaimer = True
 
-                        CType(context.MessageReport, ILogger).Info(My.Resources.HtmlDisclaimerAdded, Me.Disclaimer.HtmlDisclaimer, IO.Path.GetFileNameWithoutExtension(Me.Disclaimer.HtmlDisclaimer))
+                        context.MessageReport.Info(My.Resources.HtmlDisclaimerAdded, Me.Disclaimer.HtmlDisclaimer, IO.Path.GetFileNameWithoutExtension(Me.Disclaimer.HtmlDisclaimer))
                     Catch ex As Exception
 
-                        CType(context.MessageReport, ILogger).Error(ex, My.Resources.Error_FailedToAddHtmlDisclaimer)
+                        context.MessageReport.Error(ex, My.Resources.Error_FailedToAddHtmlDisclaimer)
                         [Log].[Error](ex, "Failed to append html disclaimer to message.")
 
                         ' errors should not prevent message flow

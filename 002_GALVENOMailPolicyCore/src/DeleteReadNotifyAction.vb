@@ -25,7 +25,7 @@ Public Class DeleteReadNotifyAction
         ' Reports MessageChanged only when a request was actually removed, so messages without
         ' one are not marked as modified.
         If context.Message.ReadReceiptRequested Then
-            CType(context.MessageReport, ILogger).Info(My.Resources.FoundReadNotify)
+            context.MessageReport.Info(My.Resources.FoundReadNotify)
             context.Message.ReadReceiptRequested = False
             Return ActionResult.MessageChanged
         Else

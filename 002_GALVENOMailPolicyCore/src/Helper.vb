@@ -115,7 +115,7 @@ Public Class Helper
             For Each name In names
                 Dim t = GetTypeToDeserialize(typeName, name)
                 If Not t Is Nothing Then
-                    Return CType(t, Type)
+                    Return t
                 End If
             Next
             Return Nothing

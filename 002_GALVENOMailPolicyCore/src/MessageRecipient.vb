@@ -71,7 +71,7 @@ Public Class MessageRecipient
     ''' </summary>
     Public Overrides Function Equals(obj As Object) As Boolean
         If TypeOf obj Is MailPolicy.Core.MessageRecipient Then
-            Return DirectCast(Me, MessageRecipient).Address.Equals(DirectCast(obj, MessageRecipient).Address)
+            Return Me.Address.Equals(DirectCast(obj, MessageRecipient).Address)
         End If
         Return False
     End Function

@@ -334,17 +334,17 @@ Public Class MainService
     Public Function GetStatistic() As StatisticsInfo
         Dim info As New StatisticsInfo
         Try
-            info.ProcessedMessages = CType(ServerDb.Processed, Long?)
-            info.ProcessedMessagesHour = CType(ServerDb.ProcessedHour, Long?)
-            info.ProcessedMessages24Hour = CType(ServerDb.Processed24Hour, Long?)
+            info.ProcessedMessages = ServerDb.Processed
+            info.ProcessedMessagesHour = ServerDb.ProcessedHour
+            info.ProcessedMessages24Hour = ServerDb.Processed24Hour
 
-            info.Errors = CType(ServerDb.Failed, Long?)
-            info.ErrorsHour = CType(ServerDb.FailedHour, Long?)
-            info.Errors24Hour = CType(ServerDb.Failed24Hour, Long?)
+            info.Errors = ServerDb.Failed
+            info.ErrorsHour = ServerDb.FailedHour
+            info.Errors24Hour = ServerDb.Failed24Hour
 
-            info.SkippedMessages = CType(ServerDb.Skipped, Long?)
-            info.SkippedMessagesHour = CType(ServerDb.SkippedHour, Long?)
-            info.SkippedMessages24Hour = CType(ServerDb.Skipped24Hour, Long?)
+            info.SkippedMessages = ServerDb.Skipped
+            info.SkippedMessagesHour = ServerDb.SkippedHour
+            info.SkippedMessages24Hour = ServerDb.Skipped24Hour
 
             Return info
         Catch
@@ -417,8 +417,6 @@ Public Class MessageProcessorServiceWrapper
     End Function
 
     Public Sub Log(logItem As RemoteLogItem) Implements IRemoteLog.Log
-        ' The resolved service must also implement IRemoteLog, or this cast throws
-        ' InvalidCastException.
-        CType(_service, IRemoteLog).Log(logItem)
+        _service.Log(logItem)
     End Sub
 End Class

@@ -1072,7 +1072,7 @@ tnef:
                                 memberItem.ItemLog.LogToGeneral = True
                                 memberItem.Attempts = 0
                                 memberItem.NextTry = DateTime.Now.AddSeconds(30)
-                                memberItem.Context.Mailbox = DirectCast(memberUser, ADOrganizationalPerson).Mail
+                                memberItem.Context.Mailbox = memberUser.Mail
                                 memberItem.OriginalMessageId = originalMessage.MessageId
                                 memberItem.Context.Log = New LogSet(New ILogger() {memberItem.ItemLog, LogManager.GetLogger("UpdateMessage")})
                                 memberItem.StartTime = DateTime.Now

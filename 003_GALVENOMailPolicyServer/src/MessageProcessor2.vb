@@ -1847,7 +1847,7 @@ Public Class MessageProcessor2 : Implements IMacroStringBuilderProvider
         If senderADObject Is Nothing Then Return
 
         If TypeOf senderADObject Is ActiveDirectory.ADObject Then
-            Dim o As ActiveDirectory.ADObject = CType(senderADObject, ActiveDirectory.ADObject)
+            Dim o As ActiveDirectory.ADObject = senderADObject
             ' AD values are set after the address values. The directory display name, and for
             ' people the directory mail, overwrite what came from the message address.
             builder.SetMacro(macroPrefix & "displayName", o.DisplayName)

@@ -111,7 +111,7 @@ Friend Class TnefAttachment
 
         ' Runs after every SetProperty call, so the new attachment reports the source's dirty
         ' state.
-        If CType(attach, IDirty).IsDirty Then
+        If attach.IsDirty Then
             attachment.MakeDirty()
         Else
             attachment.MakeClean()

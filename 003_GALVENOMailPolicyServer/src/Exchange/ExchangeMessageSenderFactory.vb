@@ -48,9 +48,9 @@ Public Class ExchangeMessageSenderFactory
 
         If Not connector Is Nothing Then
             ' Sends to the local receive connector port with the schema user's credentials.
-            Return New ExchangeSMTPSender2("localhost", CType(Settings.Instance.ReceiveConnectorPort, Integer), Settings.Instance.SchemaUser, Settings.Instance.SchemaUserPassword)
+            Return New ExchangeSMTPSender2("localhost", Settings.Instance.ReceiveConnectorPort, Settings.Instance.SchemaUser, Settings.Instance.SchemaUserPassword)
         Else
-            Return New ExchangeSMTPSender2("localhost", CType(Settings.Instance.ReceiveConnectorPort, Integer), Settings.Instance.SchemaUser, Settings.Instance.SchemaUserPassword)
+            Return New ExchangeSMTPSender2("localhost", Settings.Instance.ReceiveConnectorPort, Settings.Instance.SchemaUser, Settings.Instance.SchemaUserPassword)
 
         End If
 

@@ -220,7 +220,7 @@ namespace GALVENO.MailPolicy.AdministrationConsole.Controls.ActiveDirectory
                 {
                     // The first Int32 is the number of selected entries; each value is read as a
                     // pointer at a format-specific offset plus cc times the entry size.
-                    int iItems = (int)Marshal.ReadInt32(ptrString);
+                    int iItems = Marshal.ReadInt32(ptrString);
                     m_dsObject = new object[iItems];
                     // Pointer width decides the offsets of the ADsPath, class and UPN fields.
                     bool is64Bit = !(Marshal.SizeOf(typeof(IntPtr)) == Marshal.SizeOf(typeof(Int32)));
