@@ -61,8 +61,7 @@ Module modForEWS
         Using ms As New System.IO.MemoryStream()
             image.Save(ms, format)
             Dim imageBytes As Byte() = ms.ToArray()
-            Dim base64String = Convert.ToBase64String(imageBytes)
-            Return base64String
+            Return Convert.ToBase64String(imageBytes)
         End Using
     End Function
 
@@ -70,8 +69,7 @@ Module modForEWS
         Dim imageBytes As Byte() = Convert.FromBase64String(base64String)
         Dim ms As New System.IO.MemoryStream(imageBytes, 0, imageBytes.Length)
         ms.Write(imageBytes, 0, imageBytes.Length)
-        Dim resultImage As Image = Image.FromStream(ms, True)
-        Return resultImage
+        Return Image.FromStream(ms, True)
     End Function
 
     Public Function PassWordEnCrypt(ByVal PassCrypted As String) As String

@@ -1788,8 +1788,7 @@ skipdirection:
             ' A non-empty INI_Replace2 switches to cutting back to that delimiter instead, and
             ' the space counting below is not used.
             If Not String.IsNullOrEmpty(ModXML.INI_Replace2) Then
-                Dim sShorter As String = ReplaceHashNumberToSearchValue(str_Source, str_Var)
-                Return sShorter
+                Return ReplaceHashNumberToSearchValue(str_Source, str_Var)
             End If
             Try
                 If str_Source.IndexOf(str_Var, StringComparison.Ordinal) = -1 Then

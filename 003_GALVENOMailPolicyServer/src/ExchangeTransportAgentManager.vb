@@ -31,8 +31,7 @@ Public Class ExchangeTransportAgentManager
             Try
                 For Each m In Exchange.Powershell.GetTransportAgents(Nothing)
                     If m.Properties("Identity").Value.ToString() = "CIMailPolicyAgent" Then
-                        Dim isTrue = CType(m.Properties("Enabled").Value, Boolean)
-                        Return isTrue
+                        Return CType(m.Properties("Enabled").Value, Boolean)
                     End If
                 Next
             Catch ex As Exception

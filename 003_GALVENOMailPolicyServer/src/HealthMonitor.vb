@@ -92,8 +92,7 @@ Public Class HealthMonitor
         Try
             Dim p As Process = Process.GetCurrentProcess()
             Dim memCounter As New PerformanceCounter("Process", "Working Set - Private", p.ProcessName)
-            Dim countVal As Long = memCounter.RawValue
-            Return countVal
+            Return memCounter.RawValue
         Catch ex As Exception
         End Try
 

@@ -34,8 +34,7 @@ Public Class ADCache
     End Property
     Public Function GetKey(obj As ADObject) As String
         Try
-            Dim ss = obj.ObjectGUID.ToString()
-            Return ss
+            Return obj.ObjectGUID.ToString()
         Catch ex As Exception
             Log.Error($"GetKey: Error converting obj.ObjectGUID.ToString. " &
                       $"obj is nothing: {obj Is Nothing}; " & vbCrLf &

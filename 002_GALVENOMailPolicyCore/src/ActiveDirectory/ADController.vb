@@ -647,8 +647,7 @@ Namespace ActiveDirectory
                 Log.Debug(String.Format("GetDirectoryEntryByPath {0}", path))
                 ' There is no controller fallback here. Any failure is wrapped with the path and
                 ' the original message.
-                Dim root As DirectoryServices.DirectoryEntry = GetEntry(path)
-                Return root
+                Return GetEntry(path)
             Catch ex As Exception
                 Throw New ActiveDirectoryException("Failed to get AD object on path " & path & " " & ex.Message, ex)
             End Try

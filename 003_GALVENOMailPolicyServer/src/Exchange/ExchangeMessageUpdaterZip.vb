@@ -794,8 +794,7 @@ Namespace Exchange
             ' through UrlEncode unchanged. The placeholder survives encoding and then becomes the
             ' doubled quote that an OData string literal needs. Example: O'Brien becomes O''Brien,
             ' while the other characters are still URL-encoded.
-            Dim result = HttpUtility.UrlEncode(value).Replace(tempReplacement, "''")
-            Return result
+            Return HttpUtility.UrlEncode(value).Replace(tempReplacement, "''")
         End Function
 
 #End Region

@@ -36,8 +36,7 @@ Public Class Powershell
     End Sub
 
     Public Shared Function CreatePipeLine(rs As Runspace) As Pipeline
-        Dim pipeline As Pipeline = rs.CreatePipeline()
-        Return pipeline
+        Return rs.CreatePipeline()
     End Function
 
     Public Shared Function CreateRunspaceConfiguration() As RunspaceConfiguration

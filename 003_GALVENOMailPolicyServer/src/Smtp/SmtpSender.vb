@@ -508,8 +508,7 @@ Namespace Smtp
 			' One Read of up to 16385 bytes; only what arrived in that read is returned.
 			Dim bytes(16384) As Byte
 			Dim len As Integer = ns.Read(bytes, 0, bytes.Length)
-			Dim result As String = Text.Encoding.ASCII.GetString(bytes, 0, len)
-			Return result
+			Return Text.Encoding.ASCII.GetString(bytes, 0, len)
 
 		End Function
 
