@@ -461,7 +461,7 @@ Public Class clsServiceMailbox
         Dim User As User
         Dim xDoc As New XmlDocument
         'Xml Nodes
-        Dim xNode, xNode2 As XmlNode
+        Dim xNode As XmlNode
         Dim xNodes As XmlNodeList
 
         Try

@@ -993,7 +993,6 @@ Public Class frmConfigure_EWS
   Private Function EnsureDirectroyExist(ByVal sDir As String) As Boolean
     Const _MAXRETRYS As Integer = 5
     Const _RETRYWAIT As Integer = 500
-    Dim irc As Integer = 0
     Dim retry As Integer = 0
 
     Do
@@ -1089,9 +1088,9 @@ NextLine:
         Try
           For i = 0 To ewsInformation.Count - 1
             ewsInformation(i) = ewsInformation(i).Trim
-            Dim yui As String = ewsInformation(i)
+            Dim entry As String = ewsInformation(i)
 
-            If String.IsNullOrEmpty(yui) Then
+            If String.IsNullOrEmpty(entry) Then
               ewsInformation.RemoveAt(i)
               GoTo NextLine
             End If

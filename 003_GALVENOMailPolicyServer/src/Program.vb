@@ -234,7 +234,7 @@ Public Class Program
     End Sub
 
     Public Shared Sub RunServer()
-        Dim tec = HostFactory.Run(
+        HostFactory.Run(
             Sub(x)
                 Try
 
