@@ -5,7 +5,7 @@ Imports Microsoft.Win32
 Imports Topshelf
 
 ''' <summary>
-''' The message updater as its service runs it (006 MainService over the server's container), in
+''' The message updater as its service runs it (the updater's MainService over the server's container), in
 ''' Exchange mode, against the AD stand-in and a mailbox store in a folder of its own. The .data
 ''' packages are written as the server's finalizer writes them.
 ''' </summary>
