@@ -15,6 +15,22 @@ Public Class IUpdate
 
     Public Delegate Sub ChangeTextsSafe(ByVal length As Long, ByVal position As Long, ByVal percent As Integer, ByVal speed As Double)
     Public Delegate Sub DownloadCompleteSafe(ByVal cancelled As Boolean)
+    Private Delegate Function CreateRequestSafe() As HttpWebRequest
+
+    Private Function CreateRequest() As HttpWebRequest
+        Dim webReq As HttpWebRequest = DirectCast(WebRequest.Create(txtFileName.Text), HttpWebRequest)
+        If chkUseProxy.Checked Then
+            Dim Port As Integer = IIf(IsNumeric(txtProxyPort.Text), txtProxyPort.Text, 0)
+            Dim prox As New WebProxy(txtProxyAddress.Text, Port)
+            If Not txtDomain.Text = "" Then
+                prox.Credentials = New NetworkCredential(txtUserName.Text, txtPassword.Text, txtDomain.Text)
+            Else
+                prox.Credentials = New NetworkCredential(txtUserName.Text, txtPassword.Text)
+            End If
+            webReq.Proxy = prox
+        End If
+        Return webReq
+    End Function
 
     Public Sub DownloadComplete(ByVal cancelled As Boolean)
         btnDownload.Enabled = True
@@ -34,9 +50,13 @@ Public Class IUpdate
                 fs = System.IO.File.OpenText(StandardUrlVersionSaveAs)
                 data = fs.ReadToEnd()
                 fs.Close()
-                Dim AktVersion, DLVersion As Int64
-                AktVersion = Convert.ToInt64(Application.ProductVersion.Replace(".", ""))
-                DLVersion = Convert.ToInt64(data.Replace(".", ""))
+                Dim AktVersion, DLVersion As Version
+                AktVersion = New Version(Application.ProductVersion)
+                Try
+                    DLVersion = New Version(data.Trim())
+                Catch ex As Exception
+                    DLVersion = AktVersion
+                End Try
 
                 If DLVersion > AktVersion Then
                     btnDownload.Enabled = True
@@ -131,7 +151,7 @@ Public Class IUpdate
         lastPercent = percent
         Label3.Text = My.Resources.Filesize & " " & Math.Round(length / 1024, 2) & " KB"
         Label5.Text = My.Resources.Downloading & " " & txtFileName.Text
-        Label4.Text = My.Resources.Load & " " & Math.Round(position / 1024, 2) & " KB " & My.Resources._of & " " & Math.Round(length / 1024, 2) & " KB (" & ProgressBar1.Value & "%)"
+        Label4.Text = My.Resources.Load & " " & Math.Round(position / 1024, 2) & " KB " & My.Resources._of & " " & Math.Round(length / 1024, 2) & " KB (" & percent & "%)"
         If speed = -1 Then
             Label2.Text = My.Resources.Downloadspeed & " " & My.Resources.calculate
         Else
@@ -162,17 +182,7 @@ Public Class IUpdate
         Dim webResp As HttpWebResponse
 
         Try
-            webReq = DirectCast(WebRequest.Create(txtFileName.Text), HttpWebRequest)
-            If chkUseProxy.Checked Then
-                Dim Port As Integer = IIf(IsNumeric(txtProxyPort.Text), txtProxyPort.Text, 0)
-                Dim prox As New WebProxy(txtProxyAddress.Text, Port)
-                If Not txtDomain.Text = "" Then
-                    prox.Credentials = New NetworkCredential(txtUserName.Text, txtPassword.Text, txtDomain.Text)
-                Else
-                    prox.Credentials = New NetworkCredential(txtUserName.Text, txtPassword.Text)
-                End If
-                webReq.Proxy = prox
-            End If
+            webReq = DirectCast(Me.Invoke(New CreateRequestSafe(AddressOf CreateRequest)), HttpWebRequest)
             webResp = DirectCast(webReq.GetResponse(), HttpWebResponse)
         Catch ex As Exception
             MessageBox.Show(My.Resources.DownloadErrorOccured & vbCrLf & My.Resources.DownloadFileNotExist & vbCrLf & My.Resources.DownloadServerError, My.Resources.MsgError, MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -194,39 +204,48 @@ Public Class IUpdate
         Dim speedWatch As Stopwatch = New Stopwatch
         Dim speed As Double = -1
         Dim speedCounter As Integer = 0
+        Dim speedBytes As Long = 0
+        Dim failed As Boolean = False
 
-        While True
-            ' Cancel the download process if BackgroundWorker.CancelAsync() was called.
-            If BackgroundWorker1.CancellationPending = True Then Exit While
+        Try
+            While True
+                ' Cancel the download process if BackgroundWorker.CancelAsync() was called.
+                If BackgroundWorker1.CancellationPending = True Then Exit While
 
-            speedWatch.Start()
+                speedWatch.Start()
 
-            Dim rb_WithoutTimeout(4096 - 1) As Byte
-            Dim nBytesRead_WithoutTimeout As Integer = sr_WithoutTimeout.Read(rb_WithoutTimeout, 0, 4096)
+                Dim rb_WithoutTimeout(4096 - 1) As Byte
+                Dim nBytesRead_WithoutTimeout As Integer = sr_WithoutTimeout.Read(rb_WithoutTimeout, 0, 4096)
 
-            progress += nBytesRead_WithoutTimeout
-            percent = CInt((progress * 100) / length)
-            Me.Invoke(ChangeTextsSafe, length, progress, percent, speed)
+                progress += nBytesRead_WithoutTimeout
+                If length > 0 Then percent = CInt((progress * 100) / length)
+                Me.Invoke(ChangeTextsSafe, length, progress, percent, speed)
 
-            If nBytesRead_WithoutTimeout = 0 Then Exit While
+                If nBytesRead_WithoutTimeout = 0 Then Exit While
 
-            fs.Write(rb_WithoutTimeout, 0, nBytesRead_WithoutTimeout)
+                fs.Write(rb_WithoutTimeout, 0, nBytesRead_WithoutTimeout)
 
-            speedWatch.Stop()
+                speedWatch.Stop()
 
-            speedCounter += 1
-            If speedCounter >= 5 Then
-                speed = 20 * 1024 / (speedWatch.ElapsedMilliseconds / 1000.0)
-                speedWatch.Reset()
-                speedCounter = 0
-            End If
-        End While
-        sr_WithoutTimeout.Close()
+                speedBytes += nBytesRead_WithoutTimeout
+                speedCounter += 1
+                If speedCounter >= 5 Then
+                    speed = speedBytes / (speedWatch.ElapsedMilliseconds / 1000.0)
+                    speedWatch.Reset()
+                    speedCounter = 0
+                    speedBytes = 0
+                End If
+            End While
+        Catch ex As Exception
+            failed = True
+        Finally
+            sr_WithoutTimeout.Close()
 
-        fs.Close()
+            fs.Close()
+        End Try
 
         ' Ladeoperation zur vorzeitigen Beendigung. Löschen Sie die heruntergeladene Datei.
-        If BackgroundWorker1.CancellationPending = True Then
+        If failed OrElse BackgroundWorker1.CancellationPending = True Then
             File.Delete(whereToSave)
             Dim DownloadCompleteSafe As New DownloadCompleteSafe(AddressOf DownloadComplete)
             Me.Invoke(DownloadCompleteSafe, True)
