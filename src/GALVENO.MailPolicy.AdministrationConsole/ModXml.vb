@@ -242,8 +242,9 @@ Public Module ModXML
     Public INI_EWSDefLocalToADAccount As New List(Of String)
 
     Public Sub cisXMLWriter(ByVal IniFile As String)
+        Dim xmlW As XmlTextWriter = Nothing
         Try
-            Dim xmlW As XmlTextWriter = New XmlTextWriter(IniFile, System.Text.Encoding.Unicode)
+            xmlW = New XmlTextWriter(IniFile, System.Text.Encoding.Unicode)
             With xmlW
                 .Formatting = Formatting.Indented : .Indentation = 4
 
@@ -939,6 +940,9 @@ Public Module ModXML
             End With
 
         Catch ex As System.Exception
+            Throw
+        Finally
+            If xmlW IsNot Nothing Then xmlW.Close()
         End Try
 
     End Sub
@@ -969,6 +973,7 @@ Public Module ModXML
         Dim ElementText As Object
         Dim elementnode As String
 
+        Try
         With Importfile
             'Durchläuft die gesamte Datei sequentiell
             While .Read
@@ -2201,6 +2206,9 @@ Public Module ModXML
             End While
             .Close()
         End With
+        Finally
+            textReader.Close()
+        End Try
 
         If INI_Version <= 4 AndAlso INI_Version4_strAccountName IsNot Nothing Then
             For i As Integer = 0 To INI_Version4_strAccountName.Length - 1
