@@ -223,7 +223,7 @@ Public Class User
 
     ''' <summary>
     ''' The getter returns the list itself, not a copy, so adding or removing entries through it
-    ''' changes this user. Clone does not copy this list, so a clone starts with its own empty list.
+    ''' changes this user. Clone copies the entries into a new list, so a clone has its own list.
     ''' </summary>
     Public Property delegateBL() As List(Of String)
         Get
@@ -253,10 +253,9 @@ Public Class User
     End Property
 
     ''' <summary>
-    ''' Only the fields assigned below are copied. whenCreated, whenChanged, AltRecipient,
-    ''' DeliverAndRedirect, delegateBL, ExchangeHomeMDB, HideFromAddressLists, the server version,
+    ''' Only the fields assigned below are copied. whenCreated, whenChanged, the server version,
     ''' SSL and FBA flags, ExchangeVersion, usrAlias, initials, middleName, division,
-    ''' OurDisplayName, InfoArr and both photos keep the values a new User gets from InitNewUser.
+    ''' OurDisplayName and InfoArr keep the values a new User gets from InitNewUser.
     ''' New User runs InitNewUser, so the clone's arrays already exist before the loops fill them.
     ''' </summary>
     Public Function Clone() As Object Implements System.ICloneable.Clone
@@ -311,6 +310,13 @@ Public Class User
         clonedUser._distinguishedName = _distinguishedName
         clonedUser._personalTitle = _personalTitle
         clonedUser._extensionName = _extensionName
+        clonedUser._altRecipient = _altRecipient
+        clonedUser._deliverAndRedirect = _deliverAndRedirect
+        clonedUser._delegateBL = If(_delegateBL Is Nothing, Nothing, New List(Of String)(_delegateBL))
+        clonedUser._ExchangeHomeMDB = _ExchangeHomeMDB
+        clonedUser._HideFromAddressLists = _HideFromAddressLists
+        clonedUser._jpegPhoto = _jpegPhoto
+        clonedUser._thumbnailPhoto = _thumbnailPhoto
         ' Copies element by element into the clone's own arrays. Setting xData or EOSKSIFELD on
         ' one object afterwards does not affect the other.
         For i As Integer = 0 To 30
@@ -321,9 +327,9 @@ Public Class User
         Next
         clonedUser.ExchangeID = _ExchangeID
         clonedUser.Body = _body
-        ' Assigns the same list instance, not a copy. Groups added to or removed from MemberOf on
-        ' either object show up on both.
-        clonedUser.MemberOf = _memberOf
+        ' Assigns a copy of the list. Groups added to or removed from MemberOf on one object do
+        ' not affect the other.
+        clonedUser.MemberOf = If(_memberOf Is Nothing, Nothing, New List(Of String)(_memberOf))
 
         Return clonedUser
     End Function
@@ -562,8 +568,8 @@ Public Class User
     End Property
 
     ''' <summary>
-    ''' Like delegateBL, the getter returns the live list. Clone hands this same instance to the
-    ''' copy, so edits through either User reach both.
+    ''' Like delegateBL, the getter returns the live list. Clone gives the copy its own list, so
+    ''' edits through one User do not reach the other.
     ''' </summary>
     Public Property MemberOf() As List(Of String)
         Get
