@@ -76,7 +76,7 @@ Public Class ZipUtil
         Dim dataRead() As Byte = Nothing
         Try
             ' open the input stream
-            input = New FileStream(sourceFile, FileMode.Open)
+            input = New FileStream(sourceFile, FileMode.Open, FileAccess.Read, FileShare.Read)
             ' instantiate the gzip stream
             DefStream = New GZipStream(input, CompressionMode.Decompress, True)
             ' collect all uncompressed bytes from the gzip stream, growing as needed
