@@ -126,7 +126,7 @@ Public Class clsServiceMailbox
 
         If (sMail.IndexOf("[") > -1) Then
             tmpID = sMail.Substring(sMail.IndexOf("[") + 1)
-            tmpID = tmpID.Substring(0, tmpID.IndexOf("]"))
+            If tmpID.IndexOf("]") > -1 Then tmpID = tmpID.Substring(0, tmpID.IndexOf("]")) Else tmpID = String.Empty
         Else
             tmpID = String.Empty
         End If
@@ -225,7 +225,7 @@ Public Class clsServiceMailbox
                     If (Not String.IsNullOrEmpty(INI_ProxyPort)) Then
                         oProxy = New System.Net.WebProxy((INI_ProxyProtocol & INI_ProxyServer), Convert.ToInt32(INI_ProxyPort))
                     Else
-                        oProxy = New System.Net.WebProxy(INI_ProxyProtocol, True)
+                        oProxy = New System.Net.WebProxy((INI_ProxyProtocol & INI_ProxyServer), True)
                     End If
                     oProxy.Credentials = System.Net.CredentialCache.DefaultCredentials
                     If oProxy IsNot Nothing Then
@@ -644,7 +644,7 @@ Public Class clsServiceMailbox
                     End If
 
                 Catch ex As Exception
-
+                    WriteToEventLog(String.Format("ERROR in SyncAD2ContactFromSpecDate User {0}: {1}", oUser2.Login, ex.ToString))
                 End Try
             Next
 
@@ -1182,7 +1182,7 @@ Public Class clsServiceMailbox
                     End Select
                     For Each aFile In dir.GetFiles(sPolicyType)
                         Try
-                            Dim oImageIn As System.Drawing.Image = System.Drawing.Image.FromFile(aFile.FullName)
+                            Using oImageIn As System.Drawing.Image = System.Drawing.Image.FromFile(aFile.FullName)
                             WriteToEventLog(aFile.FullName)
 
                             Dim sImage As String = String.Empty
@@ -1203,6 +1203,7 @@ Public Class clsServiceMailbox
                                 aList.Add(aFile.Name & ";" & aFile.LastWriteTimeUtc.Day.ToString("00") & "." & aFile.LastWriteTimeUtc.Month.ToString("00") & "." & aFile.LastWriteTimeUtc.Year.ToString("0000") & " " & aFile.LastWriteTimeUtc.Hour.ToString("00") & ":" & aFile.LastWriteTimeUtc.Minute.ToString("00") & ":" & aFile.LastWriteTimeUtc.Second.ToString("00"))
                                 Call Service_Template_Create("_ci-mail-policy_masterimage_", sFileName, sImage)
                             End If
+                            End Using
                         Catch ex As Exception
                             WriteToEventLog("ERROR in Picture: " & aFile.FullName)
                         End Try
@@ -1221,7 +1222,7 @@ Public Class clsServiceMailbox
                             Try
                                 If aFile.Extension.ToLower = ".db" Then Continue For
 
-                                Dim oImageIn As System.Drawing.Image = System.Drawing.Image.FromFile(aFile.FullName)
+                                Using oImageIn As System.Drawing.Image = System.Drawing.Image.FromFile(aFile.FullName)
                                 WriteToEventLog(aFile.FullName)
 
                                 Dim sImage As String = String.Empty
@@ -1242,6 +1243,7 @@ Public Class clsServiceMailbox
                                     aList.Add(aFile.Name & ";" & aFile.LastWriteTimeUtc.Day.ToString("00") & "." & aFile.LastWriteTimeUtc.Month.ToString("00") & "." & aFile.LastWriteTimeUtc.Year.ToString("0000") & " " & aFile.LastWriteTimeUtc.Hour.ToString("00") & ":" & aFile.LastWriteTimeUtc.Minute.ToString("00") & ":" & aFile.LastWriteTimeUtc.Second.ToString("00"))
                                     Call Service_Template_Create("_ci-mail-policy_masterimage_", sFileName, sImage)
                                 End If
+                                End Using
                             Catch ex1 As Exception
                                 WriteToEventLog("ERROR in Picture: " & aFile.FullName)
                             End Try
@@ -1584,17 +1586,19 @@ Public Class clsServiceMailbox
                 Dim oPage As New IndexedPageView(iStart, IndexBasePoint.Beginning, 100)
                 Dim res1 As FindItemResponse
                 Dim resDelete As Response
+                Dim iDeleted As Integer = 0
 
                 res1 = myServiceService.FindItem(folderId1, AppointmentPropertyPath.AllPropertyPaths, restriction1, oPage)
                 For i1 As Integer = 0 To res1.Items.Count - 1
                     If TypeOf (res1.Items(i1)) Is Contact Then
                         resDelete = myServiceService.DeleteItem(res1.Items(i1).ItemId, DeleteType.MoveToDeletedItems)
+                        iDeleted += 1
                     End If
                 Next
                 If res1.IndexedPagingOffset >= res1.TotalItemsInView Then
                     Exit Do
                 Else
-                    iStart = res1.IndexedPagingOffset
+                    iStart = res1.IndexedPagingOffset - iDeleted
                     RaiseEvent BgwInfo(res1.IndexedPagingOffset, res1.TotalItemsInView)
                 End If
             Loop
@@ -1628,6 +1632,7 @@ Public Class clsServiceMailbox
             Do
                 Dim oPage As New IndexedPageView(iStart, IndexBasePoint.Beginning, 100)
                 Dim res1 As FindItemResponse
+                Dim iDeleted As Integer = 0
 
                 res1 = myServiceService.FindItem(folderId1, AppointmentPropertyPath.AllPropertyPaths, oPage)
                 For i1 As Integer = 0 To res1.Items.Count - 1
@@ -1647,6 +1652,7 @@ Public Class clsServiceMailbox
                             Next
                             If isFound = True Then
                                 Dim resDelete As Response = myServiceService.DeleteItem(res1.Items(i1).ItemId, DeleteType.MoveToDeletedItems)
+                                iDeleted += 1
                             End If
                         Catch ex As Exception
                             Dim iEx As Integer = 0
@@ -1657,7 +1663,7 @@ Public Class clsServiceMailbox
                 If res1.IndexedPagingOffset >= res1.TotalItemsInView Then
                     Exit Do
                 Else
-                    iStart = res1.IndexedPagingOffset
+                    iStart = res1.IndexedPagingOffset - iDeleted
                     RaiseEvent BgwInfo(res1.IndexedPagingOffset, res1.TotalItemsInView)
                 End If
             Loop
