@@ -341,8 +341,9 @@ Public Class ewsADController
             WriteToEventLog("ADC Init - Opening Active Directory Configuration root...")
             WriteToEventLog("ADC Init - _domainConfigurationPath..." & _domainConfigurationPath)
             ' _domainConfigurationPath is whatever the last RootDSE read stored, either in the
-            ' discovery above or in CheckAdController. When a controller is passed in, no RootDSE
-            ' read happens in this call.
+            ' discovery above or in CheckAdController. When no path is stored yet, it is read from
+            ' the RootDSE of the controller in use here.
+            If String.IsNullOrEmpty(_domainConfigurationPath) Then CheckAdController(_adController, domainPath, _userName, _password)
             configurationADEntry = New DirectoryEntry("LDAP://" & IIf(Not String.IsNullOrEmpty(_adController), _adController & "/", "") & _domainConfigurationPath, _userName, _password, AuthenticationTypes.Secure)
             configurationADEntry.RefreshCache()
         Catch ex As Exception
@@ -816,7 +817,8 @@ Public Class ewsADController
 
         Search.SearchScope = SearchScope.Subtree
 
-        Dim SearchResults As SearchResultCollection = Search.FindAll
+        Using Search
+        Using SearchResults As SearchResultCollection = Search.FindAll
         WriteToEventLog(String.Format("GetExchangeServerVersionbyServername - Found {0} entries", SearchResults.Count))
         If SearchResults.Count > 0 Then
             For Each result2 As SearchResult In SearchResults
@@ -833,6 +835,8 @@ Public Class ewsADController
                 Return Result
             Next
         End If
+        End Using
+        End Using
 
         Return Nothing
     End Function
@@ -858,7 +862,8 @@ Public Class ewsADController
 
         Search.SearchScope = SearchScope.Subtree
 
-        Dim SearchResults As SearchResultCollection = Search.FindAll
+        Using Search
+        Using SearchResults As SearchResultCollection = Search.FindAll
         WriteToEventLog(String.Format("GetAllExchangeServers - Found {0} entries", SearchResults.Count))
         If SearchResults.Count > 0 Then
             For Each result2 As SearchResult In SearchResults
@@ -881,6 +886,8 @@ Public Class ewsADController
                 Return Result
             Next
         End If
+        End Using
+        End Using
 
         Return Nothing
     End Function
@@ -898,7 +905,7 @@ Public Class ewsADController
     ''' distinguished name is no real user name, 
     ''' e.g. a distinguished name that refers to a group.</returns>
     Public Function GetUserByCompleteDistinguishedName(ByVal distinguishedName As String) As User
-        Dim userEntry As DirectoryEntry = New DirectoryEntry(distinguishedName, _domainName & "\" & _userName, _password, AuthenticationTypes.Secure)
+        Dim userEntry As DirectoryEntry = New DirectoryEntry(distinguishedName, _userName, _password, AuthenticationTypes.Secure)
         userEntry.RefreshCache()
         Return FetchTheUser(userEntry)
     End Function
@@ -961,7 +968,8 @@ Public Class ewsADController
 
         Search.SearchScope = SearchScope.Subtree
 
-        Dim SearchResults As SearchResultCollection = Search.FindAll
+        Using Search
+        Using SearchResults As SearchResultCollection = Search.FindAll
         WriteToEventLog(String.Format("GetUserByEmailAddress - Found {0} entries for {1}", SearchResults.Count, email))
         If SearchResults.Count > 0 Then
             For Each result As SearchResult In SearchResults
@@ -976,6 +984,8 @@ Public Class ewsADController
                 Return newUser
             Next
         End If
+        End Using
+        End Using
 
         Return Nothing
     End Function
@@ -1016,7 +1026,8 @@ Public Class ewsADController
 
         Search.SearchScope = SearchScope.Subtree
 
-        Dim SearchResults As SearchResultCollection = Search.FindAll
+        Using Search
+        Using SearchResults As SearchResultCollection = Search.FindAll
         WriteToEventLog(String.Format("GetUserByEmailAddressInROOT - Found {0} entries", SearchResults.Count))
         If SearchResults.Count > 0 Then
             For Each result As SearchResult In SearchResults
@@ -1031,6 +1042,8 @@ Public Class ewsADController
                 Return newUser
             Next
         End If
+        End Using
+        End Using
 
         Return Nothing
     End Function
@@ -1093,7 +1106,9 @@ Public Class ewsADController
         Search.Filter = "(samAccountName=" & EscapeLdapFilterValue(sAMAccountNameOrEMail) & ")"
         Search.SearchScope = SearchScope.Subtree
 
+        Using Search
         SearchResults = Search.FindAll
+        Using SearchResults
         WriteToEventLog(String.Format("GetUserBysAMAccountName - Found {0} entries for {1}", SearchResults.Count, sAMAccountNameOrEMail))
         If SearchResults.Count > 0 Then
             For Each result As SearchResult In SearchResults
@@ -1108,6 +1123,8 @@ Public Class ewsADController
                 Return result2
             Next
         End If
+        End Using
+        End Using
 
         Return Nothing
 
@@ -1131,7 +1148,8 @@ Public Class ewsADController
         Search.Filter = "(mail=" & EscapeLdapFilterValue(Mailadress) & ")"
         Search.SearchScope = SearchScope.Subtree
 
-        Dim SearchResults As SearchResultCollection = Search.FindAll
+        Using Search
+        Using SearchResults As SearchResultCollection = Search.FindAll
         WriteToEventLog(String.Format("GetUserByMail - Found {0} entries for {1}", SearchResults.Count, Mailadress))
         If SearchResults.Count > 0 Then
             For Each result As SearchResult In SearchResults
@@ -1146,6 +1164,8 @@ Public Class ewsADController
                 Return newUser
             Next
         End If
+        End Using
+        End Using
 
         Return Nothing
     End Function
@@ -1169,7 +1189,8 @@ Public Class ewsADController
 
         Search.SearchScope = SearchScope.Subtree
 
-        Dim SearchResults As SearchResultCollection = Search.FindAll
+        Using Search
+        Using SearchResults As SearchResultCollection = Search.FindAll
         WriteToEventLog(String.Format("GetUserHomeMDBBysAMAccountName - Found {0} entries", SearchResults.Count))
         If SearchResults.Count > 0 Then
             For Each result As SearchResult In SearchResults
@@ -1191,6 +1212,8 @@ Public Class ewsADController
                 Return UsersHomeMDB
             Next
         End If
+        End Using
+        End Using
 
         Return Nothing
     End Function
@@ -1699,10 +1722,10 @@ Public Class ewsADController
                             pro = False
                         End If
 
-                        users.Add(newUser)
+                        If pro Then users.Add(newUser)
 
                     Catch ex As Exception
-                        WriteToEventLog(String.Format("ERROR 1 - GetAllUsers_And_Groups ", result.Path & " --- " & ex.ToString))
+                        WriteToEventLog(String.Format("ERROR 1 - GetAllUsers_And_Groups {0}", result.Path & " --- " & ex.ToString))
 
                     End Try
                 Next
@@ -1732,7 +1755,7 @@ Public Class ewsADController
                             users.Add(newUser)
                         End If
                     Catch ex As Exception
-                        WriteToEventLog(String.Format("ERROR 2 - GetAllUsers_And_Groups ", result.Path & " --- " & ex.ToString))
+                        WriteToEventLog(String.Format("ERROR 2 - GetAllUsers_And_Groups {0}", result.Path & " --- " & ex.ToString))
 
                     End Try
 
@@ -1742,7 +1765,7 @@ Public Class ewsADController
             Entry.Close()
 
         Catch ex As Exception
-            WriteToEventLog(String.Format("ERROR 3 - GetAllUsers_And_Groups ", ex.ToString))
+            WriteToEventLog(String.Format("ERROR 3 - GetAllUsers_And_Groups {0}", ex.ToString))
 
         End Try
 
