@@ -39,11 +39,15 @@ Module modEventLog
                 Dim mRK As Microsoft.Win32.RegistryKey
                 mRK = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\ci-solution\ci-sign\", False)
                 If Not mRK Is Nothing Then
-                    Dim SetInfoLog As String = mRK.GetValue("LogEvents").ToString()
-                    If SetInfoLog = "0" Then
-                        noInfoLog = True
-                        Exit Sub
-                    End If
+                    Try
+                        Dim SetInfoLog As String = mRK.GetValue("LogEvents").ToString()
+                        If SetInfoLog = "0" Then
+                            noInfoLog = True
+                            If Not EventType = EventLogEntryType.Error Then Exit Sub
+                        End If
+                    Finally
+                        mRK.Close()
+                    End Try
                 End If
             Catch ex As Exception
 
@@ -73,11 +77,10 @@ Module modEventLog
                 If Not InternLogFile = String.Empty AndAlso ForceDebug Then
                     Try
                         Dim fi As New System.IO.FileInfo(InternLogFile)
-                        Dim sw As IO.StreamWriter
-                        sw = fi.AppendText
-                        sw.Write(EventType.ToString & " | " & Now & " (" & watch.ElapsedTicks & " - " & watch.ElapsedMilliseconds & ") | " & CurrentUser.sAMAccountName & " | " & Entry)
-                        sw.Write(Environment.NewLine)
-                        sw.Close()
+                        Using sw As IO.StreamWriter = fi.AppendText
+                            sw.Write(EventType.ToString & " | " & Now & " (" & watch.ElapsedTicks & " - " & watch.ElapsedMilliseconds & ") | " & CurrentUser.sAMAccountName & " | " & Entry)
+                            sw.Write(Environment.NewLine)
+                        End Using
                     Catch ex As Exception
                     End Try
 
@@ -103,6 +106,8 @@ Module modEventLog
                     aEventLog.Source = AppName
                     If EventVwr Then aEventLog.WriteEntry(Entry & " / Ver. " & Application.ProductVersion, EventType)
                 Catch ex As Exception
+                Finally
+                    aEventLog.Dispose()
                 End Try
 
             End If
@@ -116,15 +121,14 @@ Module modEventLog
         If Not InternLogFile = String.Empty Then
             Try
                 Dim fi As New System.IO.FileInfo(InternLogFile)
-                Dim sw As IO.StreamWriter
-                sw = fi.AppendText
+                Using sw As IO.StreamWriter = fi.AppendText
 
-                For i = 0 To sLog.Count - 1
-                    sw.Write(sLog.Item(i))
-                    sw.Write(Environment.NewLine)
-                Next
+                    For i = 0 To sLog.Count - 1
+                        sw.Write(sLog.Item(i))
+                        sw.Write(Environment.NewLine)
+                    Next
 
-                sw.Close()
+                End Using
             Catch ex As Exception
             End Try
 
