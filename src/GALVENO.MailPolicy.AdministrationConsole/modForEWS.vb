@@ -31,9 +31,11 @@ Module modForEWS
 
         If System.IO.File.Exists(sFilenameOpen) Then
 
-            Dim sFilenameReadIn As New StreamReader(sFilenameOpen, Encoding.Default)
-            Dim sFilenameRead As String = sFilenameReadIn.ReadToEnd()
-            sFilenameReadIn.Close()
+            Dim sFilenameRead As String
+            Using sFilenameReadIn As New StreamReader(sFilenameOpen, Encoding.Default)
+                sFilenameRead = sFilenameReadIn.ReadToEnd()
+                sFilenameReadIn.Close()
+            End Using
             Dim mSignPre As String = sFilenameRead
             If sFilenameOpen.ToLower.EndsWith(".htm") Then
                 If DebugMode Then WriteToEventLog("OPENFILE Replacement for HTM")
