@@ -42,7 +42,8 @@ Public Structure ADRecord
         Get
             Try
                 Dim uriTest As New Uri(_Path)
-                Return _Path.Substring(_Path.IndexOf("/OU") + 1).Replace("\/", "/")
+                Dim dnStart As Integer = _Path.IndexOf("/", _Path.IndexOf("://") + 3)
+                Return _Path.Substring(dnStart + 1).Replace("\/", "/")
             Catch ex As Exception
             End Try
             ' A path that does not parse as a URI falls back to the text after its last slash.
