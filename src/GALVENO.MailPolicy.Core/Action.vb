@@ -46,10 +46,12 @@ Partial Public Class Action : Inherits ActionBase
     Private Function SubstituteMessageProperties(ByVal config As ActionExtractProperties, ByVal text As String) As String
 
         Dim input2 As String = ""
+        Dim passes As Integer = 0
 
         ' Passes repeat until nothing changes, so values holding other $keys expand too. A
-        ' value that leads back to its own key never settles.
-        While text <> input2
+        ' value that leads back to its own key stops after one pass per property, plus one.
+        While text <> input2 AndAlso passes <= config.ExtractedProperties.Count
+            passes += 1
             input2 = text
             For Each element As KeyValuePair(Of String, String) In config.ExtractedProperties
                 text = text.Replace("$" + element.Key, element.Value)
