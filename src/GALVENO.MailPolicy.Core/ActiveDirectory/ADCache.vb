@@ -1,4 +1,5 @@
 Imports System.Collections.Concurrent
+Imports System.Threading
 Imports System.IO
 Imports System.Runtime.Serialization.Formatters.Binary
 Imports GALVENO.MailPolicy.Core.Logging
@@ -73,6 +74,9 @@ Public Class ADCache
             If res.ExternalMailboxes Is Nothing Then
                 res.ExternalMailboxes = New ConcurrentDictionary(Of [String], DateTime)
             End If
+            For Each kvp In res.ExternalMailboxes
+                _container.ExternalMailboxes.TryAdd(kvp.Key, kvp.Value)
+            Next
 
             Using New Stopwatcher(Sub(sw) Log.Debug($"Load: Cache successfully loaded: {_itemsCount} items and {_propertiesCount} properties in {sw.Elapsed:mm\:ss\.fffffff} min."))
                 For Each key In res.PropDictionary.Keys
@@ -132,8 +136,8 @@ Public Class ADCache
             If _container.PropDictionary.TryRemove(key, propertyDictionary) Then
                 CleanIndex(key)
                 value = propertyDictionary.ToDictionary(Function(f) f.Key, Function(f) f.Value)
-                _itemsCount -= 1
-                _propertiesCount -= propertyDictionary.Count
+                Interlocked.Decrement(_itemsCount)
+                Interlocked.Add(_propertiesCount, -propertyDictionary.Count)
                 Return True
             End If
         Catch ex As Exception
@@ -213,11 +217,11 @@ Public Class ADCache
                     CleanIndex(key)
                 End If
                 If isNew Then
-                    _itemsCount += 1
+                    Interlocked.Increment(_itemsCount)
                 End If
                 If updated OrElse isNew Then
                     FillIndex(key, propertiesCopy)
-                    _propertiesCount += (propertiesCopy.Count - propertyCount)
+                    Interlocked.Add(_propertiesCount, propertiesCopy.Count - propertyCount)
                 End If
             End Using
         Catch ex As Exception
@@ -261,7 +265,12 @@ Public Class ADCache
 
     Public Sub Clear()
         SyncLock _syncRoot
+            For Each key In _container.PropDictionary.Keys
+                CleanIndex(key)
+            Next
             _container.PropDictionary.Clear()
+            Interlocked.Exchange(_itemsCount, 0)
+            Interlocked.Exchange(_propertiesCount, 0)
         End SyncLock
     End Sub
     Private _itemsCount As Integer = 0
@@ -388,6 +397,7 @@ Public Class ADCache
         Private _keys As ConcurrentDictionary(Of String, HashSet(Of T))
 
         Private _attribute As String
+        Private ReadOnly _lock As New Object()
 
         Public Sub New(attribute As String, adcache As ADCache, comparer As IEqualityComparer(Of T))
             _attribute = attribute
@@ -398,23 +408,27 @@ Public Class ADCache
         End Sub
 
         Friend Sub AddValue(value As T, key As String)
-            _values.GetOrAdd(value, Function(s) New HashSet(Of String)()).Add(key)
-            _keys.GetOrAdd(key, Function(s) New HashSet(Of T)()).Add(value)
+            SyncLock _lock
+                _values.GetOrAdd(value, Function(s) New HashSet(Of String)()).Add(key)
+                _keys.GetOrAdd(key, Function(s) New HashSet(Of T)()).Add(value)
+            End SyncLock
         End Sub
 
         Friend Overrides Sub RemoveKey(key As String)
-            Dim values As HashSet(Of T) = Nothing
-            If _keys.TryRemove(key, values) Then
-                For Each value In values
-                    Dim keys As HashSet(Of String) = Nothing
-                    If _values.TryGetValue(value, keys) Then
-                        keys.Remove(key)
-                        If keys.Count = 0 Then
-                            _values.TryRemove(value, keys)
+            SyncLock _lock
+                Dim values As HashSet(Of T) = Nothing
+                If _keys.TryRemove(key, values) Then
+                    For Each value In values
+                        Dim keys As HashSet(Of String) = Nothing
+                        If _values.TryGetValue(value, keys) Then
+                            keys.Remove(key)
+                            If keys.Count = 0 Then
+                                _values.TryRemove(value, keys)
+                            End If
                         End If
-                    End If
-                Next
-            End If
+                    Next
+                End If
+            End SyncLock
         End Sub
 
         ReadOnly Property Attribute As String
