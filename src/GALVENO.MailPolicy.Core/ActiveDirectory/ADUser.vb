@@ -86,7 +86,7 @@ Namespace ActiveDirectory
 
     ''' <summary>
     ''' The base Update runs first. Then each changed key is written, and all keys except
-    ''' deliverAndRedirect are written as strings.
+    ''' deliverAndRedirect and logonWorkstation are written as strings.
     ''' </summary>
     Protected Overrides Sub Update(de As DirectoryEntry)
       MyBase.Update(de)
@@ -96,6 +96,12 @@ Namespace ActiveDirectory
             ' True is written. False removes the attribute rather than storing False.
             If DeliverAndRedirect Then
               ADController.SetProperty(de, prop, True)
+            Else
+              ADController.RemoveProperty(de, prop)
+            End If
+          ElseIf prop = "logonWorkstation" Then
+            If logonWorkstation IsNot Nothing Then
+              ADController.SetProperty(de, prop, logonWorkstation)
             Else
               ADController.RemoveProperty(de, prop)
             End If
