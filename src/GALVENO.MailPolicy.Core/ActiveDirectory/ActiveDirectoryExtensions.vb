@@ -161,6 +161,7 @@ Namespace ActiveDirectory
                     ' So we set grpString to be that group.
                 End If
 
+                grpString = grpString.Replace("--ci-placeholder--", ",")
                 ' Empty names, such as the one from "CN=,OU=x", are skipped.
                 If Not String.IsNullOrEmpty(grpString) Then user.MemberOf.Add(grpString)
             Next
