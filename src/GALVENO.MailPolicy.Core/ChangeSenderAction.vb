@@ -75,7 +75,7 @@ Public Class ChangeSenderAction
         ' name is encoded as a header value.
         If Not String.IsNullOrEmpty(displayName) Then
             Dim ah As New AddressHeader("From")
-            ah.AppendChild(New MimeRecipient(displayName, fromHeaderValue))
+            ah.AppendChild(New MimeRecipient(displayName, newSender))
             fromHeaderValue = ah.GetRawValue()
             If context.Message.ContainsHtmlBody Then
                 context.Message.HtmlBody = context.Message.HtmlBody
