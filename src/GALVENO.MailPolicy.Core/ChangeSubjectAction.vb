@@ -57,41 +57,42 @@ Public Class ChangeSubjectAction
         ' loop forever.
         Dim count As Integer = 99
         Dim c As Integer = 0
+        Dim subjectText As String = NewSubject
         ' @@date(fmt) becomes the current time formatted with fmt, after double quotes are
         ' removed. For example, @@date("yyyyMM") uses the format yyyyMM. A bare @@date becomes
         ' today's date converted with the current culture.
-        Do While NewSubject.Contains("@@date")
+        Do While subjectText.Contains("@@date")
             c = c + 1
             Dim d As Date = Now.Date
             Dim e As String = String.Empty
-            If NewSubject.Contains("@@date(") Then
-                Dim startIndex As Integer = NewSubject.IndexOf("@@date(")
+            If subjectText.Contains("@@date(") Then
+                Dim startIndex As Integer = subjectText.IndexOf("@@date(")
                 ' The format ends at the first ")" after the token. Without a closing bracket,
                 ' only the "@@date" part is replaced.
-                Dim endIndex As Integer = NewSubject.IndexOf(")", startIndex)
+                Dim endIndex As Integer = subjectText.IndexOf(")", startIndex)
                 If endIndex > -1 Then
                     Try
-                        e = NewSubject.Substring(startIndex, endIndex + 1 - startIndex)
+                        e = subjectText.Substring(startIndex, endIndex + 1 - startIndex)
                         Dim spos As Integer = e.IndexOf("(")
                         Dim epos As Integer = e.IndexOf(")")
                         Dim dateFormat As String = e.Substring(spos + 1, epos - 1 - spos)
                         dateFormat = dateFormat.Replace("""", String.Empty)
-                        NewSubject = NewSubject.Replace(e, Now.ToString(dateFormat))
+                        subjectText = subjectText.Replace(e, Now.ToString(dateFormat))
                     Catch ex As Exception
-                        NewSubject = NewSubject.Replace(e, d)
+                        subjectText = subjectText.Replace(e, d)
                         Log.Error("Exception: " & ex.Message)
                     End Try
                 Else
-                    NewSubject = NewSubject.Replace("@@date", d)
+                    subjectText = subjectText.Replace("@@date", d)
                 End If
             Else
-                NewSubject = NewSubject.Replace("@@date", d)
+                subjectText = subjectText.Replace("@@date", d)
             End If
             If c = count Then Exit Do
         Loop
 
         ' Other macros are expanded after the date tokens have been replaced.
-        context.MacroStringBuilder.BuildTextString(NewSubject, resultSubject)
+        context.MacroStringBuilder.BuildTextString(subjectText, resultSubject)
         context.Message.SetHeaderValue("Subject", resultSubject)
         context.Message.SetHeaderValue("Thread-Topic", resultSubject)
         context.MessageReport.Info("Message subject changed from '{0}' to {1}",
