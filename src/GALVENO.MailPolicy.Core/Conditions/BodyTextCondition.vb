@@ -58,14 +58,14 @@ Namespace Conditions
             End If
 
             If message.ContainsHtmlBody Then
-                Return Match(message.HtmlBodyText, context)
-            Else
-                If message.ContainsRtfBody Then
-                    contains = contains Or Match(message.RtfBodyText, context)
-                End If
-
-                Return contains
+                contains = contains Or Match(message.HtmlBodyText, context)
             End If
+
+            If message.ContainsRtfBody Then
+                contains = contains Or Match(message.RtfBodyText, context)
+            End If
+
+            Return contains
         End Function
 
         Private Function Match(ByVal body As String, context As IRuleContext) As Boolean
