@@ -75,9 +75,9 @@ Public Class DeleteRangeAction
                 context.MessageReport.Info("start ""{0}"" found", TextRange.Start)
             End If
 
-            ' The search starts at start rather than after it, so an end text equal to the start
-            ' text matches the start marker itself.
-            Dim [end] As Integer = buf.IndexOf(TextRange.End, start, StringComparison.OrdinalIgnoreCase)
+            ' The search starts after the start marker, so an end text equal to the start
+            ' text does not match the start marker itself.
+            Dim [end] As Integer = buf.IndexOf(TextRange.End, start + TextRange.Start.Length, StringComparison.OrdinalIgnoreCase)
 
             If ([end] < 0) Then
                 context.MessageReport.Info("end ""{0}"" not found", TextRange.End)
@@ -372,8 +372,8 @@ Public Class DeleteRangeAction
             context.MessageReport.Info("Range by html tag found and deleted")
             Return True
         Else
-            ' The value -2 means not yet computed. Start is taken only once, from the first pair
-            ' whose nodes differ, and is measured in beforeFwd.
+            ' Start is taken for each pair whose nodes differ, and is measured in beforeFwd.
+            ' A start node not found in beforeFwd is skipped.
             Dim start As Integer = -2
 
             For ie1 As Integer = 0 To nodesStart.Count - 1
@@ -383,7 +383,9 @@ Public Class DeleteRangeAction
                     Dim n2 = nodesEnd(ie2)
 
                     If n1 Is n2 Then Continue For
-                    If start = -2 Then start = beforeFwd.IndexOf(n1.OuterHtml) + n1.OuterHtml.Trim().Length
+                    Dim startIndex As Integer = beforeFwd.IndexOf(n1.OuterHtml)
+                    If startIndex < 0 Then Continue For
+                    start = startIndex + n1.OuterHtml.Trim().Length
 
                     Dim [end] As Integer = beforeFwd.IndexOf(n2.OuterHtml, start)
 
