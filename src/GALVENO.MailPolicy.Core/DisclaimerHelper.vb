@@ -441,7 +441,9 @@ Public Class DisclaimerHelper
 
         ' Mail with fewer than five non-blank-leading lines is never treated as auto-forwarded.
         If lines.Count - startLine < 5 Then Return False
-        For Each LocLine As ForwardLineLocalization In GetForwardLineSettings(context).Localization
+        Dim fwdSettings As ForwardLineSettings = GetForwardLineSettings(context)
+        If fwdSettings Is Nothing Then Return False
+        For Each LocLine As ForwardLineLocalization In fwdSettings.Localization
             Dim foundHeader As Boolean = False
             Dim foundFrom As Boolean = False
             Dim foundTo As Boolean = False
@@ -556,8 +558,12 @@ Public Class DisclaimerHelper
 
                 ' A header line before the From line moves the split up by one line, so the
                 ' disclaimer lands above the header. Without one, the split falls between the From
-                ' line and the line before it.
-                If foundHeader Then
+                ' line and the line before it. When no line comes before, the split falls right
+                ' before the node that started the first line.
+                If (foundHeader AndAlso i < 2) OrElse i < 1 Then
+                    rangeStart = lineList(0).Node
+                    rangeEnd = lineList(0).Node
+                ElseIf foundHeader Then
                     ' A line that got its text when it was created has no LastTextNode. Its Node
                     ' is then used as the range end.
                     rangeStart = IIf(lineList(i - 2).LastTextNode IsNot Nothing, lineList(i - 2).LastTextNode, lineList(i - 2).Node)
@@ -651,11 +657,11 @@ Public Class DisclaimerHelper
             Next
 
             If foundFrom Then
-                Return pos
+                Return If(lineList(i).StartsWith(vbLf), pos + 1, pos)
             End If
 
             lastLine = curLine
-            pos += lineList(i).Length + vbCrLf.Length
+            pos += lineList(i).Length + 1
         Next
 
         Return -1
