@@ -19,7 +19,7 @@ Public Class EncodingUtils
   ''' Lookup is case-sensitive, since no comparer is given; other spellings fall through to
   ''' Encoding.GetEncoding. Entries are built once, when the type initializes.
   ''' </summary>
-  Private Shared _encodingAliases As New Dictionary(Of String, Encoding) From {{"cp-850", Encoding.GetEncoding("IBM870")},
+  Private Shared _encodingAliases As New Dictionary(Of String, Encoding) From {{"cp-850", Encoding.GetEncoding(850)},
                                                                                                                 {"CP870", Encoding.GetEncoding("IBM870")},
                                                                                                                 {"csIBM870", Encoding.GetEncoding("IBM870")},
                                                                                                                 {"ebcdic-cp-roece", Encoding.GetEncoding("IBM870")},
