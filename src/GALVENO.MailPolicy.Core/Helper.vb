@@ -85,11 +85,12 @@ Public Class Helper
         psi.UseShellExecute = False
         psi.RedirectStandardOutput = True
 
-        Dim exeProc = Process.Start(psi)
+        Using exeProc = Process.Start(psi)
 
-        output = exeProc.StandardOutput.ReadToEnd()
-        exeProc.WaitForExit()
-        Return exeProc.ExitCode
+            output = exeProc.StandardOutput.ReadToEnd()
+            exeProc.WaitForExit()
+            Return exeProc.ExitCode
+        End Using
     End Function
 
     ''' <summary>
