@@ -25,7 +25,7 @@ Public Class HtmlHelper
         Return _htmlImageSrcPattern.Matches(html)
     End Function
 
-    Private Shared ReadOnly _htmlMetaCharset As New Regex("<meta[^>]*charset=([^;""]*)[^>]*(/)?>",
+    Private Shared ReadOnly _htmlMetaCharset As New Regex("<meta[^>]*charset=[""']?([^;""']*)[^>]*(/)?>",
         RegexOptions.Compiled Or RegexOptions.IgnoreCase)
     Public Shared Function GetHtmlCharsetEncoding(html As String) As Encoding
         Dim sourceMatch As Match = _htmlMetaCharset.Match(html)
