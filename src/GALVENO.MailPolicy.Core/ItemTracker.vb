@@ -63,8 +63,12 @@ Public Class ItemTracker
 
         Try
             Dim tempDictionary As Dictionary(Of String, Object) = Nothing
-            If _itemTable.TryGetValue(itemId, tempDictionary) AndAlso tempDictionary.ContainsKey(propertyName) Then
-                Return tempDictionary(propertyName)
+            If _itemTable.TryGetValue(itemId, tempDictionary) Then
+                SyncLock tempDictionary
+                    If tempDictionary.ContainsKey(propertyName) Then
+                        Return tempDictionary(propertyName)
+                    End If
+                End SyncLock
             End If
         Catch ex As Exception
 
@@ -104,6 +108,7 @@ Public Class ItemTracker
             SyncLock _syncDeleteRoot
                 Try
                     If _dictionary IsNot Nothing Then
+                        SyncLock _dictionary
                         ' Each disposable value is disposed before removal; one failing Dispose is
                         ' logged and the rest still run.
                         For Each kvp As KeyValuePair(Of String, Object) In _dictionary
@@ -116,6 +121,7 @@ Public Class ItemTracker
                             End If
                         Next
                         _dictionary.Clear()
+                        End SyncLock
                     End If
                 Catch ex As Exception
                     Log.[Error](ex, "Error on clearing properties item from tracker queue")
@@ -147,6 +153,13 @@ Public Class ItemTracker
         For Each id In toDeleteIds
             DeleteItem(id)
         Next
+
+        If _itemTable.Count >= _maxItemCount Then
+            Dim oldest = _itemTime.OrderBy(Function(f) f.Value).FirstOrDefault()
+            If oldest.Key IsNot Nothing Then
+                DeleteItem(oldest.Key)
+            End If
+        End If
     End Sub
 
     Public ReadOnly Property Count As Integer
