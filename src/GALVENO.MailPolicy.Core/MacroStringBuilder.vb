@@ -9,7 +9,7 @@ Public Class MacroStringBuilder
     Private Shared Log As ILogger = LogManager.GetLogger("MacroStringBuilder")
 
     ''' <summary>
-    ''' SetMacro, GetMacro, Clear, Count and Clone all lock on this object.
+    ''' SetMacro, GetMacro, Clear, Count, Macros and Clone all lock on this object.
     ''' </summary>
     Private ReadOnly _syncRoot As New Object()
     ''' <summary>
@@ -85,15 +85,15 @@ Public Class MacroStringBuilder
 
     ''' <summary>
     ''' Trimming also strips the whitespace that the HTML pattern can include in an @@ name.
-    ''' When a prefix is set, only the prefixed key is read: prefix "rec_1_" with "firstname"
-    ''' reads "rec_1_firstname". A missing key gives String.Empty, never Nothing.
+    ''' When a prefix is set, the prefixed key is read if it exists, else the plain key: prefix
+    ''' "rec_1_" with "firstname" reads "rec_1_firstname". A missing key gives String.Empty, never Nothing.
     ''' </summary>
     Public Function GetMacro(ByVal macroName As String) As String
         SyncLock _syncRoot
             macroName = macroName.Trim()
             'Use prefixed Macro if it exists else default Macro
-            If (Not String.IsNullOrEmpty(MacroPrefix)) Then
-                Return If(_macroDictionary.ContainsKey(MacroPrefix + macroName), _macroDictionary(MacroPrefix + macroName), String.Empty)
+            If (Not String.IsNullOrEmpty(MacroPrefix)) AndAlso _macroDictionary.ContainsKey(MacroPrefix + macroName) Then
+                Return _macroDictionary(MacroPrefix + macroName)
             Else
                 Return If(_macroDictionary.ContainsKey(macroName), _macroDictionary(macroName), String.Empty)
             End If
@@ -291,7 +291,7 @@ Public Class MacroStringBuilder
             Else
                 Dim macro As String = match.Groups(3).Value
                 If String.IsNullOrEmpty(macro) Then
-                    macro = match.Groups(5).Value
+                    macro = match.Groups(5).Value.Trim()
                 End If
 
                 Dim macroFunc = match.Groups(7).Value
@@ -669,7 +669,9 @@ Public Class MacroStringBuilder
     Public ReadOnly Property Macros() As List(Of String)
         Get
             ' Returns a new list, so changing it does not touch the macros.
-            Return _macroDictionary.Keys.ToList
+            SyncLock _syncRoot
+                Return _macroDictionary.Keys.ToList
+            End SyncLock
         End Get
     End Property
 
