@@ -768,14 +768,14 @@ Public Class MessageHelper
                 Dim lastFwdLine As HtmlNode = Nothing
                 Dim firstFwdLine As HtmlNode = Nothing
 
-                If fwdAndNextRowFound Then
+                If fwdAndNextRowFound AndAlso k > 0 Then
                     'Forward line can start with an empty <div> (a blank row).
                     'We have to exclude this <div> from before node.
-                    firstFwdLine = CType(IIf(htmlLines(k - 2).LastTextNode IsNot Nothing, htmlLines(k - 2).LastTextNode, htmlLines(k - 2).Node), HtmlNode)
+                    firstFwdLine = If(k < 2, htmlLines(k - 1).Node, CType(IIf(htmlLines(k - 2).LastTextNode IsNot Nothing, htmlLines(k - 2).LastTextNode, htmlLines(k - 2).Node), HtmlNode))
                     lastFwdLine = CType(IIf(htmlLines(k - 1).LastTextNode IsNot Nothing, htmlLines(k - 1).LastTextNode, htmlLines(k - 1).Node), HtmlNode)
                 Else
-                    firstFwdLine = CType(IIf(htmlLines(k - 1).LastTextNode IsNot Nothing, htmlLines(k - 1).LastTextNode, htmlLines(k - 1).Node), HtmlNode)
-                    lastFwdLine = CType(IIf(htmlLines(k).LastTextNode IsNot Nothing, htmlLines(k).LastTextNode, htmlLines(k).Node), HtmlNode)
+                    firstFwdLine = If(k < 1, htmlLines(k).Node, CType(IIf(htmlLines(k - 1).LastTextNode IsNot Nothing, htmlLines(k - 1).LastTextNode, htmlLines(k - 1).Node), HtmlNode))
+                    lastFwdLine = htmlLines(k).Node
 
                 End If
 
@@ -908,8 +908,8 @@ Public Class MessageHelper
                     If htmlLines(k).Text.Trim.ToLower Like fwdLine.Trim.ToLower Then
                         Dim firstFwdLine As HtmlNode = Nothing
                         Dim lastFwdLine As HtmlNode = Nothing
-                        firstFwdLine = CType(IIf(htmlLines(k - 1).LastTextNode IsNot Nothing, htmlLines(k - 1).LastTextNode, htmlLines(k - 1).Node), HtmlNode)
-                        lastFwdLine = CType(IIf(htmlLines(k).LastTextNode IsNot Nothing, htmlLines(k).LastTextNode, htmlLines(k).Node), HtmlNode)
+                        firstFwdLine = If(k < 1, htmlLines(k).Node, CType(IIf(htmlLines(k - 1).LastTextNode IsNot Nothing, htmlLines(k - 1).LastTextNode, htmlLines(k - 1).Node), HtmlNode))
+                        lastFwdLine = htmlLines(k).Node
 
                         log.Info("Forward line '{0}' found.", fwdLine)
 
