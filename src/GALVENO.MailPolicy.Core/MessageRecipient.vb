@@ -4,9 +4,13 @@
 <Serializable>
 <System.Runtime.Serialization.DataContract>
 Public Class MessageRecipient
+    <System.Runtime.Serialization.DataMember>
     Private _direction As MessageDirection
+    <System.Runtime.Serialization.DataMember>
     Private _address As IAddressItem
+    <System.Runtime.Serialization.DataMember>
     Private _addressLocation As AddressLocation
+    <System.Runtime.Serialization.DataMember>
     Private _adObject As GALVENO.MailPolicy.Core.ActiveDirectory.ADObject
     ''' <summary>
     ''' A shared, mutable instance. IsEmpty compares against its Address, so changing that Address
