@@ -33,17 +33,20 @@ Public Class MimeHelper
         ' Input with no "=?" before a "?=" is returned unchanged, without splitting.
         If posEnd < posStart Then Return header
 
-        ' Each space- or tab-separated piece is decoded on its own. Whitespace-only pieces are
-        ' dropped at the end of the loop, so no spaces remain between pieces in the result.
+        ' Each space- or tab-separated piece is decoded on its own. Whitespace between two
+        ' encoded words is dropped at the end of the loop; other whitespace between pieces is kept.
         Dim headers As String() = SplitHeader(header)
 
         Dim result As String = ""
+        Dim spaces As String = ""
+        Dim lastEncoded As Boolean = False
 
         Dim pos1 As Integer = -1
         Dim pos2 As Integer = -1
 
         Dim i As Integer = 0
         While i < headers.Length
+            Dim isEncoded As Boolean = False
 
             ' skip quote mark
             headers(i) = headers(i).Trim(New Char() {""""c})
@@ -81,6 +84,7 @@ Public Class MimeHelper
                             enc1 = Encoding.UTF8
                         End Try
 
+                        stringEncode = stringEncode.Replace("_", " ")
                         Dim strDecoded As String = DecodeQuotedPrintable(stringEncode, enc1)
 
                         ' Text after the closing "?=" in the same piece, such as a trailing
@@ -90,6 +94,7 @@ Public Class MimeHelper
                         End If
 
                         headers(i) = strDecoded
+                        isEncoded = True
 
                     ElseIf encodingType = "B" OrElse encodingType = "b" Then
                         Dim enc2 As Encoding = Nothing
@@ -107,21 +112,26 @@ Public Class MimeHelper
                         End If
 
                         headers(i) = strDecoded
+                        isEncoded = True
                     End If
                 End If
             End If
 
-            If headers(i) <> vbTab AndAlso headers(i).Trim().Length > 0 Then
+            If Not isEncoded AndAlso headers(i).Trim().Length = 0 Then
 
+                If result.Length > 0 Then spaces &= headers(i)
+
+            Else
+
+                If Not (isEncoded AndAlso lastEncoded) Then result &= spaces
+                spaces = ""
                 result &= headers(i)
+                lastEncoded = isEncoded
 
             End If
 
             Math.Max(System.Threading.Interlocked.Increment(i), i - 1)
         End While
-
-        ' replace underline with space
-        result = result.Replace("_", " ")
 
         Return result
     End Function
@@ -196,7 +206,7 @@ Public Class MimeHelper
             previous = current + 1
         End While
 
-        Dim values As String() = New String(temp.Count) {}
+        Dim values As String() = New String(temp.Count - 1) {}
         Dim index As Integer = 0
 
         While index < temp.Count
@@ -281,7 +291,7 @@ Public Class MimeHelper
                                 ' This means we should find 2 bytes, which are hex numbers
                                 Dim b1 As Integer = lineData(j + 1)
                                 Dim b2 As Integer = lineData(j + 2)
-                                If (b1 > 47 AndAlso b1 < 58) OrElse (b1 > 64 AndAlso b1 < 71 AndAlso b2 > 47 AndAlso b2 < 58) OrElse (b2 > 64 AndAlso b2 < 71) Then
+                                If Uri.IsHexDigit(ChrW(b1)) AndAlso Uri.IsHexDigit(ChrW(b2)) Then
                                     Dim encodedByte As Byte = Byte.Parse(Convert.ToString(ChrW(b1)) & Char.ToString(ChrW(b2)), System.Globalization.NumberStyles.HexNumber)
                                     inData(System.Threading.Interlocked.Increment(inLoc) - 1) = encodedByte
                                     j = j + 2
@@ -341,13 +351,13 @@ Public Class MimeHelper
             data = Convert.FromBase64String(encodedText)
         Catch
             ' if exception happens, convert it again
-            If Not encodedText.EndsWith("==") AndAlso encodedText.EndsWith("=") Then
+            encodedText = encodedText.Replace(" ", String.Empty)
+
+            If encodedText.Length Mod 4 = 3 Then
                 encodedText &= "="
-            ElseIf Not encodedText.EndsWith("==") AndAlso Not encodedText.EndsWith("=") Then
+            ElseIf encodedText.Length Mod 4 = 2 Then
                 encodedText &= "=="
             End If
-
-            encodedText = encodedText.Replace(" ", String.Empty)
 
         End Try
 
