@@ -4,7 +4,7 @@
 Public Class MimeTypes
     Public Const TEXT_PLAIN As String = "text/plain"
     Public Const TEXT_HTML As String = "text/html"
-    Public Const TEXT_RTF As String = "text/enriched"
+    Public Const TEXT_RTF As String = "text/rtf"
     Public Const TEXT_CALENDAR As String = "text/calendar"
 
     Public Const MESSAGE_DISPOSITION_NOTIFICATION As String = "message/disposition-notification"
