@@ -12,15 +12,16 @@ Partial Public Module ModXML
     ''' <remarks></remarks>
     Public Sub cisXML_Writer(ByVal IniFile As String)
 
-        ' Any exception after this point ends the method without a message and without reaching
-        ' Close. The file then keeps whatever was written up to that point, and callers cannot
-        ' tell from this method whether the save succeeded.
+        ' Any exception after this point ends the method and is passed on to the caller. The
+        ' writer is closed in any case, and the file then keeps whatever was written up to that
+        ' point.
+        Dim XMLWriter As XmlTextWriter = Nothing
         Try
             ' The constructor creates the file or truncates an existing one, so the earlier
             ' settings are gone from disk as soon as this line runs. Encoding.Unicode is UTF-16
             ' little-endian, so the file must be read as UTF-16, and the declaration written below
             ' names that encoding.
-            Dim XMLWriter As New XmlTextWriter(IniFile, Encoding.Unicode)
+            XMLWriter = New XmlTextWriter(IniFile, Encoding.Unicode)
             With XMLWriter
 
                 ' Indented output puts each Option element on its own line, four spaces under
@@ -762,7 +763,7 @@ Partial Public Module ModXML
                 Next
 
                 ' This list is read with Length rather than Count, so it is an array. If it is
-                ' Nothing the Length call throws, and the Catch below swallows the error. Every
+                ' Nothing the Length call throws, and the Catch below passes the error on. Every
                 ' later option and list is then absent from the file.
                 For i = 0 To INI_DefmyADAttribute.Length - 1
                     .WriteStartElement("Option")
@@ -868,13 +869,15 @@ Partial Public Module ModXML
                 ' after it would be a second top-level element, which XML does not allow in one
                 ' document.
                 .WriteEndElement() ' end of options
-                ' Close flushes the buffered text to disk and releases the file. It runs only when
-                ' no exception occurred on the way here.
+                ' Close flushes the buffered text to disk and releases the file. After an exception
+                ' the Finally below closes the writer instead.
                 .Close()
             End With
 
         Catch ex As Exception
-
+            Throw
+        Finally
+            If XMLWriter IsNot Nothing AndAlso XMLWriter.WriteState <> WriteState.Closed Then XMLWriter.Close()
         End Try
     End Sub
 
