@@ -30,6 +30,7 @@ Partial Public Module ModXML
         ' that the file refers to. A missing file or malformed XML raises from Read below.
         Dim oXmlReader As XmlReader = New XmlTextReader(IniFile) With {.XmlResolver = Nothing}
         Dim sName, sName2 As String, sValue As Object
+        Try
         ' Settings come only from attributes, taken in document order across all elements. A
         ' repeated attribute overwrites a single value and appends again to a list.
         While (oXmlReader.Read())
@@ -1151,7 +1152,7 @@ Partial Public Module ModXML
                                                     ' of the array.
                                                     INI_Version4_strSignatureName(i2 - 1) = Convert.ToString(sValue)
                                                 Catch ex As Exception
-                                                    INI_Version4_strSignatureName(i2 - 1) = ""
+                                                    If INI_Version4_strSignatureName IsNot Nothing AndAlso i2 >= 1 AndAlso i2 <= INI_Version4_strSignatureName.Length Then INI_Version4_strSignatureName(i2 - 1) = ""
                                                 End Try
                                             ElseIf sName2.ToLower.StartsWith("SignatureRFName".ToLower) Then
                                                 Dim i2 As Integer = sName2.Substring(Len("SignatureRFName"))
@@ -1161,7 +1162,7 @@ Partial Public Module ModXML
                                                     ' because only that branch resizes the array.
                                                     INI_Version4_strSignatureRFName(i2 - 1) = Convert.ToString(sValue)
                                                 Catch ex As Exception
-                                                    INI_Version4_strSignatureRFName(i2 - 1) = ""
+                                                    If INI_Version4_strSignatureRFName IsNot Nothing AndAlso i2 >= 1 AndAlso i2 <= INI_Version4_strSignatureRFName.Length Then INI_Version4_strSignatureRFName(i2 - 1) = ""
                                                 End Try
 
 
@@ -1354,8 +1355,10 @@ Partial Public Module ModXML
                     Console.WriteLine("Es folgt ein Kommentar: " + oXmlReader.Value)
             End Select
         End While
-        ' Reached only when the whole file was read without an exception.
+        Finally
+        ' Runs whether or not the read raised an exception, so the file is always closed.
         oXmlReader.Close()
+        End Try
         oXmlReader = Nothing
 
         ' Files at version 4 or lower keep accounts in three parallel arrays. Each slot is
