@@ -469,7 +469,7 @@ Public Class PropertyContainer
                     propertyNameAndUpdateCacheNames.AddRange(_properties.Keys)
                     If _updateCache IsNot Nothing Then
                         For Each key As String In _updateCache.Keys
-                            If Not propertyNameAndUpdateCacheNames.Contains(key) Then
+                            If Not _properties.ContainsKey(key) Then
                                 propertyNameAndUpdateCacheNames.Add(key)
                             End If
                         Next key
@@ -479,7 +479,7 @@ Public Class PropertyContainer
                 propertyNameAndUpdateCacheNames.AddRange(_properties.Keys)
                 If _updateCache IsNot Nothing Then
                     For Each key As String In _updateCache.Keys
-                        If Not propertyNameAndUpdateCacheNames.Contains(key) Then
+                        If Not _properties.ContainsKey(key) Then
                             propertyNameAndUpdateCacheNames.Add(key)
                         End If
                     Next key
