@@ -349,8 +349,8 @@ Namespace Reccurrence
 
         Public Shared Function GetWeekStart(ByVal dateTime As DateTime) As DateTime
             ' This moves back to Monday and drops the time. For example, a Wednesday (DayOfWeek 3)
-            ' gets 1 - 3 = -2 days.
-            Return dateTime.AddDays(1 - CInt(dateTime.DayOfWeek)).Date
+            ' gets -2 days and a Sunday (DayOfWeek 0) gets -6 days.
+            Return dateTime.AddDays(-((CInt(dateTime.DayOfWeek) + 6) Mod 7)).Date
         End Function
 
 
