@@ -218,9 +218,9 @@ Public Class SendMessageAction
         Next
 
         ' Save to path and overwrite existing file with new email
-        Dim mailPath As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "Original_" + Format(Now(), "yyyymmddHHMMss") + ".eml")
-        ' The file name is built from the current time, and an existing file at that path is
-        ' overwritten.
+        Dim mailPath As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "Original_" + Format(Now(), "yyyyMMddHHmmss") + "_" + Guid.NewGuid().ToString("N") + ".eml")
+        ' The file name is built from the current time and a unique id, and an existing file at
+        ' that path is overwritten.
         oMail.SaveAs(mailPath, True)
         Return mailPath
     End Function
