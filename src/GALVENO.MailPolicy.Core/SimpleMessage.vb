@@ -153,6 +153,9 @@ Partial Public Class SimpleMessage
     End Property
 
     Public Function GetHeaders() As List(Of String) Implements IMessage.GetHeaders
+        If _headerPropContainer Is Nothing Then
+            Return New List(Of String)()
+        End If
         Return New List(Of String)(_headerPropContainer.PropertyNames)
     End Function
 
