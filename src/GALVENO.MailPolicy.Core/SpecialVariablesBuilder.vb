@@ -202,7 +202,7 @@ Public Class SpecialVariablesBuilder
         Dim result As New System.Text.StringBuilder
         Dim prevEnd As Integer = 0
         ' "_random" becomes "*" so the loader keeps every candidate the random pick may need.
-        Dim vars = LoadTxtVariables(variables, ((From m As Match In varMatches Select String.Format("{{##{0}}}", m.Groups(1).Value.Replace("_random", "*"))).ToList))
+        Dim vars = LoadTxtVariables(variables, ((From m As Match In varMatches Select String.Format("{{##{0}}}", Regex.Replace(m.Groups(1).Value, "_random", "*", RegexOptions.IgnoreCase))).ToList))
         Do
             If (match.Groups(1).Index <> prevEnd) Then
                 result.Append(source, prevEnd, match.Index - prevEnd)
@@ -213,7 +213,7 @@ Public Class SpecialVariablesBuilder
                 ' Only the placeholder is replaced and the rest of the line stays. AppendLine
                 ' supplies the line break, so one following whitespace character, normally the
                 ' line's own break, is skipped.
-                result.AppendLine(match.Value.Replace("{##" & match.Groups(1).Value & "}", value))
+                result.AppendLine(match.Value.TrimEnd(ControlChars.Cr).Replace("{##" & match.Groups(1).Value & "}", value))
                 If (prevEnd < source.Length) AndAlso Char.IsWhiteSpace(source(prevEnd)) Then
                     prevEnd += 1
                 End If
@@ -247,7 +247,7 @@ Public Class SpecialVariablesBuilder
         Log("Processing special variables for Html.")
         Dim vars = LoadTxtVariables(variables, (From m As Match In varMatches
                                                 Where m.Value.StartsWith("{")
-                                                    Select m.Value.Replace("_random", "*")).ToList)
+                                                    Select Regex.Replace(m.Value, "_random", "*", RegexOptions.IgnoreCase)).ToList)
         ' Parallel to varMatches: tags keep their own text, and placeholders get their value
         ' or Nothing.
         Dim processedValues(varMatches.Count - 1) As String
