@@ -78,13 +78,9 @@ Public Class UserFilterResolver
 			' An empty mask list falls through to the directory checks.
 			For Each mask In userFilter.EmailMasks
 				If mask.Contains("*") Then
-					Dim emailMask As String = mask
-					For Each replaceItem In ReplaceList
-						emailMask = emailMask.Replace(replaceItem.Key, replaceItem.Value)
-					Next
-					' Regex.Match is not anchored, so the pattern may match anywhere inside
-					' the address.
-					Dim r As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(recipientEmail, emailMask, Text.RegularExpressions.RegexOptions.IgnoreCase)
+					Dim emailMask As String = Text.RegularExpressions.Regex.Escape(mask).Replace("\*", ".*?")
+					' The pattern is anchored, so it must match the whole address.
+					Dim r As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(recipientEmail, "^(?:" & emailMask & ")$", Text.RegularExpressions.RegexOptions.IgnoreCase)
 					If r.Success Then
 						Return True
 					End If
@@ -99,7 +95,7 @@ Public Class UserFilterResolver
 
 		Dim adObjectToCompare = recipientAdObject
 		'find recipient in Active Directory
-		If (adObjectToCompare Is Nothing) AndAlso (userFilter.UseADUsers OrElse userFilter.UseADGroups OrElse userFilter.UseADOrgUnits) Then
+		If (adObjectToCompare Is Nothing) AndAlso (userFilter.UseADUsers OrElse userFilter.UseADGroups OrElse userFilter.UseADOrgUnits OrElse userFilter.UseAdditionalFilters) Then
 			adObjectToCompare = adprovider.GetObjectByEmail(recipient.Email)
 			' A recipient that is not in the directory fails the whole filter here. The
 			' additional filters are then never evaluated, even when enabled.
@@ -122,7 +118,7 @@ Public Class UserFilterResolver
 		End If
 
 		'if user from AD compare by groups
-		If (userFilter.UseADGroups) Then
+		If (userFilter.UseADGroups AndAlso adObjectToCompare.MemberOf IsNot Nothing) Then
 			For Each adGroup In userFilter.ADGroups
 				Dim groupDn As String = adGroup.DistinguishedName
 				Dim groupName As String = adGroup.Name
@@ -169,9 +165,9 @@ Public Class UserFilterResolver
 						' The value is everything after the key. It is not trimmed.
 						Dim filterValue As String = filterItem.Substring(functionsTableItem.Key.Length)
 
-						' Filters receive the recipientAdObject argument, not the object
-						' looked up above.
-						If functionsTableItem.Value.Invoke(filterValue, recipient, recipientAdObject, userFilter, adprovider, context) Then
+						' Filters receive the AD object looked up above, or the
+						' recipientAdObject argument when one was passed.
+						If functionsTableItem.Value.Invoke(filterValue, recipient, adObjectToCompare, userFilter, adprovider, context) Then
 							context.MessageReport.Info("Filter {0} match", filterItem)
 							Return True
 						Else
