@@ -140,7 +140,7 @@ Public Module Extensions
             ' The comparison ignores case using the current culture. If keys differ only by
             ' case, the first one met in enumeration order wins.
             If String.Compare(key, propertyName, True) = 0 Then
-                Return dict(key).ToString()
+                Return If(dict(key) Is Nothing, String.Empty, dict(key).ToString())
             End If
         Next
         ' A missing key and an empty value both give String.Empty, so callers cannot tell them
