@@ -28,6 +28,7 @@ Public Class cifilecache
       policy.ChangeMonitors.Add(New HostFileChangeMonitor(filePaths))
 
       ' Fetch the file contents.
+      Try
       If directEncoding IsNot Nothing Then
         ' An explicit encoding takes precedence, and CheckEncoding is then ignored.
         fileContents = File.ReadAllText(sFileToLoad, directEncoding)
@@ -67,6 +68,10 @@ Public Class cifilecache
         End If
 
       End If
+      Catch
+        policy.ChangeMonitors(0).Dispose()
+        Throw
+      End Try
 
       ' If no encoding produced a body, an empty string is cached and returned. A failing disk
       ' read throws before this point, so nothing is cached.
@@ -92,7 +97,12 @@ Public Class cifilecache
 
       ' Fetch the file contents.
 
-      fileContentsArray = File.ReadAllLines(sFileToLoad)
+      Try
+        fileContentsArray = File.ReadAllLines(sFileToLoad)
+      Catch
+        policy.ChangeMonitors(0).Dispose()
+        Throw
+      End Try
 
       cache.Set(sFileToLoad, fileContentsArray, policy)
       returnobject.FromCache = False
@@ -115,7 +125,12 @@ Public Class cifilecache
 
       ' Fetch the file contents.
 
-      fileContentByte = File.ReadAllBytes(sFileToLoad)
+      Try
+        fileContentByte = File.ReadAllBytes(sFileToLoad)
+      Catch
+        policy.ChangeMonitors(0).Dispose()
+        Throw
+      End Try
 
       cache.Set(sFileToLoad, fileContentByte, policy)
       returnobject.FromCache = False
