@@ -1070,7 +1070,7 @@ skipdirection:
         End Select
 
         If iWeek > 0 Then
-            If iDayofWeek > 0 Then
+            If iDayofWeek >= 0 Then
                 ' First to Last with a weekday: dt must be that occurrence in its month, e.g.
                 ' "Second;Tuesday" matches only the month's second Tuesday.
                 OFDate = GetNthDayOfNthWeek(dt, iDayofWeek, iWeek)
@@ -1729,6 +1729,7 @@ skipdirection:
                 Else
                     p_End = InStr(p_Start, str_Source, vbCrLf)
                 End If
+                If p_End = 0 Then p_End = Len(str_Source) + 1
 
                 m_Text = str_Source
                 str_Source = Left(m_Text, p_Start)
@@ -1811,6 +1812,8 @@ skipdirection:
                 If iPos > -1 Then
                     p_Left = str_Source.Substring(0, iPos)
                     p_Right = str_Source.Substring(iPos)
+                    counter = 0
+                    iEndPos = 0
                     For w = p_Left.Length - 1 To 0 Step -1
                         Dim b As String = p_Left.Substring(w, 1)
                         If b = " " Then
@@ -2346,6 +2349,7 @@ skipdirection:
             Case "mailNickname"
                 cUser.MailNickName = cUser.MailNickName.Replace(sFor, STo)
             Case "wWWHomepage"
+                cUser.WWWHomePage = cUser.WWWHomePage.Replace(sFor, STo)
             Case "streetAdress"
                 cUser.StreetAddress = cUser.StreetAddress.Replace(sFor, STo)
             Case "postOfficeBox"
