@@ -732,14 +732,14 @@ Public Class clsReplacements
 
 
         If iNumber > 0 Then
-            If iDay > 0 Then
+            If iDay >= 0 Then
                 ' GetNthDayOfNthWeek returns a date at midnight, so this equality holds only when
                 ' dt has no time of day.
                 If GetNthDayOfNthWeek(dt, iDay, iNumber) = dt Then
                     bRet = True
                 End If
             Else
-                ' Reached when iDay is not above 0, as with "Day". First to Fourth then mean the
+                ' Reached when iDay is below 0, as with "Day". First to Fourth then mean the
                 ' 1st to the 4th of the month, and Last means its final day.
                 Select Case mysFrom.ToLower
                     Case "First".ToLower
@@ -1155,7 +1155,7 @@ Public Class clsReplacements
                     If Not String.IsNullOrEmpty(sAfter) Then
                         aUserGroup = UserGroup(i5).Split(CChar(sAfter))
                     End If
-                    sSearchGroup = sSearchGroup.Substring(sBefore.Length + 1)
+                    sSearchGroup = sSearchGroup.Substring(sBefore.Length + 1, sSearchGroup.Length - sBefore.Length - 1 - sAfter.Length)
                     aUserGroup(0) = aUserGroup(0).Substring(sBefore.Length)
                     If aUserGroup(0).ToLower.EndsWith(sSearchGroup.ToLower) Then
                         bRet = True
@@ -1684,9 +1684,9 @@ Public Class clsReplacements
 
                     If String.IsNullOrEmpty(myxDataValue(2)) Then
                         sRet = sRet.Replace("@@xData" & xDataI.ToString & "x2 ", myxDataValue(2))
+                        sRet = ReplaceInTXT(sRet, "##xData" & xDataI.ToString & "x2")
                     End If
 
-                    sRet = ReplaceInTXT(sRet, "##xData" & xDataI.ToString & "x2")
                     If Not sRet Is Nothing Then
                         sRet = ReplaceHashNumber(sRet, "xData" & xDataI.ToString & "x2", mySettings)
                     End If
@@ -1694,8 +1694,8 @@ Public Class clsReplacements
 
                     If String.IsNullOrEmpty(myxDataValue(1)) Then
                         sRet = sRet.Replace("@@xData" & xDataI.ToString & "x1 ", myxDataValue(1))
+                        sRet = ReplaceInTXT(sRet, "##xData" & xDataI.ToString & "x1")
                     End If
-                    sRet = ReplaceInTXT(sRet, "##xData" & xDataI.ToString & "x1")
                     If Not sRet Is Nothing Then
                         sRet = ReplaceHashNumber(sRet, "xData" & xDataI.ToString & "x1", mySettings)
                     End If
@@ -1703,8 +1703,8 @@ Public Class clsReplacements
 
                     If String.IsNullOrEmpty(myxDataValue(0)) Then
                         sRet = sRet.Replace("@@xData" & xDataI.ToString & "x0 ", myxDataValue(0))
+                        sRet = ReplaceInTXT(sRet, "##xData" & xDataI.ToString & "x0")
                     End If
-                    sRet = ReplaceInTXT(sRet, "##xData" & xDataI.ToString & "x0")
                     If Not sRet Is Nothing Then
                         sRet = ReplaceHashNumber(sRet, "xData" & xDataI.ToString & "x0", mySettings)
                     End If
@@ -1754,6 +1754,7 @@ Public Class clsReplacements
                 Else
                     i2 = InStr(i1, str_Source, sReplaceEnd)
                 End If
+                If i2 = 0 Then i2 = Len(str_Source) + 1
 
                 str1 = str_Source
                 str_Source = Left(str1, i1)
@@ -1839,7 +1840,8 @@ Public Class clsReplacements
                     str2 = str_Source.Substring(ipos)
 
                     Dim ilengthofLeft As Integer
-                    Dim iCutPos As Integer
+                    Dim iCutPos As Integer = 0
+                    idivide = 0
 
                     ' Counts spaces backwards from the marker: for #1 the kept text ends at the
                     ' second space, for #2 at the third. Example: "call me at #1xData7 now" keeps
@@ -1908,7 +1910,8 @@ Public Class clsReplacements
                     str2 = str_Source.Substring(ipos)
 
                     Dim ilengthofLeft As Integer
-                    Dim iCutPos As Integer
+                    Dim iCutPos As Integer = 0
+                    idivide = 0
 
                     For i2 As Integer = str1.Length - 1 To 0 Step -1
                         ' Substring(i2, 1) is a single character, so only a one-character
@@ -2074,6 +2077,7 @@ Public Class clsReplacements
                     End If
                 End If
 
+                If i2 = 0 Then i2 = i1 + Len(str_Var) + 1
                 ' With no break before the token, or a nearer cell start, only the text from the
                 ' token to the end of the cut is removed.
                 If i3 = 0 Then
@@ -2157,6 +2161,7 @@ Public Class clsReplacements
                 ' With no previous \line, or a nearer \intbl, the cut runs from the token through
                 ' the following \line or \cell.
                 If i3 = 0 Then
+                    If i2 = 0 Then i2 = i1 + Len(str_Var) + 1 - str_newLine.Length
                     str3 = Mid(str1, i2 + str_newLine.Length)
 
                     str3 = str_Source & str3
@@ -2165,6 +2170,7 @@ Public Class clsReplacements
                     ' Steps back over the previous \line as well. Example: in "A\line B ##v C\line
                     ' D", i1 = 9 and i3 = 4, so i1 becomes 1 and Left keeps "A". Mid resumes at
                     ' the second \line, and the result is "A\line D".
+                    If i2 = 0 Then i2 = i1 + Len(str_Var) + 1
                     i1 = i1 - i3 - 4
                     str3 = Left(str1, i1)
                     str3 = str3 & Mid(str1, i2)
@@ -2201,7 +2207,7 @@ Public Class clsReplacements
                     If Not String.IsNullOrEmpty(a(0)) Then
                         Dim sSearchValue As String() = a(1).Split("|")
 
-                        Dim isSearchedValue As Boolean
+                        Dim isSearchedValue As Boolean = False
                         Dim bNext As Boolean = True
                         For i2 As Integer = 0 To sSearchValue.Length - 1
                             If bNext = False Then
@@ -2222,7 +2228,9 @@ Public Class clsReplacements
                                     isSearchedValue = True
                                 End If
                             Else
-                                isSearchedValue = DidValueHaveSearchValue(a(0), sSearchValue(i2), cUser)
+                                If DidValueHaveSearchValue(a(0), sSearchValue(i2), cUser) Then
+                                    isSearchedValue = True
+                                End If
                             End If
                             If Debugmode = True Then Log.Trace("AutoAddGroupAtRuntime IsSearchedValue: " & isSearchedValue.ToString & " --- " & a(0) & " --- " & sSearchValue(i2))
                         Next
@@ -2262,7 +2270,11 @@ Public Class clsReplacements
                                 Dim bUserisInGroup As Boolean = True
                                 If a.Length > 4 Then
                                     If Not String.IsNullOrEmpty(a(4)) Then
-                                        bUserisInGroup = FoundUserInGroup(a(4), cUser, mySettings)
+                                        If a(4).StartsWith("<>") Then
+                                            bUserisInGroup = Not FoundUserInGroup(a(4).Substring(2), cUser, mySettings)
+                                        Else
+                                            bUserisInGroup = FoundUserInGroup(a(4), cUser, mySettings)
+                                        End If
                                     End If
                                 End If
                                 If bUserisInGroup = True Then
