@@ -176,6 +176,7 @@ Public Class ADControllerFactory
             Log.Info($"SaveAdControllerCache: Active Directory Cache successfully was saved to {result}.")
         Catch ex As Exception
             Log.[Error](ex, "SaveAdControllerCache: Failed to save Active Directory Cache.")
+            Throw
         End Try
     End Sub
 
