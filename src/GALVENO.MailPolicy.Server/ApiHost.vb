@@ -73,6 +73,7 @@ Public Class ApiHost
             Dim t As Task = PipeChecker(_pipeCheckerCts.Token)
         Catch e As Exception
             CloseTransportAgentService()
+            CloseMessageProcessorService()
             Log.Error(e, "ApiHost failed to start")
             Throw
         End Try
