@@ -68,7 +68,9 @@ Public Class Environment
             Try
                 ' The product's own registry value overrides detection; a major of 0 falls through
                 ' to the Exchange keys.
-                version = New Version(Registry.LocalMachine.OpenSubKey("SOFTWARE\ci solution\MailPolicy").GetValue("ExchangeVersion").ToString)
+                Using productKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\ci solution\MailPolicy")
+                    version = New Version(productKey.GetValue("ExchangeVersion").ToString)
+                End Using
                 If version.Major > 0 Then Return version
             Catch ex As Exception
 
@@ -82,7 +84,9 @@ Public Class Environment
                     subKey = Registry.LocalMachine.OpenSubKey(subKeyPath)
                     For Each key In subKey.GetSubKeyNames()
                         Try
-                            version = New Version(CStr(subKey.OpenSubKey(key).OpenSubKey("HubTransportRole").GetValue("ConfiguredVersion")))
+                            Using keyNode = subKey.OpenSubKey(key), roleKey = keyNode.OpenSubKey("HubTransportRole")
+                                version = New Version(CStr(roleKey.GetValue("ConfiguredVersion")))
+                            End Using
                             Return version
                         Catch ex As Exception
 
@@ -92,6 +96,8 @@ Public Class Environment
 
                 Catch ex As Exception
 
+                Finally
+                    If subKey IsNot Nothing Then subKey.Close()
                 End Try
             Next
 
@@ -100,7 +106,9 @@ Public Class Environment
                 subKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\ExchangeServer")
                 For Each key In subKey.GetSubKeyNames()
                     Try
-                        version = New Version(CType(subKey.OpenSubKey(key).OpenSubKey("Setup").GetValue("MsiProductMajor"), Integer), CType(subKey.OpenSubKey(key).OpenSubKey("Setup").GetValue("MsiProductMinor"), Integer))
+                        Using keyNode = subKey.OpenSubKey(key), setupKey = keyNode.OpenSubKey("Setup")
+                            version = New Version(CType(setupKey.GetValue("MsiProductMajor"), Integer), CType(setupKey.GetValue("MsiProductMinor"), Integer))
+                        End Using
                         Return version
                     Catch ex As Exception
 
@@ -108,6 +116,8 @@ Public Class Environment
                 Next
             Catch ex As Exception
 
+            Finally
+                If subKey IsNot Nothing Then subKey.Close()
             End Try
             Try
                 subKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Exchange\Setup")
@@ -115,6 +125,8 @@ Public Class Environment
                 Return version
             Catch ex As Exception
 
+            Finally
+                If subKey IsNot Nothing Then subKey.Close()
             End Try
             ' Last resort: the file version of ese.dll under the Services install path.
             Try
@@ -123,6 +135,8 @@ Public Class Environment
                 Return version
             Catch ex As Exception
 
+            Finally
+                If subKey IsNot Nothing Then subKey.Close()
             End Try
         Finally
             ' Finally also runs on each Return above, so every successful path fills the cache.
