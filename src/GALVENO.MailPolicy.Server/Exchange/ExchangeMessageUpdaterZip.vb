@@ -588,10 +588,10 @@ Namespace Exchange
                                             propertiesToUpdate.Add(New Independentsoft.Exchange.Property(ItemPropertyPath.Importance, Independentsoft.Exchange.Importance.Low.ToString()))
                                             propertiesToUpdateBackup.Add(New Independentsoft.Exchange.Property(ItemPropertyPath.Importance, Independentsoft.Exchange.Importance.Low.ToString()))
                                         Case "NORMAL"
-                                            propertiesToUpdate.Add(New Independentsoft.Exchange.Property(ItemPropertyPath.Importance, Independentsoft.Exchange.Importance.Low.ToString()))
+                                            propertiesToUpdate.Add(New Independentsoft.Exchange.Property(ItemPropertyPath.Importance, Independentsoft.Exchange.Importance.Normal.ToString()))
                                             propertiesToUpdateBackup.Add(New Independentsoft.Exchange.Property(ItemPropertyPath.Importance, Independentsoft.Exchange.Importance.Normal.ToString()))
                                         Case "HIGH"
-                                            propertiesToUpdate.Add(New Independentsoft.Exchange.Property(ItemPropertyPath.Importance, Independentsoft.Exchange.Importance.Low.ToString()))
+                                            propertiesToUpdate.Add(New Independentsoft.Exchange.Property(ItemPropertyPath.Importance, Independentsoft.Exchange.Importance.High.ToString()))
                                             propertiesToUpdateBackup.Add(New Independentsoft.Exchange.Property(ItemPropertyPath.Importance, Independentsoft.Exchange.Importance.High.ToString()))
                                     End Select
 
@@ -865,7 +865,7 @@ Namespace Exchange
                 Catch ex As Exception
                     ' A failed search returns False without adding to Attempts, unlike the
                     ' not-found case below.
-                    Log.Debug($"Item not found. Attempt {context.Attempts.Count}")
+                    Log.Error(ex, $"Failed to search message. Attempt {context.Attempts.Count}")
 
                     Return False
                 End Try
