@@ -15,6 +15,7 @@ Namespace Exchange
         Dim _nextCheck As DateTime = DateTime.MinValue
         Private _result As Boolean = False
         Private _checking As Boolean = False
+        Private ReadOnly _checkLock As New Object
 
         Sub New(messageSenderFactory As IMessageSenderFactory)
             _messageSenderFactory = messageSenderFactory
@@ -29,6 +30,7 @@ Namespace Exchange
             If Settings.Instance.CheckMaxMinQueue = False Then Return False
 
             'If date is greater that nextCheck - then run thread to check queues...
+            SyncLock _checkLock
             If DateTime.Now > _nextCheck AndAlso Not _checking Then
                 ' Set before the thread starts so that calls arriving meanwhile do not start a
                 ' second check. It is cleared again if the thread cannot be started.
@@ -41,6 +43,7 @@ Namespace Exchange
                     _checking = False
                 End Try
             End If
+            End SyncLock
 
             Return _result
         End Function
