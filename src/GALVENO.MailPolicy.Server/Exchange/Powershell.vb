@@ -708,12 +708,12 @@ Public Class Powershell
         End If
 
         ' Fallback path: the service is stopped and then started by script in myRunSpace, which
-        ' must be non-null and open at this point, e.g. "Stop-Service -Name msexchangetransport".
+        ' must be non-null and open at this point, e.g. "Stop-Service -Name msexchangetransport -Force".
         Using pipeline As Pipeline = myRunSpace.CreatePipeline()
             Dim cmd As New System.Management.Automation.Runspaces.Command("Stop-Service")
             cmd.Parameters.Add("Name", service)
             cmd.Parameters.Add("-Force")
-            pipeline.Commands.AddScript($"Stop-Service -Name {service}")
+            pipeline.Commands.AddScript($"Stop-Service -Name {service} -Force")
             Dim result = pipeline.Invoke()
             ' Each object returned by the script is logged at Debug.
             LogInvoke(result)
