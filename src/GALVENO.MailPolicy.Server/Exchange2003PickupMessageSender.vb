@@ -40,8 +40,8 @@ Friend Class Exchange2003PickupMessageSender
             If buff(0) <> seq(0) Then
                 destination.WriteByte(buff(0))
             Else
-                ' if rest of stream is less in size than the seq size, then copy rest of bytes
-                If (source.Length - source.Position) < seq.Length Then
+                ' if rest of stream is less in size than the rest of the seq after the CR, then copy rest of bytes
+                If (source.Length - source.Position) < seq.Length - 1 Then
                     destination.WriteByte(buff(0))
                     bytesRead = source.Read(seqTest, 0, seq.Length)
                     destination.Write(seqTest, 0, bytesRead)
