@@ -19,6 +19,7 @@ Public Class ExchangeQueueSMTPSender
 
     Private _submitLock As New Object
     Private _session As TcpSession = Nothing
+    Private _sentBatches As Integer = 0
 
 #End Region
 
@@ -58,6 +59,10 @@ Public Class ExchangeQueueSMTPSender
             ' The base name doubles as the queue order key. It is built from the clock to
             ' ten-thousandths of a second.
             Dim fileName = String.Format("{0:yyyyMMddHHmmssffff}", Date.Now)
+            While File.Exists(String.Format("{0}\{1}.hdr", Settings.SmtpSenderPickup, fileName)) OrElse File.Exists(String.Format("{0}\{1}.eml", Settings.SmtpSenderPickup, fileName))
+                System.Threading.Thread.Sleep(1)
+                fileName = String.Format("{0:yyyyMMddHHmmssffff}", Date.Now)
+            End While
 
             Using st As StreamWriter = File.CreateText(String.Format("{0}\{1}.hdr", Settings.SmtpSenderPickup, fileName))
                 'header
@@ -92,7 +97,7 @@ Public Class ExchangeQueueSMTPSender
             End Using
 
             ' Restarts the drain only when the worker has finished. If it is still running, its
-            ' next scan picks up the new files.
+            ' next scan or the restart on completion picks up the new files.
             If _worker.IsBusy = False Then
                 _worker.RunWorkerAsync()
             End If
@@ -107,6 +112,7 @@ Public Class ExchangeQueueSMTPSender
     Private Function GetSession() As TcpSession
         Dim sb As New System.Text.StringBuilder
         Dim session As New TcpSession(_host, _port)
+        Try
         Dim r As String = session.ReceiveString
         Dim res() As String = SmtpParams(r)
 
@@ -167,6 +173,10 @@ Public Class ExchangeQueueSMTPSender
         End If
 
         Return session
+        Catch
+            session.Dispose()
+            Throw
+        End Try
     End Function
 
     Private Sub DoWork(ByVal sender As Object, ByVal e As DoWorkEventArgs)
@@ -217,6 +227,7 @@ Public Class ExchangeQueueSMTPSender
     Private Function TrySend(ByVal hdr As String, ByVal eml As String) As Boolean
         ' Two attempts. A failure disposes the cached session, so the second attempt reconnects
         ' and logs in again. This covers a session the server has dropped since the last message.
+        _sentBatches = 0
         For i = 1 To 2
             Try
                 If _session Is Nothing Then
@@ -247,12 +258,15 @@ Public Class ExchangeQueueSMTPSender
         Dim queue As New List(Of List(Of String))
 
         'Помещаем всех получателей во временный словарь для удаления дубликатов
-        For Each rcpt In prms.Item("TO").Split(New String() {";", " "}, StringSplitOptions.RemoveEmptyEntries)
+        For Each key In New String() {"TO", "CC", "BCC"}
+            If Not prms.ContainsKey(key) Then Continue For
+        For Each rcpt In prms.Item(key).Split(New String() {";", " "}, StringSplitOptions.RemoveEmptyEntries)
             ' Duplicates are detected on the trimmed, lower-cased address. The first spelling seen
             ' is the one sent.
             If Not address.ContainsKey(rcpt.Trim.ToLower) Then
                 address.Add(rcpt.Trim.ToLower, rcpt)
             End If
+        Next
         Next
 
         'Составляем список из пачек адрессатов
@@ -272,10 +286,13 @@ Public Class ExchangeQueueSMTPSender
         Next
 
         'Приступаем к отправке пачки сообщений
+        Dim batchIndex As Integer = 0
         For Each mail In queue
+            batchIndex += 1
             ' The first batch is created before the loop, so it is empty when there are no
             ' recipients. Skipping it avoids a transaction with no RCPT TO.
-            If mail.Count = 0 Then Continue For
+            ' Batches already delivered by an earlier attempt are skipped as well.
+            If mail.Count = 0 OrElse batchIndex <= _sentBatches Then Continue For
 
             ' Every batch is a separate MAIL FROM / RCPT TO / DATA transaction, so the message
             ' body is sent once per batch.
@@ -337,6 +354,7 @@ Public Class ExchangeQueueSMTPSender
             If resp(0) <> "250" Then
                 Throw New System.Exception("Failed to transfer message data.")
             End If
+            _sentBatches = batchIndex
         Next
     End Sub
 
@@ -349,6 +367,11 @@ Public Class ExchangeQueueSMTPSender
             _session.Dispose()
             _session = Nothing
         End If
+        SyncLock _submitLock
+            If e.Error Is Nothing AndAlso _worker.IsBusy = False AndAlso Directory.GetFiles(Settings.SmtpSenderPickup, "*.hdr", SearchOption.TopDirectoryOnly).Length > 0 Then
+                _worker.RunWorkerAsync()
+            End If
+        End SyncLock
     End Sub
 
 #End Region
@@ -495,7 +518,7 @@ Public Class ExchangeQueueSMTPSender
                 Do
                     size = NetworkStream.Read(buff, 0, buff.Length)
                     ms.Write(buff, 0, size)
-                Loop While size = buff.Length
+                Loop While size > 0 AndAlso Not IsCompleteReply(ms.ToArray)
 
                 ms.Flush()
                 Dim answ As String = System.Text.Encoding.ASCII.GetString(ms.ToArray)
@@ -504,6 +527,15 @@ Public Class ExchangeQueueSMTPSender
 
                 Return answ
             End Using
+        End Function
+
+        Private Shared Function IsCompleteReply(ByVal data As Byte()) As Boolean
+            Dim text As String = System.Text.Encoding.ASCII.GetString(data)
+            If Not text.EndsWith(vbCrLf) Then Return False
+            Dim lines = text.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+            If lines.Length = 0 Then Return False
+            Dim last As String = lines(lines.Length - 1)
+            Return last.Length < 4 OrElse last(3) <> "-"c
         End Function
 
         Public Function ReceiveBytes() As Byte()
