@@ -35,12 +35,21 @@ Public Class ExchangeSMTPSender
 				Do
 					readCount = NetworkStream.Read(bts, 0, bts.Length)
 					ms.Write(bts, 0, readCount)
-				Loop While readCount = bts.Length
+				Loop While readCount > 0 AndAlso Not IsCompleteReply(ms)
 				ms.Flush()
 				Dim ret As String = System.Text.Encoding.ASCII.GetString(ms.ToArray)
 				Log("<<:{0}", ret)
 				Return ret
 			End Using
+		End Function
+
+		Private Shared Function IsCompleteReply(ms As IO.MemoryStream) As Boolean
+			Dim text As String = System.Text.Encoding.ASCII.GetString(ms.ToArray)
+			If Not text.EndsWith(vbLf) Then Return False
+			Dim lines() As String = text.Split(New Char() {ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
+			If lines.Length = 0 Then Return False
+			Dim last As String = lines(lines.Length - 1).TrimEnd(ControlChars.Cr)
+			Return last.Length < 4 OrElse last.Chars(3) <> "-"c
 		End Function
 
 		Public Function ReceiveBytes() As Byte()
@@ -132,10 +141,13 @@ Public Class ExchangeSMTPSender
 
 		'ADD DEDUPLICATED RECIPIENTS TO RECIPIENT GROUPS
 		Dim recipients As New Dictionary(Of String, Core.IAddressItem)
-		For Each rcpt In [TO]
-			If Not recipients.ContainsKey(rcpt.Email.Trim.ToLower) Then
-				recipients.Add(rcpt.Email.Trim.ToLower, rcpt)
-			End If
+		For Each rcptList As IEnumerable(Of GALVENO.MailPolicy.Core.IAddressItem) In New IEnumerable(Of GALVENO.MailPolicy.Core.IAddressItem)() {[TO], CC, BCC}
+			If rcptList Is Nothing Then Continue For
+			For Each rcpt In rcptList
+				If Not recipients.ContainsKey(rcpt.Email.Trim.ToLower) Then
+					recipients.Add(rcpt.Email.Trim.ToLower, rcpt)
+				End If
+			Next
 		Next
 
 		groups = New List(Of List(Of Core.IAddressItem))
@@ -171,7 +183,7 @@ Public Class ExchangeSMTPSender
 
 					'2. EHLO
 					Dim AuthLoginSupported As Boolean = False
-					smtpSession.SendLine("EHLO")
+					smtpSession.SendLine("EHLO " & System.Net.Dns.GetHostName())
 					response = smtpSession.ReceiveString
 					For Each s As String In response.Split(New String() {Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
 						If s.Contains("250") AndAlso s.Contains("AUTH") AndAlso s.Contains("LOGIN") Then
@@ -306,7 +318,7 @@ Public Class ExchangeSMTPSender
 				Dim responseParams() As String
 				'2. EHLO
 				Dim AuthLoginSupported As Boolean = False
-				smtpSession.SendLine("EHLO")
+				smtpSession.SendLine("EHLO " & System.Net.Dns.GetHostName())
 				For Each s As String In smtpSession.ReceiveString.Split(New String() {Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
 					If s.Contains("250") AndAlso s.Contains("AUTH") AndAlso s.Contains("LOGIN") Then
 						AuthLoginSupported = True
