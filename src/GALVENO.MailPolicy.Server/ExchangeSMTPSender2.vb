@@ -20,7 +20,7 @@ Public Class ExchangeSMTPSender2
 
 
     ''' <summary>
-    ''' Each batch of To recipients gets its own transaction. On any failure the session is
+    ''' Each batch of recipients gets its own transaction. On any failure the session is
     ''' dropped and the exception propagates, so later batches are not sent. Batches finished
     ''' earlier are not repeated or undone here.
     ''' </summary>
@@ -51,9 +51,20 @@ Public Class ExchangeSMTPSender2
                 End If
                 addresses.Add(i.Email.Trim().ToLower(), i)
             Next
+            For Each extra In New IEnumerable(Of IAddressItem)() {CC, BCC}
+                If extra Is Nothing Then
+                    Continue For
+                End If
+                For Each i In extra
+                    If addresses.ContainsKey(i.Email.Trim().ToLower()) Then
+                        Continue For
+                    End If
+                    addresses.Add(i.Email.Trim().ToLower(), i)
+                Next
+            Next
             Dim gTO As List(Of List(Of IAddressItem)) = New List(Of List(Of IAddressItem))()
             ' Starting with one empty batch means the loop below always has a last batch. With
-            ' no To addresses it stays empty and is skipped, so nothing is sent.
+            ' no addresses it stays empty and is skipped, so nothing is sent.
             gTO.Add(New List(Of IAddressItem)())
 
             For Each a In addresses
@@ -146,6 +157,7 @@ Public Class ExchangeSMTPSender2
                     End If
 
                     sw.StartProcess($"Add {SendToList.Count} recipients")
+                    Dim accepted As Integer = 0
                     For Each s In SendToList
                         ' RcptOptions is appended verbatim after each address, e.g. the NOTIFY
                         ' parameters chosen by the public Submit.
@@ -156,12 +168,19 @@ Public Class ExchangeSMTPSender2
                         End If
                         Dim rao = _session.ReceiveString()
                         Dim rapp = SmtpParams(rao)
-                        ' Any reply other than 250 aborts the whole batch. The remaining
-                        ' addresses in the list are not tried.
-                        If rapp(0) <> "250" Then
+                        ' A permanent 5xx rejection skips that address only. Any other reply
+                        ' besides 250 or 251 aborts the whole batch.
+                        If rapp(0) = "250" OrElse rapp(0) = "251" Then
+                            accepted += 1
+                        ElseIf rapp(0).StartsWith("5") Then
+                            Log.Debug("Recipient {0} rejected. Server response:{1}", s.Email, rao)
+                        Else
                             Throw New Exception($"Failed to add recipient {s.Email}")
                         End If
                     Next
+                    If accepted = 0 Then
+                        Throw New Exception("No recipients accepted.")
+                    End If
                     sw.StartProcess($"Send message data {message.Length} bytes")
                     _session.SendLine("DATA", Nothing)
                     Dim datao = _session.ReceiveString()
@@ -259,8 +278,8 @@ Public Class ExchangeSMTPSender2
             _tc.SendTimeout = 120000
         End Sub
         ''' <summary>
-        ''' Reads in 101-byte chunks and keeps reading only while bytes are already waiting. The
-        ''' result is decoded as ASCII and logged with "&lt;&lt;".
+        ''' Reads in 101-byte chunks and keeps reading while bytes are already waiting or the last
+        ''' reply line is not yet complete. The result is decoded as ASCII and logged with "&lt;&lt;".
         ''' </summary>
         Public Function ReceiveString() As String
             Using ms As New MemoryStream()
@@ -268,7 +287,7 @@ Public Class ExchangeSMTPSender2
                 Do
                     s = NetworkStream.Read(b, 0, b.Length)
                     ms.Write(b, 0, s)
-                Loop While NetworkStream.DataAvailable
+                Loop While s > 0 AndAlso (NetworkStream.DataAvailable OrElse Not IsCompleteReply(ms.ToArray()))
                 ms.Flush()
 
 
@@ -322,6 +341,19 @@ Public Class ExchangeSMTPSender2
         Public Sub CleanLog()
             _sb = New StringBuilder()
         End Sub
+
+        Private Shared Function IsCompleteReply(ByVal data As Byte()) As Boolean
+            Dim text = Encoding.ASCII.GetString(data)
+            If Not text.EndsWith(vbCrLf) Then
+                Return False
+            End If
+            Dim lines = text.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+            If lines.Length = 0 Then
+                Return False
+            End If
+            Dim last = lines(lines.Length - 1)
+            Return last.Length < 4 OrElse last(3) <> "-"c
+        End Function
 
         Public Function GetLog() As String
             Return _sb.ToString()
