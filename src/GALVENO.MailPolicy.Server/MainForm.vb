@@ -80,7 +80,7 @@ Public Class MainForm
           SetupInstaller.Log.Debug("MemberOf is NOTHING for " & u.DistinguishedName)
         End If
 
-        If u.MemberOf.Any(Function(f) f.Contains("Exchange Servers")) = False Then
+        If u.MemberOf Is Nothing OrElse u.MemberOf.Any(Function(f) f.Contains("Exchange Servers")) = False Then
           MsgBox("User is not member of ""Exchange Servers"" group", MsgBoxStyle.Critical, "AD Error")
           Exit Sub
         End If
@@ -160,10 +160,7 @@ Public Class MainForm
             ' entry wins.
             For Each m_objItem As Object In .ReturnValues
               Try
-                Dim m_objEntry As DirectoryServices.DirectoryEntry
-
-
-                m_objEntry = New DirectoryServices.DirectoryEntry(m_objItem)
+                Using m_objEntry As New DirectoryServices.DirectoryEntry(m_objItem)
 
 
                 User = CStr(m_objEntry.Properties("sAMAccountName")(0))
@@ -173,6 +170,7 @@ Public Class MainForm
                                      CStr(m_objEntry.Properties("distinguishedName").Value).ToUpper.Split(New String() {","}, StringSplitOptions.RemoveEmptyEntries) _
                                      .Where(Function(f As String) f.Contains("DC=")) _
                                      .Select(Function(f) f.Replace("DC=", "")).ToArray)
+                End Using
 
               Catch ex As Exception
                 MessageBox.Show(ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
