@@ -49,6 +49,7 @@ Public Class MainService
 
     Private Sub DelayedStart()
         Using New Stopwatcher(Sub(f) Log.Debug("Startup time: {0:0.00}", f.TotalSeconds))
+            Try
             ConfigureLog()
             ' The shared logger was created before logging was configured, so it is fetched
             ' again to pick up the new configuration.
@@ -72,7 +73,6 @@ Public Class MainService
             ' message.
             AddressItem.AddEmailParser(AddressOf MimeAddressItem.ParseAddressItem)
 
-            Try
                 Dim apihostUrl As String = "http://localhost:32345/"
                 _appHost.Init()
                 _appHost.Start(apihostUrl)
@@ -134,18 +134,23 @@ Public Class MainService
             Log.Debug(ex, "Wait starup thread failed")
         End Try
 
-        ' One shared Try. If any call throws, the calls after it are skipped. The API host
+        ' Each call is guarded on its own, so one failure does not skip the rest. The API host
         ' stops first, so no new requests arrive while processing shuts down.
-        Try
-            _appHost.[Stop]()
-            _messageProcessorManager.Stop()
-            _messageProcessorProvider.[Stop]()
-            _messageUpdaterService.Stop()
-            TryStopMessageUpdaterService()
-        Catch
-        End Try
+        StopComponent("api host", Sub() _appHost.[Stop]())
+        StopComponent("message processor manager", Sub() _messageProcessorManager.Stop())
+        StopComponent("message processor provider", Sub() _messageProcessorProvider.[Stop]())
+        StopComponent("message updater", Sub() _messageUpdaterService.Stop())
+        TryStopMessageUpdaterService()
 
         ServiceState = ServiceControllerStatus.Stopped
+    End Sub
+
+    Private Sub StopComponent(name As String, action As System.Action)
+        Try
+            action()
+        Catch ex As Exception
+            Log.[Error](ex, "Failed to stop " & name)
+        End Try
     End Sub
 
 
