@@ -74,7 +74,7 @@ Public Class MessageFactory
     ''' that produce the same timestamp string overwrite each other's files.
     ''' </summary>
     Public Shared Sub FullLog(ByVal msg As IMessage, origStream As IO.MemoryStream, ByVal directoryName As String)
-        Dim finalFolder As String = String.Format("{0}\{1}\{2}", Settings.ProgramDataPath, directoryName, Date.Now.ToString("yyyy-MM-dd hh-mm-ss fff"))
+        Dim finalFolder As String = String.Format("{0}\{1}\{2}", Settings.ProgramDataPath, directoryName, Date.Now.ToString("yyyy-MM-dd HH-mm-ss fff"))
         If IO.Directory.Exists(finalFolder) = False Then IO.Directory.CreateDirectory(finalFolder)
         Using txtSw As New IO.StreamWriter(IO.File.Create(String.Format("{0}\TextBody.txt", finalFolder)))
             txtSw.Write(msg.TxtBody)
