@@ -141,6 +141,7 @@ Public Class MessageProcessor
     Private _adExchangeServer As ADExchangeServer
     Private _threadPool As AbortableThreadPool
     Private Shared MessageReportQueue As Integer = 0
+    Private Shared MessageReportQueueLock As New Object
     ''' <summary>
     ''' Shared by all instances and guarded by SyncLock on the list itself. Entries older than five
     ''' minutes are pruned at the start of each message.
@@ -303,6 +304,7 @@ Public Class MessageProcessor
             ' and the sender list off: 3 → 2, then 2 → 1, then the third message sees 1, is
             ' marked, drops to 0 and the counter resets to 3. So every third message is marked. A
             ' value of 0 or less never marks a message.
+            SyncLock MessageReportQueueLock
             If SettingsProvider.ReportOnlySendersEnabled Then
                 Dim foundSender As Boolean = False
                 For Each reportOnlySender In SettingsProvider.ReportOnlySenders
@@ -311,14 +313,14 @@ Public Class MessageProcessor
                         Exit For
                     End If
                 Next
-                ' In this branch the counter changes only when it is exactly 1. With
+                ' In this branch only messages from listed senders count the counter down. With
                 ' ReportPerMessage = 1, every message from a listed sender is marked, and messages
                 ' from other senders never are.
                 If foundSender Then
                     If MessageReportQueue = 1 Then
                         MessageTracker.SetItemProperty(info.ProcessId, Properties.ForceReportSend, True)
-                        MessageReportQueue = MessageReportQueue - 1
                     End If
+                    MessageReportQueue = MessageReportQueue - 1
                 End If
             Else
                 If MessageReportQueue = 1 Then
@@ -329,6 +331,7 @@ Public Class MessageProcessor
 
             ' Reloading here picks up a changed ReportPerMessage at the next wrap-around.
             If MessageReportQueue <= 0 Then MessageReportQueue = SettingsProvider.ReportPerMessage
+            End SyncLock
 
             MessageTracker.ProcessTimer(info.ProcessId).StartProcess("queue to process")
             Dim item As WorkItem = _threadPool.QueueUserWorkItem(AddressOf ProcessMessageProc, info, False)
@@ -416,7 +419,7 @@ Public Class MessageProcessor
         contentTypeString = DirectCast(message, MimeMessage).MimeDocument.RootPart.ContentType
 
         For Each type In contentTypeSearch
-            If messageClassString.ToLower.Contains(type) Then
+            If contentTypeString.ToLower.Contains(type) Then
                 Return True
             End If
         Next
@@ -455,11 +458,11 @@ checkHeaders:
     End Function
 
     ''' <summary>
-    ''' When messageClass has no asterisk, this is an exact, case-insensitive comparison with
-    ''' messageClassPattern.
+    ''' When messageClassPattern has no asterisk, this is an exact, case-insensitive comparison with
+    ''' messageClass.
     ''' </summary>
     Public Shared Function MessageClassContains(ByVal messageClass As String, ByVal messageClassPattern As String) As Boolean
-        If Not messageClass.Contains("*") Then
+        If Not messageClassPattern.Contains("*") Then
             Return String.Compare(messageClass, messageClassPattern, True) = 0
         Else
             ' Dots in the pattern are escaped and each asterisk becomes ".+?". So "IPM.Note.*"
@@ -840,7 +843,7 @@ tnef:
             If sender.NativeAddressType = "legacyExchangeDN" Then report.WriteGeneralInfo("Sender legasyExchangeDN", sender.NativeAddress)
             Dim recipientsText As String = ""
             For Each recipient In recipients
-                recipientsText &= String.Format("{0}", recipient.NativeAddress)
+                recipientsText &= String.Format(If(recipientsText = "", "{0}", "; {0}"), recipient.NativeAddress)
             Next
             report.WriteGeneralInfo("Recipients", recipientsText)
             MessageTracker.ProcessTimer(info.ProcessId).StartProcess("recognise sender")
@@ -975,7 +978,7 @@ tnef:
                             If postAction.IsRecipientRelated Then addAction = True
                             If postAction.IsContentRelated AndAlso postAction.MessageVersion <> existingAction.MessageVersion Then addAction = True
                         End If
-                        If addAction Then Exit For
+                        If Not addAction Then Exit For
                     Next
                     If addAction Then postActions.Add(postAction)
                 Next
@@ -1425,7 +1428,9 @@ tnef:
                 Log.Debug("Entry {0} is not found", emailOrLogonName)
                 Return False
             End If
-            directoryObject = ADObject.GetObject(entry)
+            Using entry
+                directoryObject = ADObject.GetObject(entry)
+            End Using
             If TypeOf directoryObject Is ADOrganizationalPerson Then
                 address = New AddressItem(DirectCast(directoryObject, ADOrganizationalPerson).Mail)
             ElseIf TypeOf directoryObject Is ADGroup Then
