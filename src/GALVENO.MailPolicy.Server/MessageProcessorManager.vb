@@ -91,14 +91,16 @@ Public Class MessageProcessorManager
 
     Public Sub [Stop]() Implements IMessageProcessorManager.Stop
         state = ServiceProcess.ServiceControllerStatus.StopPending
-        For Each processor As MessageProcessor2 In _processors
-            processor.Stop()
-        Next
-        For Each processor As MessageProcessor2 In _oldProcessors
-            processor.Stop()
-        Next
-        _processors.Clear()
-        _oldProcessors.Clear()
+        SyncLock _processors
+            For Each processor As MessageProcessor2 In _processors
+                processor.Stop()
+            Next
+            For Each processor As MessageProcessor2 In _oldProcessors
+                processor.Stop()
+            Next
+            _processors.Clear()
+            _oldProcessors.Clear()
+        End SyncLock
         ' The argument is in seconds. The worker is polled every 500 ms for up to 200 seconds
         ' before it is disposed.
         SafeDestroyFinalizer(200)
@@ -385,8 +387,8 @@ Public Class MessageProcessorManager
                 reportMessage.SetHeaderValue("Subject", "GALVENO-Mail-Policy message report")
                 reportMessage.SetHeaderValue("TO", reportTo.Email)
                 reportMessage.SetHeaderValue("FROM", $"""GALVENO-Mail-Policy Message Report"" <{Settings.Instance.ReportFromEmail}>")
-                report.WriteGeneralInfoFormat("Start time", "{0:yyyy-MM-dd hh-mm-ss-fff}", _messageTracker.GetItemPropertyAs(Of Date)(processID, "StartProcessTime"))
-                report.WriteGeneralInfoFormat("End time", "{0:yyyy-MM-dd hh-mm-ss-fff}", _messageTracker.GetItemPropertyAs(Of Date)(processID, "EndProcessTime"))
+                report.WriteGeneralInfoFormat("Start time", "{0:yyyy-MM-dd HH-mm-ss-fff}", _messageTracker.GetItemPropertyAs(Of Date)(processID, "StartProcessTime"))
+                report.WriteGeneralInfoFormat("End time", "{0:yyyy-MM-dd HH-mm-ss-fff}", _messageTracker.GetItemPropertyAs(Of Date)(processID, "EndProcessTime"))
                 ' Counted after the id is built, so a later report for the same message gets a
                 ' different seed.
                 IncrementMessageSentCount(processID)
