@@ -64,33 +64,43 @@ Public Class MessageProcessorProvider
 
 		Dim n As Integer = Settings.Instance.QueueCount
 
-		For i As Integer = 1 To n
-			Dim mp As MessageProcessor = Autofac.ResolutionExtensions.Resolve(Of MessageProcessor)(AutofacHostBuilderConfigurator.LifetimeScope)
-			mp.Name = String.Format("MessageProcessor#{0}", i)
-			_processors.Add(mp)
-			Log.Debug("Adding message processor {0} to queue", mp.Name)
-		Next
+		SyncLock _processors
+			For i As Integer = 1 To n
+				Dim mp As MessageProcessor = Autofac.ResolutionExtensions.Resolve(Of MessageProcessor)(AutofacHostBuilderConfigurator.LifetimeScope)
+				mp.Name = String.Format("MessageProcessor#{0}", i)
+				_processors.Add(mp)
+				Log.Debug("Adding message processor {0} to queue", mp.Name)
+			Next
 
-		For Each mp In _processors
-			mp.Start()
-		Next
+			For Each mp In _processors
+				mp.Start()
+			Next
+		End SyncLock
 
 		state = System.ServiceProcess.ServiceControllerStatus.Running
+
+		SyncLock _finalizerQueue
+			If _finalizerQueue.Count > 0 AndAlso Not _finalizeWorker.IsBusy Then
+				_finalizeWorker.RunWorkerAsync()
+			End If
+		End SyncLock
 	End Sub
 
 	Public Sub [Stop]() Implements IMessageProcessorProvider.Stop
 		state = System.ServiceProcess.ServiceControllerStatus.StopPending
 
-		For Each mp In _processors
-			mp.Stop()
-		Next
+		SyncLock _processors
+			For Each mp In _processors
+				mp.Stop()
+			Next
 
-		For Each mp In _oldProcessors
-			mp.Stop()
-		Next
+			For Each mp In _oldProcessors
+				mp.Stop()
+			Next
 
-		_processors.Clear()
-		_oldProcessors.Clear()
+			_processors.Clear()
+			_oldProcessors.Clear()
+		End SyncLock
 
 		' Waits, polling every 500 ms, until the finalizer worker is idle before reporting
 		' Stopped.
@@ -160,16 +170,20 @@ Public Class MessageProcessorProvider
             If _finalizedItems Mod 10 = 0 Then
                 Log.Debug("Finalize queue:{0}; ItemQueue:{1}", _finalizerQueue.Count, _messageTracker.Count)
             End If
-        End SyncLock
 
-        ' RunWorkerAsync throws on a busy worker, so it is started only when idle.
-        If Not _finalizeWorker.IsBusy Then
-            _finalizeWorker.RunWorkerAsync()
-        End If
+            ' RunWorkerAsync throws on a busy worker, so it is started only when idle.
+            If Not _finalizeWorker.IsBusy Then
+                _finalizeWorker.RunWorkerAsync()
+            End If
+        End SyncLock
     End Sub
 
     Private Sub _finalizeWorker_DoWork(sender As Object, e As DoWorkEventArgs) Handles _finalizeWorker.DoWork
         While _finalizerQueue.Count > 0
+            If _finalizeWorker.CancellationPending Then
+                e.Cancel = True
+                Exit While
+            End If
             Dim processId As String = String.Empty
             ' Created on the worker thread on first need, and again after a run that ended in
             ' error.
@@ -211,6 +225,12 @@ Public Class MessageProcessorProvider
             ' Drops the sender so the next run gets a new one.
             _messageReportSender = Nothing
         End If
+
+        SyncLock _finalizerQueue
+            If e.Error Is Nothing AndAlso Not e.Cancelled AndAlso state <> System.ServiceProcess.ServiceControllerStatus.StopPending AndAlso _finalizerQueue.Count > 0 AndAlso Not _finalizeWorker.IsBusy Then
+                _finalizeWorker.RunWorkerAsync()
+            End If
+        End SyncLock
 
         HealthMonitor.ClearResourcesIfNeeded()
     End Sub
@@ -269,7 +289,7 @@ Public Class MessageProcessorProvider
                 reportMessage.SetHeaderValue("TO", atemp.Email)
                 reportMessage.SetHeaderValue("FROM", $"""GALVENO-Mail-Policy Message Report"" <{Settings.Instance.ReportFromEmail}>")
 
-                report.WriteGeneralInfoFormat("Start time", "{0:yyyy-MM-dd hh-mm-ss-fff}", _messageTracker.GetItemPropertyAs(Of DateTime)(processID, "StartProcessTime"))
+                report.WriteGeneralInfoFormat("Start time", "{0:yyyy-MM-dd HH-mm-ss-fff}", _messageTracker.GetItemPropertyAs(Of DateTime)(processID, "StartProcessTime"))
 
                 IncrementMessageSentCount(processID)
 
