@@ -228,7 +228,8 @@ Public Class MessageProcessorService
         response = _messageProcessor.ProcessMessage(request)
       End Using
     Catch ex As Exception
-      ' The exception is not logged or rethrown. The caller sees only the Error state.
+      ' The exception is logged and not rethrown. The caller sees only the Error state.
+      _log.Error(ex, "Failed to process message")
       response.State = ProcessState.Error
     Finally
       Dim removedDate As DateTime
