@@ -42,8 +42,6 @@ Public Class MessageUpdaterService
                 Exit While
             End If
 
-            Dim success As Boolean = True
-
             ' Items finished in the previous pass are cleaned up here: reported, error logged,
             ' directory deleted and removed from the work list.
             For Each item In completed
@@ -64,17 +62,17 @@ Public Class MessageUpdaterService
                     If Directory.Exists(item.Context.UpdaterPath) Then
                         Directory.Delete(item.Context.UpdaterPath, True)
                     End If
-
-                    UpdaterWorkItems.Remove(item)
                 Catch ex As Exception
-                    success = False
+                    updateLog.Error(ex, "Failed to clean up updater directory")
+                Finally
+                    UpdaterWorkItems.Remove(item)
                 End Try
 
             Next
 
-            ' If any cleanup threw, the whole list is kept and every item in it is cleaned up
-            ' again next pass.
-            If success Then completed.Clear()
+            ' Each item is cleaned up once; a failed cleanup is logged and the item is dropped
+            ' from the work list.
+            completed.Clear()
 
             ' Queued items are moved under the lock, so callers never touch UpdaterWorkItems
             ' while it is iterated.
@@ -135,9 +133,10 @@ Public Class MessageUpdaterService
                                 End If
                             End If
                         Catch ex As Exception
-                            ' An exception changes neither Attempts nor NextTry, so the item
-                            ' is tried again on the next pass.
+                            ' An exception counts as a failed attempt and uses the same backoff.
                             item.Context.Log.Error(ex, "Failed to update")
+                            item.Attempts += 1
+                            item.NextTry = Date.Now.AddSeconds(item.Attempts * 20)
                         Finally
                             NLog.MappedDiagnosticsContext.Set("messageID", String.Empty)
                         End Try
@@ -192,7 +191,7 @@ Public Class MessageUpdaterService
             report.WriteGeneralInfoFormat("Start time", "{0:yyyy-MM-dd hh-mm-ss-fff}", item.StartTime)
             report.WriteGeneralInfoFormat("End time", "{0:yyyy-MM-dd hh-mm-ss-fff}", item.NextTry)
             item.Context.Properties.ToList.ForEach(Sub(v)
-                                                       report.WriteGeneralInfoFormat(v.Key, CStr(v.Value))
+                                                       report.WriteGeneralInfoFormat(v.Key, "{0}", CStr(v.Value))
                                                    End Sub)
             report.Title = "Sent Items Update Report"
 
