@@ -33,7 +33,13 @@ Module MimeExtensions
         Dim i As Integer = 0
         While i < headers.Length
             Dim header As Microsoft.Exchange.Data.Mime.Header = headers(i)
-            Return header.Value
+            If header.Value IsNot Nothing Then
+                Return header.Value
+            End If
+            If TypeOf header Is Microsoft.Exchange.Data.Mime.AddressHeader Then
+                Return MimeMessage.ParseAddressHeader(DirectCast(header, Microsoft.Exchange.Data.Mime.AddressHeader))
+            End If
+            Return String.Empty
         End While
         Return String.Empty
     End Function
