@@ -260,12 +260,12 @@ Public Class RuleProcessor
                                         End Using
                                         ' A changed message gets a new version key, so cached
                                         ' steps from the old content no longer match. For example,
-                                        ' version "v1" after action 7 becomes "v17". A
+                                        ' version "v1" after action 7 becomes "v1/7". A
                                         ' recipient-related action also appends the recipient's
                                         ' email, so each recipient gets a distinct version.
                                         If _actionResult = ActionResult.MessageChanged Then
-                                            context.MessageVersion = context.MessageVersion & action.Id
-                                            If action.IsRecipientRelated Then context.MessageVersion = context.MessageVersion & context.CurrentRecipient.Address.Email
+                                            context.MessageVersion = context.MessageVersion & "/" & action.Id
+                                            If action.IsRecipientRelated Then context.MessageVersion = context.MessageVersion & "/" & context.CurrentRecipient.Address.Email
                                         End If
                                         ' macroWasUsed is set for the whole call and never resets.
                                         ' After any recipient-related action runs, no later action
