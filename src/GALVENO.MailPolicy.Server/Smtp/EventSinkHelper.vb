@@ -17,7 +17,11 @@ Namespace Smtp
             pStartInfo.Arguments = String.Format("/state {0} {1}", QuoteArgument(sinkName), QuoteArgument(sinkClass))
 
             ' ReadToEnd waits until the tool closes its output.
-            Dim result As String = Process.Start(pStartInfo).StandardOutput.ReadToEnd()
+            Dim result As String
+            Using proc As Process = Process.Start(pStartInfo)
+                result = proc.StandardOutput.ReadToEnd()
+                proc.WaitForExit()
+            End Using
 
             ' Output that starts with neither word, including empty output, is treated as a
             ' failure.
