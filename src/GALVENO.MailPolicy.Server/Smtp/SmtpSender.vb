@@ -72,13 +72,13 @@ Namespace Smtp
 			Public Function ReceiveString() As String
 				Using ms As New IO.MemoryStream()
 					' VB sizes the array by upper bound, so the buffer holds 1001 bytes; reading
-					' stops after the first read shorter than that.
+					' stops once a complete reply has arrived or the connection closes.
 					Dim buff(1000) As Byte
 					Dim count As Integer
 					Do
 						count = Me.NetworkStream.Read(buff, 0, buff.Length)
 						ms.Write(buff, 0, count)
-					Loop While count = buff.Length
+					Loop While count > 0 AndAlso Not IsCompleteReply(ms)
 
 
 					ms.Flush()
@@ -88,6 +88,15 @@ Namespace Smtp
 
 					Return res
 				End Using
+			End Function
+
+			Private Shared Function IsCompleteReply(ms As IO.MemoryStream) As Boolean
+				Dim reply As String = Text.Encoding.ASCII.GetString(ms.ToArray())
+				If Not reply.EndsWith(vbCrLf) Then Return False
+				Dim lines() As String = reply.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+				If lines.Length = 0 Then Return False
+				Dim last As String = lines(lines.Length - 1)
+				Return last.Length < 4 OrElse last(3) <> "-"c
 			End Function
 
 			''' <summary>
@@ -213,11 +222,21 @@ Namespace Smtp
 		''' <param name = "BCC">List of BCC message items.</param>
 		''' <param name = "RcptOptions">Options appended to each RCPT TO command.</param>
 		Public Sub Submit(message() As Byte, sender As IAddressItem, [TO] As IEnumerable(Of IAddressItem), CC As IEnumerable(Of IAddressItem), BCC As IEnumerable(Of IAddressItem), RcptOptions As String)
-			'Create recipients dictionary from TO recipients.
+			'Create recipients dictionary from TO, CC and BCC recipients.
 			Dim rciprecipients As New Dictionary(Of String, IAddressItem)()
 			For Each addr As IAddressItem In [TO]
 				If Not rciprecipients.ContainsKey(addr.Email.Trim().ToLower()) Then rciprecipients.Add(addr.Email.Trim().ToLower(), addr)
 			Next
+			If CC IsNot Nothing Then
+				For Each addr As IAddressItem In CC
+					If Not rciprecipients.ContainsKey(addr.Email.Trim().ToLower()) Then rciprecipients.Add(addr.Email.Trim().ToLower(), addr)
+				Next
+			End If
+			If BCC IsNot Nothing Then
+				For Each addr As IAddressItem In BCC
+					If Not rciprecipients.ContainsKey(addr.Email.Trim().ToLower()) Then rciprecipients.Add(addr.Email.Trim().ToLower(), addr)
+				Next
+			End If
 
 
 			Dim recipientsLists As New List(Of List(Of IAddressItem))()
@@ -252,8 +271,11 @@ Namespace Smtp
 						End If
 						Dim shouldAuthenticate As Boolean = False
 
-						tcp.SendLine("EHLO")
+						tcp.SendLine("EHLO " & Net.Dns.GetHostName())
 						response = tcp.ReceiveString()
+						If Not response.StartsWith("250") Then
+							Throw New Exception("Exchange SMTP rejected EHLO. Server response:" + response)
+						End If
 
 						Dim capabilities() As String = response.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
 						For Each capability As String In capabilities
@@ -464,7 +486,13 @@ Namespace Smtp
 
 					Dim response() As String
 					Dim shouldAuthenticate As Boolean = False
-					tcp.SendLine("EHLO")
+					tcp.SendLine("EHLO " & Net.Dns.GetHostName())
+
+					response = SmtpParams(tcp.ReceiveString())
+
+					If Not response(0).Contains("250") Then
+						Throw New System.Exception("Failed to greet server")
+					End If
 
 					tcp.SendLine(String.Format("MAIL FROM:<{0}>", "info@sender.example"))
 
