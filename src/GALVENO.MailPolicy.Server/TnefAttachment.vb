@@ -200,7 +200,7 @@ Friend Class TnefAttachment
             ' property, and AttachSize then reads 0.
             DeleteProperty(TnefPropertyId.AttachData)
             If Not value Is Nothing Then
-                SetProperty(TnefAttributeTag.Attachment, TnefPropertyTag.AttachDataBin, value)
+                SetProperty(TnefAttributeTag.AttachData, TnefPropertyTag.AttachDataBin, value)
             End If
             Me.MakeDirty()
         End Set
