@@ -5,8 +5,9 @@ Imports System.Text
 Public Class clsCISignXML
 
     Public Shared Function XMLWriterCISign(ByVal IniFile As String, ByVal settings As clsCISignSettings) As Boolean
+        Dim writer As XmlTextWriter = Nothing
         Try
-            Dim writer As XmlTextWriter = New XmlTextWriter(IniFile, System.Text.Encoding.Unicode)
+            writer = New XmlTextWriter(IniFile, System.Text.Encoding.Unicode)
             With writer
                 .Formatting = Formatting.Indented
                 .Indentation = 4
@@ -746,6 +747,7 @@ Public Class clsCISignXML
                 .Close()
             End With
         Catch ex As Exception
+            If writer IsNot Nothing Then writer.Close()
             Return False
         End Try
         Return True
@@ -778,6 +780,7 @@ Public Class clsCISignXML
         Dim reader As XmlReader
         reader = New XmlTextReader(IniFile) With {.XmlResolver = Nothing}
         With reader
+            Try
 
             Do While .Read
                 Select Case .NodeType
@@ -1920,7 +1923,9 @@ Public Class clsCISignXML
                 End Select
             Loop
 
+            Finally
             .Close()
+            End Try
         End With
 
         If settings.INI_Version <= 4 Then
