@@ -10,12 +10,13 @@ Module modXML5
     ''' shape MPSettingsPathXMLReader searches for.
     ''' </summary>
     Public Sub MPSettingsPathXMLWriter(ByVal IniFile As String, ByVal sSettingslocation As String)
+        Dim xmlWriter As XmlTextWriter = Nothing
         Try
             Dim objUnicodeEncoding As System.Text.UnicodeEncoding = New System.Text.UnicodeEncoding
 
             ' An existing file is overwritten. UnicodeEncoding makes the file UTF-16, and the XML
             ' declaration says so.
-            Dim xmlWriter As New XmlTextWriter(IniFile, objUnicodeEncoding)
+            xmlWriter = New XmlTextWriter(IniFile, objUnicodeEncoding)
             ' XML-Writer Intention
             With xmlWriter
                 .Formatting = Formatting.Indented
@@ -36,6 +37,12 @@ Module modXML5
                 .Close()
             End With
         Catch ex As Exception
+            If xmlWriter IsNot Nothing Then
+                Try
+                    xmlWriter.Close()
+                Catch
+                End Try
+            End If
             Throw New Exception(ex.Message)
         End Try
     End Sub
@@ -51,6 +58,7 @@ Module modXML5
         Dim feldwert As String
 
         ' Lesen des XML-Dokumentes - Übergabe des Filenamens und die dazugehörende XML-Baumstruktur
+        Try
         While (xmlr.Read())
             ' Elementtyp lesen
             Select Case xmlr.NodeType
@@ -90,7 +98,9 @@ Module modXML5
                 Case XmlNodeType.Comment
             End Select
         End While
-        xmlr.Close()
+        Finally
+            xmlr.Close()
+        End Try
         xmlr = Nothing
 
         ' This is reached when no Option element carries SettingsLocation, so callers get an empty
