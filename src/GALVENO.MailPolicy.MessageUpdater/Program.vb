@@ -150,12 +150,13 @@ Public Class Program
             si.UseShellExecute = False
             si.RedirectStandardOutput = True
 
-            Dim proc = Process.Start(si)
-            ' All output is read before waiting for exit. A child that fills the redirected
-            ' output pipe would otherwise block while this process waits forever.
-            output = proc.StandardOutput.ReadToEnd()
-            proc.WaitForExit()
-            Return proc.ExitCode
+            Using proc = Process.Start(si)
+                ' All output is read before waiting for exit. A child that fills the redirected
+                ' output pipe would otherwise block while this process waits forever.
+                output = proc.StandardOutput.ReadToEnd()
+                proc.WaitForExit()
+                Return proc.ExitCode
+            End Using
         Catch ex As Exception
             Throw
         End Try
