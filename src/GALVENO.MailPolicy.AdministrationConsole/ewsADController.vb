@@ -810,7 +810,7 @@ Public Class ewsADController
         Search = New DirectorySearcher
         Search.PageSize = 9000
 
-        WriteToEventLog(String.Format("GetExchangeServerVersionbyServername - DE:", Entry.Path))
+        WriteToEventLog(String.Format("GetExchangeServerVersionbyServername - DE: {0}", Entry.Path))
 
         Search.SearchRoot = Entry
         Search.Filter = "(&(objectClass=msExchExchangeServer)(name=" & EscapeLdapFilterValue(Servername) & "))"
@@ -853,7 +853,7 @@ Public Class ewsADController
 
         Entry = configurationADEntry
 
-        WriteToEventLog(String.Format("GetAllExchangeServers - DE:", Entry.Path))
+        WriteToEventLog(String.Format("GetAllExchangeServers - DE: {0}", Entry.Path))
 
         Search = New DirectorySearcher
         Search.PageSize = 9000
