@@ -88,11 +88,10 @@ Module modEventLog
                 If Not LogFile = String.Empty AndAlso ForceDebug Then
                     Try
                         Dim fi As New System.IO.FileInfo(LogFile)
-                        Dim sw As IO.StreamWriter
-                        sw = fi.AppendText
-                        sw.Write(EventType.ToString & " | " & Now & " (" & watch.ElapsedTicks & " - " & watch.ElapsedMilliseconds & ") | " & CurrentUser.sAMAccountName & " | " & Entry)
-                        sw.Write(Environment.NewLine)
-                        sw.Close()
+                        Using sw As IO.StreamWriter = fi.AppendText
+                            sw.Write(EventType.ToString & " | " & Now & " (" & watch.ElapsedTicks & " - " & watch.ElapsedMilliseconds & ") | " & CurrentUser.sAMAccountName & " | " & Entry)
+                            sw.Write(Environment.NewLine)
+                        End Using
                     Catch ex As Exception
                     End Try
 
@@ -136,15 +135,14 @@ Module modEventLog
         If Not LogFile = String.Empty Then
             Try
                 Dim fi As New System.IO.FileInfo(LogFile)
-                Dim sw As IO.StreamWriter
-                sw = fi.AppendText
+                Using sw As IO.StreamWriter = fi.AppendText
 
-                For i = 0 To sLog.Count - 1
-                    sw.Write(sLog.Item(i))
-                    sw.Write(Environment.NewLine)
-                Next
+                    For i = 0 To sLog.Count - 1
+                        sw.Write(sLog.Item(i))
+                        sw.Write(Environment.NewLine)
+                    Next
 
-                sw.Close()
+                End Using
             Catch ex As Exception
             End Try
 
