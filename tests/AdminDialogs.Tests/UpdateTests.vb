@@ -24,8 +24,10 @@ Public Class UpdateTests
         Return shown
     End Function
 
-    <Fact>
-    Public Sub DownloadsTheZipAndUnpacksItIntoTheProgramFolder()
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub DownloadsTheZipAndUnpacksItIntoTheProgramFolder(chunked As Boolean)
         Dim zipBytes As Byte()
         Using ms As New MemoryStream()
             Using zip As New ZipOutputStream(ms)
@@ -41,7 +43,7 @@ Public Class UpdateTests
             listener.Start()
             listener.BeginGetContext(Sub(ar)
                                          Dim ctx = listener.EndGetContext(ar)
-                                         ctx.Response.ContentLength64 = zipBytes.Length
+                                         If chunked Then ctx.Response.SendChunked = True Else ctx.Response.ContentLength64 = zipBytes.Length
                                          ctx.Response.OutputStream.Write(zipBytes, 0, zipBytes.Length)
                                          ctx.Response.Close()
                                      End Sub, Nothing)
