@@ -69,6 +69,16 @@ Public Class MailboxTests
     End Sub
 
     <Fact>
+    Public Sub CleanEmptiesAStoreOfMoreThanOnePage()
+        Dim b = Box()
+        For i = 1 To 101
+            Assert.True(b.Service_Template_Create("_ci-mail-policy-mastertemplate_", $"page{i}.htm", "<p>page</p>"))
+        Next
+        b.Service_CleanMailboxComplete(Mail, New List(Of String) From {"_ci-mail-policy"})
+        Assert.Empty(Directory.GetFiles(Path.Combine(Data, "mailboxes", Mail, "Contacts")))
+    End Sub
+
+    <Fact>
     Public Sub AdUsersAreWrittenAsContacts()
         ModXML.INI_AdController = "localhost"
         Dim b = Box(AdPassword, AdUser, AdMail)
