@@ -102,6 +102,9 @@ Public Class ADCache
             Next
         Next
         SyncLock _syncRoot
+            For Each kvp In res.ExternalMailboxes
+                _container.ExternalMailboxes.TryAdd(kvp.Key, kvp.Value)
+            Next
             For Each key In res.PropDictionary.Keys
                 If Not _container.PropDictionary.ContainsKey(key) Then AddToCacheInternal(key, String.Empty, res.PropDictionary.Item(key), False, True)
             Next
