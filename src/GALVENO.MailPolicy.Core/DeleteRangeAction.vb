@@ -136,7 +136,7 @@ Public Class DeleteRangeAction
                 Return False
             End If
 
-            Dim [end] As Integer = rtb.Text.IndexOf(RtfRange.End, start, StringComparison.OrdinalIgnoreCase)
+            Dim [end] As Integer = rtb.Text.IndexOf(RtfRange.End, start + RtfRange.Start.Length, StringComparison.OrdinalIgnoreCase)
             If [end] < 0 Then
                 context.MessageReport.Info(My.Resources.RangeNotFoundRtfBody, RtfRange.Start, RtfRange.End)
                 Return False
