@@ -570,7 +570,7 @@ Public Class DisclaimerHelper
                     rangeEnd = IIf(lineList(i - 1).LastTextNode IsNot Nothing, lineList(i - 1).LastTextNode, lineList(i - 1).Node)
                 Else
                     rangeStart = IIf(lineList(i - 1).LastTextNode IsNot Nothing, lineList(i - 1).LastTextNode, lineList(i - 1).Node)
-                    rangeEnd = IIf(lineList(i).LastTextNode IsNot Nothing, lineList(i).LastTextNode, lineList(i).Node)
+                    rangeEnd = lineList(i).Node
                 End If
 
 
