@@ -48,13 +48,14 @@ Public Class Functions
     End Function
 
     Public Shared Function RunHidden(filename As String, arguments As String, output As Action(Of String)) As Integer
-        Dim p As Process = Process.Start(New ProcessStartInfo(filename, arguments) With {.RedirectStandardOutput = True, .UseShellExecute = False, .WindowStyle = ProcessWindowStyle.Hidden, .CreateNoWindow = True, .ErrorDialog = False})
-        Dim stdOut As String = p.StandardOutput.ReadToEnd
-        p.WaitForExit()
-        If output IsNot Nothing Then
-            output.Invoke(stdOut)
-        End If
-        Return p.ExitCode
+        Using p As Process = Process.Start(New ProcessStartInfo(filename, arguments) With {.RedirectStandardOutput = True, .UseShellExecute = False, .WindowStyle = ProcessWindowStyle.Hidden, .CreateNoWindow = True, .ErrorDialog = False})
+            Dim stdOut As String = p.StandardOutput.ReadToEnd
+            p.WaitForExit()
+            If output IsNot Nothing Then
+                output.Invoke(stdOut)
+            End If
+            Return p.ExitCode
+        End Using
     End Function
 
     Public Shared Function EnsureDirectoryExist(format As String, ByVal ParamArray args() As Object) As String
