@@ -433,13 +433,14 @@ Public Class Program
             start.CreateNoWindow = True
             start.UseShellExecute = False
             start.RedirectStandardOutput = True
-            Dim proc = System.Diagnostics.Process.Start(start)
+            Using proc = System.Diagnostics.Process.Start(start)
 
-            ' Reads all standard output before the exit code is read. Standard error is not
-            ' captured.
-            output = proc.StandardOutput.ReadToEnd()
-            proc.WaitForExit()
-            Return proc.ExitCode
+                ' Reads all standard output before the exit code is read. Standard error is not
+                ' captured.
+                output = proc.StandardOutput.ReadToEnd()
+                proc.WaitForExit()
+                Return proc.ExitCode
+            End Using
         Catch ex As Exception
             Throw
         End Try
@@ -456,11 +457,12 @@ Public Class Program
             start.CreateNoWindow = True
             start.UseShellExecute = False
             start.RedirectStandardOutput = True
-            Dim proc = System.Diagnostics.Process.Start(start)
+            Using proc = System.Diagnostics.Process.Start(start)
 
-            output = proc.StandardOutput.ReadToEnd()
-            proc.WaitForExit()
-            Return proc.ExitCode
+                output = proc.StandardOutput.ReadToEnd()
+                proc.WaitForExit()
+                Return proc.ExitCode
+            End Using
         Catch ex As Exception
             Throw
         End Try
