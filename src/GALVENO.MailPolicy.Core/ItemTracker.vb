@@ -53,7 +53,11 @@ Public Class ItemTracker
 
         UpdateAccessTime(itemId)
 
-        Return _itemTable.ContainsKey(itemId) AndAlso _itemTable(itemId).ContainsKey(propertyName)
+        Dim tempDictionary As Dictionary(Of String, Object) = Nothing
+        If Not _itemTable.TryGetValue(itemId, tempDictionary) Then Return False
+        SyncLock tempDictionary
+            Return tempDictionary.ContainsKey(propertyName)
+        End SyncLock
 
     End Function
 
