@@ -332,6 +332,8 @@ Namespace ActiveDirectory
                 For Each atteName As String In ChangesCache.Keys
                     If atteName = "displayName" Then
                         ADController.SetProperty(de, atteName, GetStringPropertyPublic(atteName))
+                    ElseIf TypeOf GetObjectProperty(atteName) Is Byte() Then
+                        ADController.SetProperty(de, atteName, GetPropertyPublic(atteName))
                     Else
                         ADController.SetProperty(de, atteName, GetStringProperty(atteName))
                     End If
