@@ -29,6 +29,15 @@ Public Class SupportTests
     End Sub
 
     <Fact>
+    Public Sub PrefixedMacrosFallBackToThePlainOnes()
+        Dim builder As New MacroStringBuilder() With {.MacroPrefix = "Delegate_"}
+        builder.SetMacro("mail", "boss@example.com")
+        builder.SetMacro("Delegate_mail", "pa@example.com")
+        builder.SetMacro("subject", "Hello")
+        Assert.Equal("pa@example.com: Hello", builder.BuildTextString("@@mail: @@subject"))
+    End Sub
+
+    <Fact>
     Public Sub SpecialVariablesKeepOnlyBlocksValidToday()
         Dim vars = "{##promo}{dats 01.01.2000}Summer sale{end ##promo}{##gone}{date 01.01.2000}Old{end ##gone}"
         Dim svb As New SpecialVariablesBuilder(New MessageReport())
