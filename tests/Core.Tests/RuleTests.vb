@@ -188,6 +188,17 @@ Public Class ActionTests
     End Sub
 
     <Fact>
+    Public Sub DeleteRangeWithEqualMarkersCutsBetweenThem()
+        Dim ctx As New RuleContext()
+        ctx.Message.TxtBody = "A" & vbCrLf & "--" & vbCrLf & "old" & vbCrLf & "--" & vbCrLf & "B"
+        ctx.Message.RtfBody = "{\rtf1\ansi Keep -- drop -- tail\par}"
+        Dim range As New TextRange("--", "--")
+        Assert.Equal(ActionResult.MessageChanged, New DeleteRangeAction With {.TextRange = range, .HtmlRange = range, .RtfRange = range}.PerformAction(ctx))
+        Assert.Equal("A" & vbCrLf & "B", ctx.Message.TxtBody)
+        Assert.Equal("Keep tail", Text.RegularExpressions.Regex.Replace(ctx.Message.RtfBodyText, "\s+", " ").Trim())
+    End Sub
+
+    <Fact>
     Public Sub ConvertToHtmlDeleteReadNotifyAndBlock()
         Dim ctx As New RuleContext With {.Message = New FlagMessage With {.Receipt = True, .TxtBody = "a < b" & vbCrLf & "c"}}
         Assert.Equal(ActionResult.MessageChanged, New ConvertToHtmlAction().PerformAction(ctx))
