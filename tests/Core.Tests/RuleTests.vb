@@ -127,6 +127,16 @@ Public Class ActionTests
         Assert.Equal(bottom, rtfText.IndexOf("Hello") < rtfText.IndexOf("Regards"))
     End Sub
 
+    <Fact>
+    Public Sub HtmlDisclaimerIsReadInTheCharsetItsMetaTagNames()
+        Dim file = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".htm")
+        IO.File.WriteAllBytes(file, Text.Encoding.GetEncoding(1252).GetBytes("<html><head><meta charset=""windows-1252""></head><body><p>Grüße</p></body></html>"))
+        Dim ctx As New RuleContext()
+        ctx.Message.HtmlBody = "<html><body>Hello</body></html>"
+        Assert.Equal(ActionResult.MessageChanged, New AddDisclaimerAction With {.Disclaimer = New Disclaimer With {.HtmlDisclaimer = file}}.PerformAction(ctx))
+        Assert.Contains("Grüße", ctx.Message.HtmlBody)
+    End Sub
+
     <Theory>
     <InlineData(False)>
     <InlineData(True)>
