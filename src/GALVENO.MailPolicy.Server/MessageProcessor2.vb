@@ -2026,10 +2026,13 @@ Public Class MessageProcessor2 : Implements IMacroStringBuilderProvider
 
         Dim words As String() = SplitHeader(header)
         Dim value As String = ""
+        Dim spaces As String = ""
+        Dim lastEncoded As Boolean = False
         Dim index As Integer = -1
 
 
         For i As Integer = 0 To words.Length - 1
+            Dim isEncoded As Boolean = False
 
             ' Double quotes around each word are stripped, also from plain words.
             words(i) = words(i).Trim(New Char() {""""c})
@@ -2065,9 +2068,10 @@ Public Class MessageProcessor2 : Implements IMacroStringBuilderProvider
                         wordEncoding = Text.Encoding.UTF8
                     End Try
 
-                    Dim decodedWord As String = DecodeQuotedPrintable(encodedWord, wordEncoding)
+                    Dim decodedWord As String = DecodeQuotedPrintable(encodedWord.Replace("_", " "), wordEncoding)
                     If (index > -1) AndAlso (words(i).Length > index + 2) Then decodedWord &= words(i).Substring(index + 2)
                     words(i) = decodedWord
+                    isEncoded = True
 
                 ElseIf (encodingType = "B") OrElse (encodingType = "b") Then
                     Dim wordEncoding As Text.Encoding = Nothing
@@ -2081,20 +2085,23 @@ Public Class MessageProcessor2 : Implements IMacroStringBuilderProvider
                     Dim decodedWord As String = DecodeBase64(encodedWord, wordEncoding)
                     If (index > -1) AndAlso (words(i).Length > index + 2) Then decodedWord &= words(i).Substring(index + 2)
                     words(i) = decodedWord
+                    isEncoded = True
 
                 End If
 
             End If
 
-            ' Space and tab words are dropped, so the spacing between words is lost: "Re:
-            ' =?utf-8?B?QQ==?= x" becomes "Re:Ax".
-            If (words(i) <> vbTab) AndAlso (words(i).Trim.Length > 0) Then
+            ' Space and tab words between two encoded words are dropped; other spacing between
+            ' words is kept: "Re: =?utf-8?B?QQ==?= =?utf-8?B?QQ==?= x" becomes "Re: AA x".
+            If Not isEncoded AndAlso words(i).Trim.Length = 0 Then
+                If value.Length > 0 Then spaces &= words(i)
+            Else
+                If Not (isEncoded AndAlso lastEncoded) Then value &= spaces
+                spaces = ""
                 value &= words(i)
+                lastEncoded = isEncoded
             End If
         Next
-
-        ' Runs over the joined result, so underscores in plain text become spaces too.
-        value = value.Replace("_", " ")
 
         Return value
     End Function
@@ -2257,12 +2264,11 @@ Public Class MessageProcessor2 : Implements IMacroStringBuilderProvider
                     If b = 61 Then
                         ' An "=" in the last two positions of a line is dropped. When the hex
                         ' check fails, the "=" is dropped and the following characters are copied
-                        ' as plain text. A code Byte.Parse cannot read throws, and the public
-                        ' overload falls back to the Exchange decoder.
+                        ' as plain text.
                         If j < line.Length - 2 Then
                             Dim a As Integer = line(j + 1)
                             Dim a1 As Integer = line(j + 2)
-                            Dim codeIsLetter As Boolean = (a > 47 AndAlso a < 58) OrElse (a > 64 AndAlso a < 71) AndAlso (a1 > 47 AndAlso a1 < 58) OrElse (a1 > 64 AndAlso a1 < 71)
+                            Dim codeIsLetter As Boolean = Uri.IsHexDigit(ChrW(a)) AndAlso Uri.IsHexDigit(ChrW(a1))
 
                             If codeIsLetter Then
                                 Dim hexString As String = Convert.ToString(Chr(a)) & Char.ToString(Chr(a1))
@@ -2312,14 +2318,13 @@ Public Class MessageProcessor2 : Implements IMacroStringBuilderProvider
         Try
             textBytes = Convert.FromBase64String(encodedText)
         Catch
+            encodedText = encodedText.Replace(" ", String.Empty)
 
-            If (Not encodedText.EndsWith("==")) AndAlso encodedText.EndsWith("=") Then
+            If encodedText.Length Mod 4 = 3 Then
                 encodedText &= "="
-            ElseIf (Not encodedText.EndsWith("==")) AndAlso (Not encodedText.EndsWith("=")) Then
+            ElseIf encodedText.Length Mod 4 = 2 Then
                 encodedText &= "=="
             End If
-
-            encodedText = encodedText.Replace(" ", String.Empty)
         End Try
 
         Try
