@@ -998,8 +998,8 @@ Public Class MimeMessage
     End Property
 
     ''' <summary>
-    ''' Edited header names come first, then document names not already listed. The check is
-    ''' case-sensitive, so "subject" and "Subject" can both appear.
+    ''' Edited header names come first, then document names not already listed. The check
+    ''' ignores case, so "subject" and "Subject" are listed once.
     ''' </summary>
     Public Function GetHeaders() As List(Of String) Implements IMessage.GetHeaders
 
@@ -1013,7 +1013,7 @@ Public Class MimeMessage
 
         If Not _mimeDoc.RootPart.Headers Is Nothing Then
             For Each nmimeHeader In _mimeDoc.RootPart.Headers
-                If Not mimeHeaders.Contains(nmimeHeader.Name) Then
+                If Not mimeHeaders.Contains(nmimeHeader.Name, StringComparer.OrdinalIgnoreCase) Then
                     mimeHeaders.Add(nmimeHeader.Name)
                 End If
             Next
