@@ -67,11 +67,20 @@ Public Class ConditionTests
         Assert.Equal(expected, New MessageProcessTimeCondition With {.Recurrence = schedule, .IsInverse = inverse}.Check(ctx.Message, ctx))
     End Sub
 
+    <Fact>
+    Public Sub EveryOtherWeekCountsSundayInItsOwnWeek()
+        Dim schedule As New Recurrence With {.RecurrenceType = RecurrenceType.Weekly, .Interval = 2, .AllDayEvent = True,
+            .PatternStartDate = #2024-01-01#, .DayOfWeek = ScheduleDayOfWeek.Sunday}
+        Assert.True(schedule.IsOccursAt(#2024-01-07#))
+        Assert.False(schedule.IsOccursAt(#2024-01-14#))
+    End Sub
+
     <Theory>
     <InlineData("*@example.com", False, True)>
     <InlineData("BOSS@example.com", False, True)>
     <InlineData("*@other.org", False, False)>
     <InlineData("*@other.org", True, True)>
+    <InlineData("*@example.co", False, False)>
     Public Sub SenderAndRecipientInUserFilterByEmailMask(mask As String, inverse As Boolean, expected As Boolean)
         Dim ctx As New RuleContext()
         ctx.Settings.UserFilter = New UserFilter With {.UseEmailMasks = True}
