@@ -442,7 +442,7 @@ Public Class ExchangeSMTPSender2
                     Throw New Exception("Exchange SMTP is not operational. Server response:" & Response)
                 End If
                 Dim isOk As Boolean = False
-                smtpClient.SendLine("EHLO")
+                smtpClient.SendLine("EHLO " & System.Net.Dns.GetHostName())
                 Response = smtpClient.ReceiveString()
                 ' Splits on the first character of NewLine only ('\r' on Windows), so pieces
                 ' may keep a leading '\n'. The Contains checks below are not affected by it.
@@ -578,7 +578,7 @@ Public Class ExchangeSMTPSender2
                     Throw New Exception("Exchange SMTP is not operational.")
                 End If
                 Dim isOk As Boolean = False
-                dc.SendLine("EHLO")
+                dc.SendLine("EHLO " & System.Net.Dns.GetHostName())
                 Dim responce = dc.ReceiveString()
                 For Each s In responce.Split(CType(Environment.NewLine, Char))
                     If s.Contains("250") AndAlso s.Contains("AUTH") AndAlso s.Contains("LOGIN") Then
