@@ -125,7 +125,7 @@ Public Class ExchangeQueueSMTPSender
         Dim allowBasicLogin As Boolean = False
 
         'Полчение возможностей сервера
-        session.SendLine("EHLO")
+        session.SendLine("EHLO " & System.Net.Dns.GetHostName())
         r = session.ReceiveString()
 
         For Each line In r.Split(New String() {Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
@@ -390,7 +390,7 @@ Public Class ExchangeQueueSMTPSender
                 Dim prms As String()
 
                 'Get Server capabilities
-                session.SendLine("EHLO")
+                session.SendLine("EHLO " & System.Net.Dns.GetHostName())
 
                 For Each line In session.ReceiveString.Split(New String() {Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
                     If line.Contains("250") AndAlso line.Contains("AUTH") AndAlso line.Contains("LOGIN") Then
