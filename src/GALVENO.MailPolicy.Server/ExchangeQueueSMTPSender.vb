@@ -324,7 +324,8 @@ Public Class ExchangeQueueSMTPSender
                 answer = _session.ReceiveString()
                 resp = SmtpParams(answer)
 
-                If resp(0) <> "250" Then
+                ' A permanent 5xx refusal skips that recipient only.
+                If resp(0) <> "250" AndAlso Not resp(0).StartsWith("5") Then
                     Throw New System.Exception("Failed to add recipient " & rcpt)
                 End If
             Next
