@@ -241,7 +241,7 @@ Public Class ExchangeSMTPSender
 						End If
 						response = smtpSession.ReceiveString
 						responseParams = SmtpParams(response)
-						If responseParams(0) <> "250" Then
+						If responseParams(0) <> "250" AndAlso Not responseParams(0).StartsWith("5") Then
 							Throw New Exception("Failed to add recipient " & rcpt.Email)
 						End If
 					Next
