@@ -425,10 +425,12 @@ Public Class MessageProcessor2 : Implements IMacroStringBuilderProvider
                             Next
 
                             ' In sender-list mode only a listed sender, compared ignoring case,
-                            ' can be forced, and only while the counter stands at 1. Other senders
-                            ' leave the counter unchanged.
-                            If forceSend AndAlso MessageReportQueue = 1 Then
-                                MessageTracker.SetItemProperty(request.ProcessId, Properties.ForceReportSend, True)
+                            ' counts the counter down and is forced when it stands at 1. Other
+                            ' senders leave the counter unchanged.
+                            If forceSend Then
+                                If MessageReportQueue = 1 Then
+                                    MessageTracker.SetItemProperty(request.ProcessId, Properties.ForceReportSend, True)
+                                End If
                                 MessageReportQueue -= 1
                             End If
                         Else
