@@ -820,7 +820,7 @@ Public Class MessageProcessor2 : Implements IMacroStringBuilderProvider
                                     modified = True
                                 End If
                             End If
-                            If modified Then Exit For
+                            If Not modified Then Exit For
                         Next
                         If modified Then postActions.Add(act)
                     Next
