@@ -39,7 +39,11 @@ Namespace Smtp
 
             pStartInfo.Arguments = String.Format("/enable {0} {1} {2}", QuoteArgument(instance), QuoteArgument(sinkCategory), QuoteArgument(sinkName))
 
-            Dim result As String = Process.Start(pStartInfo).StandardOutput.ReadToEnd()
+            Dim result As String
+            Using proc As Process = Process.Start(pStartInfo)
+                result = proc.StandardOutput.ReadToEnd()
+                proc.WaitForExit()
+            End Using
 
             ' Any output that doesn't start with "OK" counts as failure and is put in the
             ' exception text.
@@ -55,7 +59,11 @@ Namespace Smtp
 
             pStartInfo.Arguments = String.Format("/disable {0} {1} {2}", QuoteArgument(instance), QuoteArgument(sinkCategory), QuoteArgument(sinkName))
 
-            Dim result As String = Process.Start(pStartInfo).StandardOutput.ReadToEnd()
+            Dim result As String
+            Using proc As Process = Process.Start(pStartInfo)
+                result = proc.StandardOutput.ReadToEnd()
+                proc.WaitForExit()
+            End Using
 
             If result.StartsWith("OK") Then
                 Return
@@ -69,7 +77,11 @@ Namespace Smtp
 
             pStartInfo.Arguments = String.Format("/install {0} {1} {2} {3} {4}", QuoteArgument(instance), QuoteArgument(sinkCategory), QuoteArgument(sinkName), QuoteArgument(sinkClass), QuoteArgument(sinkPriority))
 
-            Dim result As String = Process.Start(pStartInfo).StandardOutput.ReadToEnd()
+            Dim result As String
+            Using proc As Process = Process.Start(pStartInfo)
+                result = proc.StandardOutput.ReadToEnd()
+                proc.WaitForExit()
+            End Using
 
             If result.StartsWith("OK") Then
                 Return
@@ -83,7 +95,11 @@ Namespace Smtp
 
             pStartInfo.Arguments = String.Format("/uninstall {0} {1} {2}", QuoteArgument(instance), QuoteArgument(sinkCategory), QuoteArgument(sinkName))
 
-            Dim result As String = Process.Start(pStartInfo).StandardOutput.ReadToEnd()
+            Dim result As String
+            Using proc As Process = Process.Start(pStartInfo)
+                result = proc.StandardOutput.ReadToEnd()
+                proc.WaitForExit()
+            End Using
 
             If result.StartsWith("OK") Then
                 Return
