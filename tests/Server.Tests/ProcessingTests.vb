@@ -151,6 +151,28 @@ Public Class ProcessingTests
         Assert.Equal(copies, Directory.GetFiles(_received).Length)
     End Sub
 
+    ''' <summary>
+    ''' A post-action runs once per message, on both endpoints, also where the recipients end on different
+    ''' versions and the rules run again for each of them.
+    ''' </summary>
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub EachPostActionRunsOnceAlsoForRecipientsOfAnotherVersion(oneCall As Boolean)
+        For Each copyTo In {"frank@corp.example", "grace@corp.example"}
+            Settings.Instance.Rules.Add(New Rule With {.Name = "Copy to " & copyTo, .RuleDirection = MessageDirection.Internal Or MessageDirection.Outbound,
+                .Actions = New List(Of Action) From {New SendCopyOfOriginalMessageAction With {.Recipients = New List(Of String) From {copyTo}}}})
+        Next
+        If oneCall Then
+            Assert.True(New TransportAgentServiceWrapper().ProcessMessage(New ProcessMessageRequest With {.MessageId = "<ta-2@corp.example>", .Message = Mail("1-plain.eml"),
+                .Sender = New AddressItem("alice@corp.example"), .Recipients = {New AddressItem("bob@corp.example"), New AddressItem("erin@customer.example")}}).Processed)
+        Else
+            Assert.Equal(ProcessState.FinishProcess, Process("1-plain.eml", "alice@corp.example", "bob@corp.example", "erin@customer.example").State)
+        End If
+        Dim copies = Directory.GetFiles(_received).Select(Function(f) File.ReadLines(f).ElementAt(1)).Where(Function(l) l Like "X-Receiver: [fg]*")
+        Assert.Equal({"X-Receiver: frank@corp.example", "X-Receiver: grace@corp.example"}, copies.OrderBy(Function(l) l))
+    End Sub
+
     <Theory>
     <InlineData("none", ProcessState.Start)>
     <InlineData("service not running", ProcessState.Skip)>
