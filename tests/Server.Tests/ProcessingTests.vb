@@ -132,6 +132,16 @@ Public Class ProcessingTests
         Assert.Contains("Subject: Message report", File.ReadAllText(report))
     End Sub
 
+    <Fact>
+    Public Sub TransportAgentServiceTakesARuleWhoseMessageClassesHaveAWildcard()
+        Settings.Instance.Rules.Add(New Rule With {.Name = "Notes", .RuleDirection = MessageDirection.Internal, .UseCustomMessageClasses = True,
+            .CustomMessageClasses = New List(Of String) From {"IPM.*"}, .Actions = New List(Of Action) From {New ChangeSubjectAction With {.NewSubject = "[Note] @@subject"}}})
+        Dim result = New TransportAgentServiceWrapper().ProcessMessage(New ProcessMessageRequest With {.MessageId = "<ta-3@corp.example>", .Message = Mail("1-plain.eml"),
+            .Sender = New AddressItem("alice@corp.example"), .Recipients = {New AddressItem("bob@corp.example")}})
+        Assert.True(result.Processed)
+        Assert.Equal("[Note] Quarterly figures", MimeKit.MimeMessage.Load(Directory.GetFiles(_received).Single()).Subject)
+    End Sub
+
     ''' <summary>
     ''' Recipients that end on the same message version share one generated mail; unchanged ones are clean.
     ''' Post-actions run once per message.
