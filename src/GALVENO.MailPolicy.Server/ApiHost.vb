@@ -92,24 +92,24 @@ Public Class ApiHost
             CloseTransportAgentService()
             CloseMessageProcessorService()
 
-            Dim sthreadn As New NetNamedPipeBinding()
-            sthreadn.Security.Mode = NetNamedPipeSecurityMode.None
-            sthreadn.Security.Transport.ProtectionLevel = System.Net.Security.ProtectionLevel.None
-            sthreadn.MaxReceivedMessageSize = Int32.MaxValue
-            Dim xdq As New XmlDictionaryReaderQuotas()
-            xdq.MaxStringContentLength = Int32.MaxValue
-            xdq.MaxArrayLength = Int32.MaxValue
-            xdq.MaxNameTableCharCount = Int32.MaxValue
-            sthreadn.ReaderQuotas = xdq
+            Dim binding As New NetNamedPipeBinding()
+            binding.Security.Mode = NetNamedPipeSecurityMode.None
+            binding.Security.Transport.ProtectionLevel = System.Net.Security.ProtectionLevel.None
+            binding.MaxReceivedMessageSize = Int32.MaxValue
+            Dim quotas As New XmlDictionaryReaderQuotas()
+            quotas.MaxStringContentLength = Int32.MaxValue
+            quotas.MaxArrayLength = Int32.MaxValue
+            quotas.MaxNameTableCharCount = Int32.MaxValue
+            binding.ReaderQuotas = quotas
 
             _transportAgentService = _
                 New ServiceHost(GetType(TransportAgentServiceWrapper), New Uri(-1) {})
-            _transportAgentService.AddServiceEndpoint(GetType(ITransportAgentService), sthreadn,
+            _transportAgentService.AddServiceEndpoint(GetType(ITransportAgentService), binding,
                                                       _transportAgentServiceEndPoint)
 
             _messageProcessorService =
                 New ServiceHost(GetType(MessageProcessorServiceWrapper), New Uri(-1) {})
-            _messageProcessorService.AddServiceEndpoint(GetType(IMessageProcessorService), sthreadn,
+            _messageProcessorService.AddServiceEndpoint(GetType(IMessageProcessorService), binding,
                                                         _messageProcessorServiceEndPoint)
 
 
