@@ -166,14 +166,14 @@ Public Class ExchangeSMTPSender2
                         Else
                             _session.SendLine($"RCPT TO:<{s.Email}>", Nothing)
                         End If
-                        Dim rao = _session.ReceiveString()
-                        Dim rapp = SmtpParams(rao)
+                        Dim rcptResponse = _session.ReceiveString()
+                        Dim rcptParams = SmtpParams(rcptResponse)
                         ' A permanent 5xx rejection skips that address only. Any other reply
                         ' besides 250 or 251 aborts the whole batch.
-                        If rapp(0) = "250" OrElse rapp(0) = "251" Then
+                        If rcptParams(0) = "250" OrElse rcptParams(0) = "251" Then
                             accepted += 1
-                        ElseIf rapp(0).StartsWith("5") Then
-                            Log.Debug("Recipient {0} rejected. Server response:{1}", s.Email, rao)
+                        ElseIf rcptParams(0).StartsWith("5") Then
+                            Log.Debug("Recipient {0} rejected. Server response:{1}", s.Email, rcptResponse)
                         Else
                             Throw New Exception($"Failed to add recipient {s.Email}")
                         End If
@@ -183,8 +183,8 @@ Public Class ExchangeSMTPSender2
                     End If
                     sw.StartProcess($"Send message data {message.Length} bytes")
                     _session.SendLine("DATA", Nothing)
-                    Dim datao = _session.ReceiveString()
-                    Dim dp = SmtpParams(datao)
+                    Dim dataResponse = _session.ReceiveString()
+                    Dim dp = SmtpParams(dataResponse)
                     If dp(0) <> "354" Then
                         Throw New Exception("Failed to start message sending.")
                     End If

@@ -65,7 +65,7 @@ Public Class MessageUpdaterServiceZip
 	End Sub
 
 	Private Sub MessageUpdaterWorker_DoWork(sender As Object, e As DoWorkEventArgs) Handles MessageUpdaterWorker.DoWork
-		Dim crctr As Core.ActiveDirectory.ADController = Nothing
+		Dim controller As Core.ActiveDirectory.ADController = Nothing
 		Dim credential As System.Net.NetworkCredential = Nothing
 		While MessageUpdaterWorker.CancellationPending = False
 			Dim cycleTime As DateTime = DateTime.Now
@@ -126,8 +126,8 @@ Public Class MessageUpdaterServiceZip
 								' and cleared again in Finally.
 								MappedDiagnosticsContext.Set("messageID", message.RootPart.GetHeaderValue("Message-ID"))
 
-								If crctr Is Nothing Then
-									crctr = _adControllerFactory.GetADController()
+								If controller Is Nothing Then
+									controller = _adControllerFactory.GetADController()
 								End If
 
 								If credential Is Nothing Then
@@ -145,15 +145,15 @@ Public Class MessageUpdaterServiceZip
 								updaterContext.Properties.SetProperty("From", message.RootPart.GetHeaderValue("From"))
 								updaterContext.Properties.SetProperty("To", message.RootPart.GetHeaderValue("To"))
 
-								Dim senderAD As ADObject = crctr.GetObjectByEmail(attempts.Sender.Email)
+								Dim senderAD As ADObject = controller.GetObjectByEmail(attempts.Sender.Email)
 								If senderAD Is Nothing Then
 									ADController.DoWithAttempts(
 									Sub()
 										For Each rootItem In SettingsProvider.GetADRoots()
 											Try
 												Log.Debug(String.Format("Searching user (|(mail={0})(proxyAddresses=smtp:{0})) in {1}", attempts.Sender.Email, rootItem))
-												Using root = crctr.GetDirectoryEntryByPath(String.Format("LDAP://{0}", rootItem))
-													senderAD = ADController.GetObjectByEmail(attempts.Sender.Email, root, crctr.ADCache)
+												Using root = controller.GetDirectoryEntryByPath(String.Format("LDAP://{0}", rootItem))
+													senderAD = ADController.GetObjectByEmail(attempts.Sender.Email, root, controller.ADCache)
 													If senderAD IsNot Nothing Then
 														Exit For
 													End If
@@ -184,8 +184,8 @@ Public Class MessageUpdaterServiceZip
 									' attempt in total, not one per member.
 									For Each member As String In CType(senderAD, Core.ActiveDirectory.ADGroup).Members.Take(SettingsProvider.MaxDistribGroupMembersCount)
 										Dim adUser As ADUser
-										Using mem As System.DirectoryServices.DirectoryEntry = crctr.GetDirectoryEntry(member)
-											adUser = ADUser.GetUser(mem, crctr.ADCache, mem.GetObjectGuid())
+										Using mem As System.DirectoryServices.DirectoryEntry = controller.GetDirectoryEntry(member)
+											adUser = ADUser.GetUser(mem, controller.ADCache, mem.GetObjectGuid())
 										End Using
 										updaterContext.Mailbox = adUser.Mail
 										If _messageUpdater.UpdateMessage(updaterContext) Then
@@ -216,7 +216,7 @@ Public Class MessageUpdaterServiceZip
 						' On any failure the cached AD controller and credential are dropped,
 						' so the next job builds fresh ones.
 						credential = Nothing
-						crctr = Nothing
+						controller = Nothing
 						If attempts IsNot Nothing Then
 							attempts.Attempts.Add(currentTime, Core.Logging.LogManager.FormatExceptionString(ex, True, True, True))
 						End If
