@@ -16,12 +16,7 @@ Namespace Smtp
 
             pStartInfo.Arguments = String.Format("/state {0} {1}", QuoteArgument(sinkName), QuoteArgument(sinkClass))
 
-            ' ReadToEnd waits until the tool closes its output.
-            Dim result As String
-            Using proc As Process = Process.Start(pStartInfo)
-                result = proc.StandardOutput.ReadToEnd()
-                proc.WaitForExit()
-            End Using
+            Dim result As String = RunTool(pStartInfo)
 
             ' Output that starts with neither word, including empty output, is treated as a
             ' failure.
@@ -39,11 +34,7 @@ Namespace Smtp
 
             pStartInfo.Arguments = String.Format("/enable {0} {1} {2}", QuoteArgument(instance), QuoteArgument(sinkCategory), QuoteArgument(sinkName))
 
-            Dim result As String
-            Using proc As Process = Process.Start(pStartInfo)
-                result = proc.StandardOutput.ReadToEnd()
-                proc.WaitForExit()
-            End Using
+            Dim result As String = RunTool(pStartInfo)
 
             ' Any output that doesn't start with "OK" counts as failure and is put in the
             ' exception text.
@@ -59,11 +50,7 @@ Namespace Smtp
 
             pStartInfo.Arguments = String.Format("/disable {0} {1} {2}", QuoteArgument(instance), QuoteArgument(sinkCategory), QuoteArgument(sinkName))
 
-            Dim result As String
-            Using proc As Process = Process.Start(pStartInfo)
-                result = proc.StandardOutput.ReadToEnd()
-                proc.WaitForExit()
-            End Using
+            Dim result As String = RunTool(pStartInfo)
 
             If result.StartsWith("OK") Then
                 Return
@@ -77,11 +64,7 @@ Namespace Smtp
 
             pStartInfo.Arguments = String.Format("/install {0} {1} {2} {3} {4}", QuoteArgument(instance), QuoteArgument(sinkCategory), QuoteArgument(sinkName), QuoteArgument(sinkClass), QuoteArgument(sinkPriority))
 
-            Dim result As String
-            Using proc As Process = Process.Start(pStartInfo)
-                result = proc.StandardOutput.ReadToEnd()
-                proc.WaitForExit()
-            End Using
+            Dim result As String = RunTool(pStartInfo)
 
             If result.StartsWith("OK") Then
                 Return
@@ -95,11 +78,7 @@ Namespace Smtp
 
             pStartInfo.Arguments = String.Format("/uninstall {0} {1} {2}", QuoteArgument(instance), QuoteArgument(sinkCategory), QuoteArgument(sinkName))
 
-            Dim result As String
-            Using proc As Process = Process.Start(pStartInfo)
-                result = proc.StandardOutput.ReadToEnd()
-                proc.WaitForExit()
-            End Using
+            Dim result As String = RunTool(pStartInfo)
 
             If result.StartsWith("OK") Then
                 Return
@@ -107,6 +86,18 @@ Namespace Smtp
                 Throw New Exception("Failed to uninstall sink. Result:" + result)
             End If
         End Sub
+
+        ''' <summary>
+        ''' Runs the tool, waits for it to end and gives its output. ReadToEnd waits until the
+        ''' tool closes its output.
+        ''' </summary>
+        Private Shared Function RunTool(ByVal pStartInfo As ProcessStartInfo) As String
+            Using proc As Process = Process.Start(pStartInfo)
+                Dim result As String = proc.StandardOutput.ReadToEnd()
+                proc.WaitForExit()
+                Return result
+            End Using
+        End Function
 
         Private Function GetProcessInfo() As ProcessStartInfo
             Dim pStartInfo As New ProcessStartInfo(_toolPath)
