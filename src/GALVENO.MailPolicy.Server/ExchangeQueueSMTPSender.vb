@@ -519,7 +519,7 @@ Public Class ExchangeQueueSMTPSender
                 Do
                     size = NetworkStream.Read(buff, 0, buff.Length)
                     ms.Write(buff, 0, size)
-                Loop While size > 0 AndAlso Not IsCompleteReply(ms.ToArray)
+                Loop While size > 0 AndAlso Not ExchangeSMTPSender2.IsCompleteReply(ms.ToArray)
 
                 ms.Flush()
                 Dim answ As String = System.Text.Encoding.ASCII.GetString(ms.ToArray)
@@ -528,15 +528,6 @@ Public Class ExchangeQueueSMTPSender
 
                 Return answ
             End Using
-        End Function
-
-        Private Shared Function IsCompleteReply(ByVal data As Byte()) As Boolean
-            Dim text As String = System.Text.Encoding.ASCII.GetString(data)
-            If Not text.EndsWith(vbCrLf) Then Return False
-            Dim lines = text.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
-            If lines.Length = 0 Then Return False
-            Dim last As String = lines(lines.Length - 1)
-            Return last.Length < 4 OrElse last(3) <> "-"c
         End Function
 
         Public Function ReceiveBytes() As Byte()

@@ -35,21 +35,12 @@ Public Class ExchangeSMTPSender
 				Do
 					readCount = NetworkStream.Read(bts, 0, bts.Length)
 					ms.Write(bts, 0, readCount)
-				Loop While readCount > 0 AndAlso Not IsCompleteReply(ms)
+				Loop While readCount > 0 AndAlso Not ExchangeSMTPSender2.IsCompleteReply(ms.ToArray())
 				ms.Flush()
 				Dim ret As String = System.Text.Encoding.ASCII.GetString(ms.ToArray)
 				Log("<<:{0}", ret)
 				Return ret
 			End Using
-		End Function
-
-		Private Shared Function IsCompleteReply(ms As IO.MemoryStream) As Boolean
-			Dim text As String = System.Text.Encoding.ASCII.GetString(ms.ToArray)
-			If Not text.EndsWith(vbLf) Then Return False
-			Dim lines() As String = text.Split(New Char() {ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
-			If lines.Length = 0 Then Return False
-			Dim last As String = lines(lines.Length - 1).TrimEnd(ControlChars.Cr)
-			Return last.Length < 4 OrElse last.Chars(3) <> "-"c
 		End Function
 
 		Public Function ReceiveBytes() As Byte()
@@ -141,13 +132,10 @@ Public Class ExchangeSMTPSender
 
 		'ADD DEDUPLICATED RECIPIENTS TO RECIPIENT GROUPS
 		Dim recipients As New Dictionary(Of String, Core.IAddressItem)
-		For Each rcptList As IEnumerable(Of GALVENO.MailPolicy.Core.IAddressItem) In New IEnumerable(Of GALVENO.MailPolicy.Core.IAddressItem)() {[TO], CC, BCC}
-			If rcptList Is Nothing Then Continue For
-			For Each rcpt In rcptList
-				If Not recipients.ContainsKey(rcpt.Email.Trim.ToLower) Then
-					recipients.Add(rcpt.Email.Trim.ToLower, rcpt)
-				End If
-			Next
+		For Each rcpt In [TO].Concat(If(CC, Enumerable.Empty(Of Core.IAddressItem)())).Concat(If(BCC, Enumerable.Empty(Of Core.IAddressItem)()))
+			If Not recipients.ContainsKey(rcpt.Email.Trim.ToLower) Then
+				recipients.Add(rcpt.Email.Trim.ToLower, rcpt)
+			End If
 		Next
 
 		groups = New List(Of List(Of Core.IAddressItem))

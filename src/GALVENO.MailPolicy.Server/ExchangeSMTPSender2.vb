@@ -45,22 +45,11 @@ Public Class ExchangeSMTPSender2
             sw.StartProcess("Take session")
 
             Dim addresses As Dictionary(Of String, IAddressItem) = New Dictionary(Of String, IAddressItem)()
-            For Each i In [TO]
+            For Each i In [TO].Concat(If(CC, Enumerable.Empty(Of IAddressItem)())).Concat(If(BCC, Enumerable.Empty(Of IAddressItem)()))
                 If addresses.ContainsKey(i.Email.Trim().ToLower()) Then
                     Continue For
                 End If
                 addresses.Add(i.Email.Trim().ToLower(), i)
-            Next
-            For Each extra In New IEnumerable(Of IAddressItem)() {CC, BCC}
-                If extra Is Nothing Then
-                    Continue For
-                End If
-                For Each i In extra
-                    If addresses.ContainsKey(i.Email.Trim().ToLower()) Then
-                        Continue For
-                    End If
-                    addresses.Add(i.Email.Trim().ToLower(), i)
-                Next
             Next
             Dim gTO As List(Of List(Of IAddressItem)) = New List(Of List(Of IAddressItem))()
             ' Starting with one empty batch means the loop below always has a last batch. With
@@ -342,19 +331,6 @@ Public Class ExchangeSMTPSender2
             _sb = New StringBuilder()
         End Sub
 
-        Private Shared Function IsCompleteReply(ByVal data As Byte()) As Boolean
-            Dim text = Encoding.ASCII.GetString(data)
-            If Not text.EndsWith(vbCrLf) Then
-                Return False
-            End If
-            Dim lines = text.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
-            If lines.Length = 0 Then
-                Return False
-            End If
-            Dim last = lines(lines.Length - 1)
-            Return last.Length < 4 OrElse last(3) <> "-"c
-        End Function
-
         Public Function GetLog() As String
             Return _sb.ToString()
         End Function
@@ -497,6 +473,23 @@ Public Class ExchangeSMTPSender2
     ''' </summary>
     Public Shared Function SmtpParams(ByVal source As String) As String()
         Return source.Split(New String() {" "}, StringSplitOptions.RemoveEmptyEntries)
+    End Function
+
+    ''' <summary>
+    ''' True when the data ends with a whole reply: its last line ends with CRLF and has no "-"
+    ''' after the code, which would mark more lines to come.
+    ''' </summary>
+    Public Shared Function IsCompleteReply(ByVal data As Byte()) As Boolean
+        Dim text = Encoding.ASCII.GetString(data)
+        If Not text.EndsWith(vbCrLf) Then
+            Return False
+        End If
+        Dim lines = text.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+        If lines.Length = 0 Then
+            Return False
+        End If
+        Dim last = lines(lines.Length - 1)
+        Return last.Length < 4 OrElse last(3) <> "-"c
     End Function
 
     Private disposedValue As Boolean = False        ' To detect redundant calls

@@ -78,7 +78,7 @@ Namespace Smtp
 					Do
 						count = Me.NetworkStream.Read(buff, 0, buff.Length)
 						ms.Write(buff, 0, count)
-					Loop While count > 0 AndAlso Not IsCompleteReply(ms)
+					Loop While count > 0 AndAlso Not ExchangeSMTPSender2.IsCompleteReply(ms.ToArray())
 
 
 					ms.Flush()
@@ -88,15 +88,6 @@ Namespace Smtp
 
 					Return res
 				End Using
-			End Function
-
-			Private Shared Function IsCompleteReply(ms As IO.MemoryStream) As Boolean
-				Dim reply As String = Text.Encoding.ASCII.GetString(ms.ToArray())
-				If Not reply.EndsWith(vbCrLf) Then Return False
-				Dim lines() As String = reply.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
-				If lines.Length = 0 Then Return False
-				Dim last As String = lines(lines.Length - 1)
-				Return last.Length < 4 OrElse last(3) <> "-"c
 			End Function
 
 			''' <summary>
@@ -224,19 +215,9 @@ Namespace Smtp
 		Public Sub Submit(message() As Byte, sender As IAddressItem, [TO] As IEnumerable(Of IAddressItem), CC As IEnumerable(Of IAddressItem), BCC As IEnumerable(Of IAddressItem), RcptOptions As String)
 			'Create recipients dictionary from TO, CC and BCC recipients.
 			Dim rciprecipients As New Dictionary(Of String, IAddressItem)()
-			For Each addr As IAddressItem In [TO]
+			For Each addr As IAddressItem In [TO].Concat(If(CC, Enumerable.Empty(Of IAddressItem)())).Concat(If(BCC, Enumerable.Empty(Of IAddressItem)()))
 				If Not rciprecipients.ContainsKey(addr.Email.Trim().ToLower()) Then rciprecipients.Add(addr.Email.Trim().ToLower(), addr)
 			Next
-			If CC IsNot Nothing Then
-				For Each addr As IAddressItem In CC
-					If Not rciprecipients.ContainsKey(addr.Email.Trim().ToLower()) Then rciprecipients.Add(addr.Email.Trim().ToLower(), addr)
-				Next
-			End If
-			If BCC IsNot Nothing Then
-				For Each addr As IAddressItem In BCC
-					If Not rciprecipients.ContainsKey(addr.Email.Trim().ToLower()) Then rciprecipients.Add(addr.Email.Trim().ToLower(), addr)
-				Next
-			End If
 
 
 			Dim recipientsLists As New List(Of List(Of IAddressItem))()
