@@ -11,13 +11,7 @@ Module MimeExtensions
         For Each header As Microsoft.Exchange.Data.Mime.Header In mimePart.Headers
             If String.Compare(header.Name, headerName, True) <> 0 Then
             Else
-                If header.Value IsNot Nothing Then
-                    Return header.Value
-                End If
-                If TypeOf header Is Microsoft.Exchange.Data.Mime.AddressHeader Then
-                    Return MimeMessage.ParseAddressHeader(DirectCast(header, Microsoft.Exchange.Data.Mime.AddressHeader))
-                End If
-                Return String.Empty
+                Return HeaderValue(header)
             End If
         Next
         Return String.Empty
@@ -33,14 +27,22 @@ Module MimeExtensions
         Dim i As Integer = 0
         While i < headers.Length
             Dim header As Microsoft.Exchange.Data.Mime.Header = headers(i)
-            If header.Value IsNot Nothing Then
-                Return header.Value
-            End If
-            If TypeOf header Is Microsoft.Exchange.Data.Mime.AddressHeader Then
-                Return MimeMessage.ParseAddressHeader(DirectCast(header, Microsoft.Exchange.Data.Mime.AddressHeader))
-            End If
-            Return String.Empty
+            Return HeaderValue(header)
         End While
+        Return String.Empty
+    End Function
+
+    ''' <summary>
+    ''' The header's plain value. An address header without one is rebuilt from its parsed
+    ''' addresses; any other header without one gives an empty string.
+    ''' </summary>
+    Private Function HeaderValue(header As Microsoft.Exchange.Data.Mime.Header) As String
+        If header.Value IsNot Nothing Then
+            Return header.Value
+        End If
+        If TypeOf header Is Microsoft.Exchange.Data.Mime.AddressHeader Then
+            Return MimeMessage.ParseAddressHeader(DirectCast(header, Microsoft.Exchange.Data.Mime.AddressHeader))
+        End If
         Return String.Empty
     End Function
 End Module
