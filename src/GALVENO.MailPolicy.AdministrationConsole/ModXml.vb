@@ -939,8 +939,6 @@ Public Module ModXML
                 .Close()
             End With
 
-        Catch ex As System.Exception
-            Throw
         Finally
             If xmlW IsNot Nothing Then xmlW.Close()
         End Try

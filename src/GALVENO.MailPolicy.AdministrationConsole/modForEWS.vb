@@ -34,7 +34,6 @@ Module modForEWS
             Dim sFilenameRead As String
             Using sFilenameReadIn As New StreamReader(sFilenameOpen, Encoding.Default)
                 sFilenameRead = sFilenameReadIn.ReadToEnd()
-                sFilenameReadIn.Close()
             End Using
             Dim mSignPre As String = sFilenameRead
             If sFilenameOpen.ToLower.EndsWith(".htm") Then

@@ -874,8 +874,6 @@ Partial Public Module ModXML
                 .Close()
             End With
 
-        Catch ex As Exception
-            Throw
         Finally
             If XMLWriter IsNot Nothing AndAlso XMLWriter.WriteState <> WriteState.Closed Then XMLWriter.Close()
         End Try
