@@ -79,11 +79,7 @@ Public Class MessageProcessorProvider
 
 		state = System.ServiceProcess.ServiceControllerStatus.Running
 
-		SyncLock _finalizerQueue
-			If _finalizerQueue.Count > 0 AndAlso Not _finalizeWorker.IsBusy Then
-				_finalizeWorker.RunWorkerAsync()
-			End If
-		End SyncLock
+		RunFinalizerIfQueued()
 	End Sub
 
 	Public Sub [Stop]() Implements IMessageProcessorProvider.Stop
@@ -171,8 +167,14 @@ Public Class MessageProcessorProvider
                 Log.Debug("Finalize queue:{0}; ItemQueue:{1}", _finalizerQueue.Count, _messageTracker.Count)
             End If
 
+            RunFinalizerIfQueued()
+        End SyncLock
+    End Sub
+
+    Private Sub RunFinalizerIfQueued()
+        SyncLock _finalizerQueue
             ' RunWorkerAsync throws on a busy worker, so it is started only when idle.
-            If Not _finalizeWorker.IsBusy Then
+            If _finalizerQueue.Count > 0 AndAlso Not _finalizeWorker.IsBusy Then
                 _finalizeWorker.RunWorkerAsync()
             End If
         End SyncLock
@@ -226,11 +228,9 @@ Public Class MessageProcessorProvider
             _messageReportSender = Nothing
         End If
 
-        SyncLock _finalizerQueue
-            If e.Error Is Nothing AndAlso Not e.Cancelled AndAlso state <> System.ServiceProcess.ServiceControllerStatus.StopPending AndAlso _finalizerQueue.Count > 0 AndAlso Not _finalizeWorker.IsBusy Then
-                _finalizeWorker.RunWorkerAsync()
-            End If
-        End SyncLock
+        If e.Error Is Nothing AndAlso Not e.Cancelled AndAlso state <> System.ServiceProcess.ServiceControllerStatus.StopPending Then
+            RunFinalizerIfQueued()
+        End If
 
         HealthMonitor.ClearResourcesIfNeeded()
     End Sub
