@@ -10,8 +10,8 @@ Public Class ConditionTests
     <Theory>
     <InlineData(False, False, True)>
     <InlineData(False, True, False)>
-    <InlineData(True, False, True)>
-    <InlineData(True, True, False)>
+    <InlineData(True, False, False)>
+    <InlineData(True, True, True)>
     Public Sub SubjectAndBodyTextMatchAnyOrAll(inverse As Boolean, all As Boolean, expected As Boolean)
         Dim ctx As New RuleContext()
         ctx.Message.SetHeaderValue("Subject", "Your Invoice 42")

@@ -134,9 +134,9 @@ Namespace Conditions
                 Return SearchAll
             Else
                 Dim hasData As Boolean = False
-                ' Inverse without SearchAll is true when at least one item is absent. Example:
+                ' Inverse with SearchAll is true when at least one item is absent. Example:
                 ' items "a" and "b", body holds only "a", so the result is True.
-                If Not SearchAll Then
+                If SearchAll Then
                     For Each item As String In SearchList
                         Dim resultString As String = item
                         Dim matches As List(Of Match) = MacroSearchPattern.Matches(item).Cast(Of Match)().ToList()
@@ -161,7 +161,7 @@ Namespace Conditions
                     ' True when no item held text after substitution.
                     Return Not hasData
                 Else
-                    ' Inverse with SearchAll is true only when no item is present in the body.
+                    ' Inverse without SearchAll is true only when no item is present in the body.
                     For Each item As String In SearchList
                         Dim resultString As String = item
                         Dim matches As List(Of Match) = MacroSearchPattern.Matches(item).Cast(Of Match)().ToList()

@@ -54,9 +54,9 @@ Namespace Conditions
                 ' With SearchAll and an empty list, the result is True.
                 Return SearchAll
             Else
-                ' Inverse without SearchAll is true when any item is absent. An empty list gives
+                ' Inverse with SearchAll is true when any item is absent. An empty list gives
                 ' False.
-                If Not SearchAll Then
+                If SearchAll Then
                     For Each item As String In SearchList
                         If Not TextProcessor.Contains(body, item, True) Then
                             Return True
@@ -64,8 +64,8 @@ Namespace Conditions
                     Next
                     Return False
                 Else
-                    ' Inverse with SearchAll is true when no item is present. An empty list gives
-                    ' True, which differs from the body check.
+                    ' Inverse without SearchAll is true when no item is present. An empty list
+                    ' gives True.
                     For Each item As String In SearchList
                         If TextProcessor.Contains(body, item, True) Then
                             Return False
