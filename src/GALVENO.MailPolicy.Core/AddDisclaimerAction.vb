@@ -126,27 +126,28 @@ Public Class AddDisclaimerAction
 
                     Dim originalTxtDisclaimer As String = String.Empty
                     Dim preparedTxtDisclaimer As String = String.Empty
+                    Dim txtDisclaimerPath As String = Me.Disclaimer.TextDisclaimer
                     ' "path|name": the part after the last "|" is the name used for file-name
-                    ' placeholders, and the property itself is cut down to the path. For
+                    ' placeholders, and the path part is read, while the property keeps both. For
                     ' example, "C:\d\a.txt|Sales_AB" gives the name "Sales_AB.txt" and the
                     ' path "C:\d\a.txt".
-                    If Me.Disclaimer.TextDisclaimer.Contains("|") Then
-                        originalTxtDisclaimer = Me.Disclaimer.TextDisclaimer.Substring(Me.Disclaimer.TextDisclaimer.LastIndexOf("|") + 1)
+                    If txtDisclaimerPath.Contains("|") Then
+                        originalTxtDisclaimer = txtDisclaimerPath.Substring(txtDisclaimerPath.LastIndexOf("|") + 1)
 
                         If Not originalTxtDisclaimer.ToLower.EndsWith(".txt") Then originalTxtDisclaimer += ".txt"
-                        Me.Disclaimer.TextDisclaimer = Me.Disclaimer.TextDisclaimer.Substring(0, Me.Disclaimer.TextDisclaimer.LastIndexOf("|"))
+                        txtDisclaimerPath = txtDisclaimerPath.Substring(0, txtDisclaimerPath.LastIndexOf("|"))
                         context.MessageReport.Debug("Rename TXT Disclaimer to: " & originalTxtDisclaimer)
                     End If
 
-                    preparedTxtDisclaimer = cifilecache.ReadAllTextFromCache(Me.Disclaimer.TextDisclaimer, False, Nothing).ContentString
+                    preparedTxtDisclaimer = cifilecache.ReadAllTextFromCache(txtDisclaimerPath, False, Nothing).ContentString
 
                     ' Report copies of the raw and prepared disclaimer are kept under names
                     ' derived from the disclaimer's file name. GetOrAdd keeps an entry that
                     ' already exists.
-                    context.Message.ReportFiles.GetOrAdd(String.Format("disclaimer_{0}.txt", Path.GetFileNameWithoutExtension(Me.Disclaimer.TextDisclaimer)), Encoding.UTF7.GetBytes(preparedTxtDisclaimer))
+                    context.Message.ReportFiles.GetOrAdd(String.Format("disclaimer_{0}.txt", Path.GetFileNameWithoutExtension(txtDisclaimerPath)), Encoding.UTF7.GetBytes(preparedTxtDisclaimer))
 
                     If cUser IsNot Nothing Then
-                        Dim filename As String = Me.Disclaimer.TextDisclaimer
+                        Dim filename As String = txtDisclaimerPath
                         If Not String.IsNullOrEmpty(originalTxtDisclaimer) Then
                             filename = originalTxtDisclaimer
                         End If
@@ -169,14 +170,14 @@ Public Class AddDisclaimerAction
                     context.MacroStringBuilder.BuildTextString(preparedTxtDisclaimer, preparedTxtDisclaimer)
 
                     If cUser IsNot Nothing Then
-                        Dim filename As String = Me.Disclaimer.TextDisclaimer
+                        Dim filename As String = txtDisclaimerPath
                         If Not String.IsNullOrEmpty(originalTxtDisclaimer) Then
                             filename = originalTxtDisclaimer
                         End If
                         preparedTxtDisclaimer = MakeReplacementsAfterConvert(myFormat.txt, filename, preparedTxtDisclaimer, cUser, CISignSettings)
                     End If
 
-                    context.Message.ReportFiles.GetOrAdd(String.Format("disclaimer_{0}_prepared.txt", Path.GetFileNameWithoutExtension(Me.Disclaimer.TextDisclaimer)), Encoding.UTF7.GetBytes(preparedTxtDisclaimer))
+                    context.Message.ReportFiles.GetOrAdd(String.Format("disclaimer_{0}_prepared.txt", Path.GetFileNameWithoutExtension(txtDisclaimerPath)), Encoding.UTF7.GetBytes(preparedTxtDisclaimer))
 
                     ' Errors in any body section are logged and swallowed. The other sections
                     ' still run, and the message keeps flowing.
@@ -191,7 +192,7 @@ Public Class AddDisclaimerAction
                     context.ProcessProperties.SetProperty("DisclaimerAlreadyAdded", True)
                     appendedDisclaimer = True
 
-                    context.MessageReport.Info(My.Resources.PlainTextDisclaimerAdded, Me.Disclaimer.TextDisclaimer, IO.Path.GetFileNameWithoutExtension(Me.Disclaimer.TextDisclaimer))
+                    context.MessageReport.Info(My.Resources.PlainTextDisclaimerAdded, txtDisclaimerPath, IO.Path.GetFileNameWithoutExtension(txtDisclaimerPath))
                 Catch ex As Exception
 
                     context.MessageReport.Error(ex, My.Resources.Error_FailedToAddPlainTextDisclaimer)
@@ -206,24 +207,25 @@ Public Class AddDisclaimerAction
                     Dim markerCharsLine = "CIMPLINEMPMARKUP"
                     Dim originalRTFDisclaimer As String = String.Empty
                     Dim preparedRTFDisclaimer As String = String.Empty
+                    Dim rtfDisclaimerPath As String = Me.Disclaimer.RtfDisclaimer
                     ' Same "path|name" split as for the text disclaimer, with ".rtf" appended
                     ' to the name when missing.
-                    If Me.Disclaimer.RtfDisclaimer.Contains("|") Then
+                    If rtfDisclaimerPath.Contains("|") Then
 
-                        originalRTFDisclaimer = Me.Disclaimer.RtfDisclaimer.Substring(Me.Disclaimer.RtfDisclaimer.LastIndexOf("|") + 1)
+                        originalRTFDisclaimer = rtfDisclaimerPath.Substring(rtfDisclaimerPath.LastIndexOf("|") + 1)
 
                         If Not originalRTFDisclaimer.ToLower.EndsWith(".rtf") Then originalRTFDisclaimer += ".rtf"
-                        Me.Disclaimer.RtfDisclaimer = Me.Disclaimer.RtfDisclaimer.Substring(0, Disclaimer.RtfDisclaimer.LastIndexOf("|"))
+                        rtfDisclaimerPath = rtfDisclaimerPath.Substring(0, rtfDisclaimerPath.LastIndexOf("|"))
                         context.MessageReport.Debug("Rename RTF Disclaimer to: " & originalRTFDisclaimer)
                     End If
                     context.MessageReport.Info(My.Resources.MessageHasRtf)
 
 
                     ' The RTF disclaimer is read as ISO-8859-1.
-                    preparedRTFDisclaimer = cifilecache.ReadAllTextFromCache(Me.Disclaimer.RtfDisclaimer, False, EncodingUtils.GetEncoding("iso-8859-1")).ContentString
+                    preparedRTFDisclaimer = cifilecache.ReadAllTextFromCache(rtfDisclaimerPath, False, EncodingUtils.GetEncoding("iso-8859-1")).ContentString
 
                     If cUser IsNot Nothing Then
-                        Dim filename As String = Me.Disclaimer.RtfDisclaimer
+                        Dim filename As String = rtfDisclaimerPath
                         If Not String.IsNullOrEmpty(originalRTFDisclaimer) Then
                             filename = originalRTFDisclaimer
                         End If
@@ -262,15 +264,15 @@ Public Class AddDisclaimerAction
                     ' and line breaks restored below also cover breaks that already existed in
                     ' the original body.
                     Dim rtfBodyCopy As String = context.Message.RtfBody.Replace("\line", markerCharsLine & "\line")
-                    Dim rtfDisclCopy As String = preparedRTFDisclaimer.Replace("\line", markerCharsLine & "\line")
 
                     If cUser IsNot Nothing Then
-                        Dim filename As String = Me.Disclaimer.RtfDisclaimer
+                        Dim filename As String = rtfDisclaimerPath
                         If Not String.IsNullOrEmpty(originalRTFDisclaimer) Then
                             filename = originalRTFDisclaimer
                         End If
                         preparedRTFDisclaimer = MakeReplacementsAfterConvert(myFormat.rtf, filename, preparedRTFDisclaimer, cUser, CISignSettings)
                     End If
+                    Dim rtfDisclCopy As String = preparedRTFDisclaimer.Replace("\line", markerCharsLine & "\line")
 
                     ' Links are taken out of the disclaimer copy before appending and put back
                     ' into the combined body afterwards.
@@ -294,7 +296,7 @@ Public Class AddDisclaimerAction
 
                     appendedDisclaimer = True
 
-                    context.MessageReport.Info(My.Resources.RtfDisclaimerAdded, Me.Disclaimer.RtfDisclaimer, IO.Path.GetFileNameWithoutExtension(Me.Disclaimer.RtfDisclaimer))
+                    context.MessageReport.Info(My.Resources.RtfDisclaimerAdded, rtfDisclaimerPath, IO.Path.GetFileNameWithoutExtension(rtfDisclaimerPath))
                 Catch ex As Exception
 
                     context.MessageReport.Error(ex, My.Resources.Error_FailedToAddRtfDisclaimer)
@@ -315,34 +317,35 @@ Public Class AddDisclaimerAction
 
                         Dim originalHTMDisclaimer As String = String.Empty
                         Dim preparedHTMDisclaimer As String = String.Empty
+                        Dim htmDisclaimerPath As String = Me.Disclaimer.HtmlDisclaimer
 
                         ' Same "path|name" split, with ".htm" appended. The image folder below
                         ' is taken from the path part.
-                        If Me.Disclaimer.HtmlDisclaimer.Contains("|") Then
-                            originalHTMDisclaimer = Me.Disclaimer.HtmlDisclaimer.Substring(Me.Disclaimer.HtmlDisclaimer.LastIndexOf("|") + 1)
+                        If htmDisclaimerPath.Contains("|") Then
+                            originalHTMDisclaimer = htmDisclaimerPath.Substring(htmDisclaimerPath.LastIndexOf("|") + 1)
 
                             If Not originalHTMDisclaimer.ToLower.EndsWith(".htm") Then originalHTMDisclaimer += ".htm"
-                            Me.Disclaimer.HtmlDisclaimer = Me.Disclaimer.HtmlDisclaimer.Substring(0, Disclaimer.HtmlDisclaimer.LastIndexOf("|"))
+                            htmDisclaimerPath = htmDisclaimerPath.Substring(0, htmDisclaimerPath.LastIndexOf("|"))
                             context.MessageReport.Debug("Rename HTM Disclaimer to: " & originalHTMDisclaimer)
                         End If
                         ' Relative image sources in the HTML disclaimer are resolved against
                         ' this folder.
-                        _imagePath = Directory.GetParent(Me.Disclaimer.HtmlDisclaimer).FullName
+                        _imagePath = Directory.GetParent(htmDisclaimerPath).FullName
                         _attachDict = New Dictionary(Of String, String)
                         Dim htmSignature As String = String.Empty
 
-                        htmSignature = cifilecache.ReadAllTextFromCache(Me.Disclaimer.HtmlDisclaimer, True, Nothing).ContentString
+                        htmSignature = cifilecache.ReadAllTextFromCache(htmDisclaimerPath, True, Nothing).ContentString
 
                         ' An empty disclaimer only logs a warning. Processing continues with
                         ' the empty string.
                         If String.IsNullOrEmpty(htmSignature) Then
-                            context.MessageReport.Warn("Cant parse disclaimer {0}", Me.Disclaimer.HtmlDisclaimer)
+                            context.MessageReport.Warn("Cant parse disclaimer {0}", htmDisclaimerPath)
                         End If
 
-                        context.Message.ReportFiles.GetOrAdd(String.Format("disclaimer_{0}.htm", Path.GetFileNameWithoutExtension(Me.Disclaimer.HtmlDisclaimer)), Encoding.UTF7.GetBytes(htmSignature))
+                        context.Message.ReportFiles.GetOrAdd(String.Format("disclaimer_{0}.htm", Path.GetFileNameWithoutExtension(htmDisclaimerPath)), Encoding.UTF7.GetBytes(htmSignature))
 
                         If cUser IsNot Nothing Then
-                            Dim filename As String = Me.Disclaimer.HtmlDisclaimer
+                            Dim filename As String = htmDisclaimerPath
                             If Not String.IsNullOrEmpty(originalHTMDisclaimer) Then
                                 filename = originalHTMDisclaimer
                             End If
@@ -365,7 +368,7 @@ Public Class AddDisclaimerAction
                         htmSignature = context.MacroStringBuilder.BuildHtmlString(htmSignature)
 
                         If cUser IsNot Nothing Then
-                            Dim filename As String = Me.Disclaimer.HtmlDisclaimer
+                            Dim filename As String = htmDisclaimerPath
                             If Not String.IsNullOrEmpty(originalHTMDisclaimer) Then
                                 filename = originalHTMDisclaimer
                             End If
@@ -376,7 +379,7 @@ Public Class AddDisclaimerAction
                         ' the pass in the variables branch no longer name an existing file, so
                         ' they are returned unchanged and nothing is attached twice.
                         htmSignature = HtmlHelper.ReplaceImageSources(htmSignature, AddressOf ImgSourceEvaluatorProc)
-                        context.Message.ReportFiles.GetOrAdd(String.Format("disclaimer_{0}_prepared.htm", Path.GetFileNameWithoutExtension(Me.Disclaimer.HtmlDisclaimer)), Encoding.UTF7.GetBytes(htmSignature))
+                        context.Message.ReportFiles.GetOrAdd(String.Format("disclaimer_{0}_prepared.htm", Path.GetFileNameWithoutExtension(htmDisclaimerPath)), Encoding.UTF7.GetBytes(htmSignature))
 
                         ' The prepared disclaimer is appended only after all image sources
                         ' have been rewritten to content ids.
@@ -391,7 +394,7 @@ Public Class AddDisclaimerAction
 
                         appendedDisclaimer = True
 
-                        context.MessageReport.Info(My.Resources.HtmlDisclaimerAdded, Me.Disclaimer.HtmlDisclaimer, IO.Path.GetFileNameWithoutExtension(Me.Disclaimer.HtmlDisclaimer))
+                        context.MessageReport.Info(My.Resources.HtmlDisclaimerAdded, htmDisclaimerPath, IO.Path.GetFileNameWithoutExtension(htmDisclaimerPath))
                     Catch ex As Exception
 
                         context.MessageReport.Error(ex, My.Resources.Error_FailedToAddHtmlDisclaimer)

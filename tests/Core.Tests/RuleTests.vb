@@ -146,6 +146,24 @@ Public Class ActionTests
         Assert.Contains("Grüße", ctx.Message.HtmlBody)
     End Sub
 
+    <Fact>
+    Public Sub ForAnADSenderTheNamePartStaysAndRtfGetsTheLateReplacements()
+        Dim dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName
+        File.WriteAllText(Path.Combine(dir, "d.txt"), "-- @@l2cOfFile")
+        File.WriteAllText(Path.Combine(dir, "d.rtf"), "{\rtf1\ansi Regards\par}")
+        Dim alice = ActiveDirectory.ADUser.GetUser(New DirectoryServices.DirectoryEntry("LDAP://127.0.0.1/CN=Alice Smith,OU=Staff,DC=corp,DC=example"), New ActiveDirectory.ADCache(), Guid.NewGuid())
+        Dim action As New AddDisclaimerAction With {.Disclaimer = New Disclaimer With {.TextDisclaimer = Path.Combine(dir, "d.txt") & "|Sales_AB", .RtfDisclaimer = Path.Combine(dir, "d.rtf")}}
+        For run = 1 To 2
+            Dim ctx As New RuleContext With {.SenderAdObject = alice, .CISignSettings = New clsCISignSettings()}
+            ctx.CISignSettings.INI_3_DefRacfG.Add("*;Regards;Kind regards;*")
+            ctx.Message.TxtBody = "Hello"
+            ctx.Message.RtfBody = "{\rtf1\ansi Hello\par}"
+            Assert.Equal(ActionResult.MessageChanged, action.PerformAction(ctx))
+            Assert.EndsWith("-- Sa", ctx.Message.TxtBody)
+            Assert.Contains("Kind regards", ctx.Message.RtfBodyText)
+        Next
+    End Sub
+
     <Theory>
     <InlineData(False)>
     <InlineData(True)>
