@@ -303,7 +303,7 @@ Public Class Functions
 
             'First we need to turn the input strings into a byte array. 
             Dim reader As New FileStream(fileIn, FileMode.Open, FileAccess.Read)
-            Dim writer As New FileStream(fileOut, FileMode.OpenOrCreate, FileAccess.Write)
+            Dim writer As New FileStream(fileOut, FileMode.Create, FileAccess.Write)
 
             'Then, we need to turn the password into Key and IV 
             'We are using salt to make it harder to guess our key.
@@ -402,7 +402,7 @@ Public Class Functions
 
             'First we need to turn the input strings into a byte array.
             Dim reader As New FileStream(fileIn, FileMode.Open, FileAccess.Read)
-            Dim writer As New FileStream(fileOut, FileMode.OpenOrCreate, FileAccess.Write)
+            Dim writer As New FileStream(fileOut, FileMode.Create, FileAccess.Write)
 
             'Then, we need to turn the password into Key and IV 
             'We are using salt to make it harder to guess our key

@@ -121,4 +121,14 @@ Public Class SupportTests
         Assert.Contains("Error  rule Tag failed", text)
         Assert.Contains("boom", text)
     End Sub
+
+    <Fact>
+    Public Sub FileCryptOverwritesALongerOutputFile()
+        Dim clear = Path.GetTempFileName(), crypted = Path.GetTempFileName(), back = Path.GetTempFileName()
+        File.WriteAllText(clear, "short text")
+        For Each f In {crypted, back} : File.WriteAllBytes(f, New Byte(4095) {}) : Next
+        Functions.EncDec.Encrypt(clear, crypted, "pw")
+        Functions.EncDec.Decrypt(crypted, back, "pw")
+        Assert.Equal("short text", File.ReadAllText(back))
+    End Sub
 End Class
