@@ -31,6 +31,8 @@ Public Class AbortableBackgroundWorker
             e.Cancel = True
             Threading.Thread.ResetAbort()
 
+        Finally
+            workerThread = Nothing
         End Try
     End Sub
 
