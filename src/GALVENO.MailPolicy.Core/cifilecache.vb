@@ -39,14 +39,15 @@ Public Class cifilecache
           ' UTF-8.
           fileContents = File.ReadAllText(sFileToLoad)
         Else
-          ' Order matters: the first encoding whose parsed HTML body is non-blank wins. Default
-          ' is the system ANSI code page and Unicode is UTF-16 little-endian.
-          Dim encodings As Encoding() = {Encoding.Default, Encoding.UTF8, Encoding.Unicode}
+          ' Order matters: the first encoding whose parsed HTML body is non-blank wins. UTF-8
+          ' is tried strictly, so a file that is not valid UTF-8 goes on to Default, the system
+          ' ANSI code page. Unicode is UTF-16 little-endian.
+          Dim encodings As Encoding() = {New UTF8Encoding(False, True), Encoding.Default, Encoding.Unicode}
           For Each encode As Encoding In encodings
-            fileContents = File.ReadAllText(sFileToLoad, encode)
             Dim body As String
             ''Try to load the text with an encoding and see if the HTML body is found
             Try
+              fileContents = File.ReadAllText(sFileToLoad, encode)
               body = HtmlHelper.GetBody(fileContents)
               If (Not String.IsNullOrWhiteSpace(body)) Then
                 'HTML body  can be read successfully with the current encoding
