@@ -198,7 +198,7 @@ Public Class MimeMessage
         Set(value As String)
             ' With the HtmlConvert property present and no HTML part, the plain text part is
             ' reused as the HTML part.
-            If _htmlPart Is Nothing AndAlso (Not String.IsNullOrEmpty(value)) AndAlso (Properties.ContainsProperty("HtmlConvert")) Then
+            If _htmlPart Is Nothing AndAlso _textPart IsNot Nothing AndAlso (Not String.IsNullOrEmpty(value)) AndAlso (Properties.ContainsProperty("HtmlConvert")) Then
                 _htmlPart = _textPart
                 _htmlPart.Headers.FindFirst(HeaderId.ContentType).Value = "text/html"
                 _textPart = Nothing
@@ -720,18 +720,23 @@ Public Class MimeMessage
         End If
 
         ' Cached body values are cleared after writing, so later reads decode the parts again.
-        _propContainer.Clear()
+        For Each name In {PropertyNames.TxtBody, PropertyNames.HtmlBody, PropertyNames.RtfBody}
+            _propContainer.SetProperty(name, Nothing)
+        Next
+        _propContainer.MakeClean()
 
         If _attachments.IsDirty Then
             'convert non-mime attachments to mime attachments
             Dim moveAttachments As New List(Of MimeAttachment)
             Dim addAttachments As New List(Of MimeAttachment)
 
-            ' Only attachments that are not yet MIME are converted and placed. Those with a
+            ' Only attachments that are not yet MIME parts of this document are converted and
+            ' placed; a part of another document is copied. Those with a
             ' Content-ID go under multipart/related so the body can reference them; the rest go to
             ' the mixed container.
+            Dim ownParts = GetAllParts()
             For i = 0 To _attachments.Count - 1
-                If Not TypeOf _attachments(i) Is MimeAttachment Then
+                If Not TypeOf _attachments(i) Is MimeAttachment OrElse Not ownParts.Contains(DirectCast(_attachments(i), MimeAttachment).OriginalMimePart) Then
                     _attachments(i) = MimeAttachment.Create(_attachments(i))
                     If Not String.IsNullOrEmpty(_attachments(i).ContentId) Then
                         moveAttachments.Add(DirectCast(_attachments(i), MimeAttachment))
@@ -741,8 +746,8 @@ Public Class MimeMessage
                 End If
             Next
 
-            ' Leaves that are neither the text, HTML or rich-text body nor the part of a listed
-            ' attachment are removed here. This is how an attachment removed from the list leaves
+            ' Leaves that are neither a body part nor the part of a listed attachment are removed
+            ' here. This is how an attachment removed from the list leaves
             ' the document.
             DeleteNonReferencedParts(_mimeDoc.RootPart)
 
@@ -945,10 +950,13 @@ Public Class MimeMessage
     Private Sub DeleteNonReferencedParts(ByVal part As MimePart)
 
         If part.IsMultipart Then
-            For Each child As MimePart In part
+            For Each child As MimePart In part.ToList()
                 DeleteNonReferencedParts(child)
             Next
         Else
+            If _bodyParts.Contains(part) Then
+                Return
+            End If
             If Not _textPart Is Nothing AndAlso _textPart Is part Then
                 Return
             End If
