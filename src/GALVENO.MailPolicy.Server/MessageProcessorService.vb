@@ -280,6 +280,12 @@ Public Class MessageProcessorService
           messageItem.Message.SetHeaderValue("X-GALVENO-MailPolicy-Key", Functions.GenerateMailPolicyHeader(messageItem.Message.MessageId, "GeneratedMessage", System.Environment.MachineName))
         End If
 
+      Else
+        messageItem.Message = MessageFactory.Create(New IO.MemoryStream(request.Message))
+        messageItem.TO = request.Recipients.Select(Function(f) DirectCast(f, IAddressItem)).ToList()
+        messageItem.CC = New List(Of IAddressItem)
+        messageItem.BCC = New List(Of IAddressItem)
+        messageItem.Sender = request.Sender
       End If
 
       _messageProcessor.MessageSender.Submit(messageItem)

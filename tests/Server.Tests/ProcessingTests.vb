@@ -96,6 +96,9 @@ Public Class ProcessingTests
         Dim sent = File.ReadAllText(Directory.GetFiles(_received).Single())
         Assert.StartsWith("Return-Path: <alice@corp.example>" & vbCrLf & "X-Receiver: dave@partner.example" & vbCrLf, sent)
         Assert.Contains("Subject: [Corp] Quarterly figures", sent)
+        _agent.SendMessage(New SendMessageRequest With {.ProcessId = started.ProcessId, .Message = Mail("1-plain.eml"),
+            .Sender = New AddressItem("alice@corp.example"), .Recipients = {New AddressItem("erin@customer.example")}})
+        Assert.Contains(Directory.GetFiles(_received), Function(f) File.ReadAllText(f).Contains("X-Receiver: erin@customer.example"))
 
         Dim pickup = New ADControllerFactory().GetADController().GetDomainExchangeServers().OfType(Of ActiveDirectory.ADExchangeServer2007).Single(Function(x) x.Name = Environment.MachineName).PickupDirectory
         Dim before = Directory.GetFiles(pickup).Concat(Directory.GetFiles(Settings.UpdaterPath)).ToList()
