@@ -9,9 +9,9 @@ Public Class NoLogTargetWrapper
     End Sub
 
     ''' <summary>
-    ''' Passes each event to the base wrapper unchanged.
+    ''' Passes each event to the wrapped target unchanged.
     ''' </summary>
     Protected Overrides Sub Write(logEvent As AsyncLogEventInfo)
-        MyBase.Write(logEvent)
+        WrappedTarget.WriteAsyncLogEvent(logEvent)
     End Sub
 End Class

@@ -65,4 +65,15 @@ Public Class ServiceTests
             product.Flush()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub NoLogTargetWrapperHandsEachEventToTheWrappedTarget()
+        Dim memory As New NLog.Targets.MemoryTarget With {.Layout = "${message}"}
+        Dim config As New NLog.Config.LoggingConfiguration()
+        config.AddRuleForAllLevels(New NoLogTargetWrapper With {.WrappedTarget = memory})
+        Using factory As New NLog.LogFactory(config)
+            factory.GetLogger("service").Info("started")
+        End Using
+        Assert.Equal({"started"}, memory.Logs)
+    End Sub
 End Class
