@@ -16,6 +16,7 @@ Public Class ExchangeQueueSMTPSender
     Private _worker As BackgroundWorker
 
     Public Const MaxRecipientsPerSend = 100
+    Private Shared Log As ILogger = Core.Logging.LogManager.GetLogger("ExchangeQueueSMTPSender")
 
     Private _submitLock As New Object
     Private _session As TcpSession = Nothing
@@ -368,6 +369,7 @@ Public Class ExchangeQueueSMTPSender
             _session.Dispose()
             _session = Nothing
         End If
+        If e.Error IsNot Nothing Then Log.Error(e.Error, "Pickup queue stopped, files stay in {0} until the next submit", Settings.SmtpSenderPickup)
         SyncLock _submitLock
             If e.Error Is Nothing AndAlso _worker.IsBusy = False AndAlso Directory.GetFiles(Settings.SmtpSenderPickup, "*.hdr", SearchOption.TopDirectoryOnly).Length > 0 Then
                 _worker.RunWorkerAsync()
