@@ -590,7 +590,7 @@ Public Class frmConfigure_EWS
                     Dim uploadCompleteAvailable = True
                     ' A line "upload:<machine>" or "ignore:<machine>", compared
                     ' case-insensitively, marks this machine as the uploader or as excluded.
-                    For Each line In uploadcompleteText.Split(Environment.NewLine)
+                    For Each line In uploadcompleteText.Split(New String() {Environment.NewLine}, StringSplitOptions.None)
                         If line.ToLower() = "upload:" & Environment.MachineName.ToLower() Then
                             uploadCompleteAvailable = False
                             Exit For
@@ -695,7 +695,7 @@ Public Class frmConfigure_EWS
       ' when the target exists. Errors here are only logged, and the download continues.
       If Directory.Exists(sFileSystemTemp) Then
         Try
-          If Directory.Exists(filesystemPath) Then Directory.Delete(filesystemPath, True)
+          If Directory.Exists(filesystemPath) AndAlso filesystemPath <> Settings.SettingsPath Then Directory.Delete(filesystemPath, True)
           Directory.Move(sFileSystemTemp, filesystemPath)
         Catch ex As Exception
         AddMsg("ERROR: " & ex.Message)
@@ -849,8 +849,8 @@ Public Class frmConfigure_EWS
       Next
 
       ' Only the download folder is kept; the comparison base is removed once all files are
-      ' handled.
-      If Directory.Exists(filesystemPath) Then Directory.Delete(filesystemPath, True)
+      ' handled, unless it is the settings folder itself.
+      If Directory.Exists(filesystemPath) AndAlso filesystemPath <> Settings.SettingsPath Then Directory.Delete(filesystemPath, True)
 
       Dim filesystemTempSyncFolder As String = Settings.SettingsPath
 

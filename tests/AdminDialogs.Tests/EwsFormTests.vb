@@ -89,6 +89,25 @@ Public Class EwsFormTests
     End Sub
 
     <Fact>
+    Public Sub DownloadIntoAnAlternateFolderKeepsTheSettingsFolder()
+        Dim settings = Server.Settings.Instance, keep = Path.Combine(Server.Settings.SettingsPath, "keep-" & Guid.NewGuid.ToString("N"))
+        File.WriteAllText(keep, "local")
+        settings.DisclaimerOptions.Path = Folder("disclaimer", "a.htm")
+        Dim shown As List(Of String) = Nothing
+        Using form = LoggedIn(MailboxTests.Password, shown)
+            Invoke(form, "btCheck_Click", form, EventArgs.Empty)
+            settings.DisclaimerOptions.Path = Path.Combine(Server.Settings.SettingsPath, modVar.EWSModePath)
+            Dim box = Field(Of CheckBox)(form, "cbIgnoreAllComplete")
+            GetType(CheckBox).GetEvent("CheckedChanged").RemoveEventHandler(box, [Delegate].CreateDelegate(GetType(EventHandler), form, "cbIgnoreAllComplete_CheckedChanged"))
+            box.Checked = True
+            form.GetType().GetField("alternateDownloadPath", Flags).SetValue(form, Folder("alternate"))
+            Field(Of CheckBox)(form, "cbDownloadFiles").Checked = True
+            shown = WithMessageBoxes(Sub() Invoke(form, "DownloadEWS"))
+        End Using
+        Assert.True(File.Exists(keep))
+    End Sub
+
+    <Fact>
     Public Sub DeleteEmptiesTheStoreAndTheDownloadIsThenRefused()
         Dim shown As List(Of String) = Nothing
         Using form = LoggedIn(MailboxTests.Password, shown)
