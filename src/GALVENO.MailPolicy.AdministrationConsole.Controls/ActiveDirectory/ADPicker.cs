@@ -48,9 +48,9 @@ namespace GALVENO.MailPolicy.AdministrationConsole.Controls.ActiveDirectory
             InitializeComponent();
 
             m_MustInit = true;
-            // This constructor starts with ADsPath results; the parameterless one starts with
-            // Name, the value the ReturnFormat attribute declares as default.
-            m_ReturnFormat = adPickerReturnFormat.ADsPath;
+            // Both constructors start with Name, the value the ReturnFormat attribute declares as
+            // default, which the designer therefore does not write.
+            m_ReturnFormat = adPickerReturnFormat.Name;
 
             m_Options.cbSize = Marshal.SizeOf(m_Options);
             // cDsScopeInfos counts the entries at aDsScopeInfos, which holds only m_Scope.
