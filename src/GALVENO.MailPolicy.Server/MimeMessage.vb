@@ -572,6 +572,14 @@ Public Class MimeMessage
                             End Try
                         Next
                         _mimeDoc.RootPart.PrependChild(newPart)
+                    ElseIf contentType.MediaType <> "multipart" Then
+                        ' Any other single-part root, such as an HTML body or an image, is wrapped
+                        ' in a new multipart/mixed root as WriteTo does, so it stays the same part.
+                        Dim oldRoot = _mimeDoc.RootPart
+                        _mimeDoc.RootPart = New MimePart("multipart/mixed")
+                        MoveHeaders(oldRoot, _mimeDoc.RootPart, {HeaderId.ContentType, HeaderId.ContentTransferEncoding}, True)
+                        _mimeDoc.RootPart.AppendChild(oldRoot)
+                        contentType = DirectCast(_mimeDoc.RootPart.Headers.FindFirst(HeaderId.ContentType), ContentTypeHeader)
                     End If
                     contentType.Value = "multipart/mixed"
                 End If

@@ -61,4 +61,13 @@ BBBB
         calendarOnly.HtmlBody = "<p>Slot</p>"
         Assert.Contains("BEGIN:VCALENDAR", Written(calendarOnly))
     End Sub
+
+    <Fact>
+    Public Sub ATextBodySetOnAnHtmlOnlyMailKeepsTheHtml()
+        Dim htmlOnly = Load("Subject: News" & vbLf & "Content-Type: text/html" & vbLf & vbLf & "<p>News</p>" & vbLf)
+        htmlOnly.TxtBody = "News"
+        htmlOnly.HtmlBody = "<p>News</p><p>Footer</p>"
+        Dim loaded = MimeKit.MimeMessage.Load(New MemoryStream(Text.Encoding.ASCII.GetBytes(Written(htmlOnly))))
+        Assert.Equal({"News", "<p>News</p><p>Footer</p>"}, loaded.BodyParts.OfType(Of MimeKit.TextPart).Select(Function(t) t.Text.Trim()))
+    End Sub
 End Class
