@@ -1408,7 +1408,7 @@ tnef:
     End Function
 
     ''' <summary>
-    ''' Accepts an email address, a distinguished name (detected by a lower-case "cn=") or a
+    ''' Accepts an email address, a distinguished name (detected by "cn=" in any case) or a
     ''' sAMAccountName, and always fills macros as Internal. For an email address it returns True
     ''' even when no AD object is found, with only the address macros set. It returns False when the
     ''' DN or account is missing or has no mail.
@@ -1421,7 +1421,7 @@ tnef:
             address = New AddressItem(emailOrLogonName)
             Log.Debug("This is email. Trying find user in AD")
             directoryObject = ADController.GetUserByEmail(emailOrLogonName)
-        ElseIf emailOrLogonName.Contains("cn=") Then
+        ElseIf emailOrLogonName.IndexOf("cn=", StringComparison.OrdinalIgnoreCase) >= 0 Then
             Log.Debug("This is distinguishedName. Trying find user in AD")
             Dim entry As DirectoryServices.DirectoryEntry = ADController.GetDirectoryEntry(emailOrLogonName)
             If entry Is Nothing Then
@@ -1429,7 +1429,7 @@ tnef:
                 Return False
             End If
             Using entry
-                directoryObject = ADObject.GetObject(entry)
+                directoryObject = ADObjectFactory.GetADObject(entry, ADController.ADCache, entry.GetObjectGuid())
             End Using
             If TypeOf directoryObject Is ADOrganizationalPerson Then
                 address = New AddressItem(DirectCast(directoryObject, ADOrganizationalPerson).Mail)

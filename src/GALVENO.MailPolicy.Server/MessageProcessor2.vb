@@ -2428,7 +2428,7 @@ Public Class MessageProcessor2 : Implements IMacroStringBuilderProvider
     ''' <returns>если пользователь не найден то False</returns>
     Public Function AppendMacros(ByVal builder As MacroStringBuilder, ByVal emailOrLogonName As String, ByVal macroPrefix As String) As Boolean Implements IMacroStringBuilderProvider.AppendMacros
         ' An e-mail returns True even when no AD object is found; then only displayName, mail and
-        ' sender are set. Text containing lowercase "cn=" is read as a distinguished name,
+        ' sender are set. Text containing "cn=", in any case, is read as a distinguished name,
         ' anything else as sAMAccountName. Those two return False when the entry is not found or
         ' is neither a person nor a group.
         Log.Debug("Checking type of {0}", emailOrLogonName)
@@ -2444,7 +2444,7 @@ Public Class MessageProcessor2 : Implements IMacroStringBuilderProvider
             adItem = ADController.GetObjectByEmail(emailOrLogonName)
 
         Else
-            If emailOrLogonName.Contains("cn=") Then
+            If emailOrLogonName.IndexOf("cn=", StringComparison.OrdinalIgnoreCase) >= 0 Then
                 Log.Debug("This is distinguishedName. Trying find user in AD")
                 'distinguishedName
                 Using de = ADController.GetDirectoryEntry(emailOrLogonName)
@@ -2453,7 +2453,7 @@ Public Class MessageProcessor2 : Implements IMacroStringBuilderProvider
                         Return False
                     End If
 
-                    adItem = ActiveDirectory.ADObject.GetObject(de)
+                    adItem = ActiveDirectory.ADObjectFactory.GetADObject(de, ADController.ADCache, ActiveDirectory.ActiveDirectoryExtensions.GetObjectGuid(de))
 
                     If TypeOf adItem Is ActiveDirectory.ADOrganizationalPerson Then
                         mainMailItem = New AddressItem(DirectCast(adItem, ActiveDirectory.ADOrganizationalPerson).Mail)

@@ -113,6 +113,25 @@ Public Class ProcessingTests
         End Using
     End Sub
 
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub ADisclaimerTakesTheValuesOfTheDirectoryEntryItsHeaderNames(oneCall As Boolean)
+        DirectCast(Settings.Instance.Rules(0).Actions(0), AddDisclaimerAction).Disclaimer.HeaderName = "X-Owner"
+        Dim owned = Text.Encoding.ASCII.GetBytes("X-Owner: CN=Bob Jones,OU=Staff,DC=corp,DC=example" & vbCrLf).Concat(Mail("1-plain.eml")).ToArray()
+        Dim fetched As MimeKit.MimeMessage
+        If oneCall Then
+            Assert.True(New TransportAgentServiceWrapper().ProcessMessage(New ProcessMessageRequest With {.MessageId = "<ta-4@corp.example>", .Message = owned,
+                .Sender = New AddressItem("alice@corp.example"), .Recipients = {New AddressItem("erin@customer.example")}}).Processed)
+            fetched = MimeKit.MimeMessage.Load(Directory.GetFiles(_received).Single())
+        Else
+            Dim started = Start("alice@corp.example", "erin@customer.example")
+            Dim result = _agent.ProcessMessage(New ProcessMessageRequestNew With {.ProcessId = started.ProcessId, .Message = owned})
+            fetched = MimeKit.MimeMessage.Load(New MemoryStream(_agent.GetMessage(New GetMessageRequest With {.ProcessId = started.ProcessId, .Id = result.GeneratedMails.Single().Id}).Message))
+        End If
+        Assert.EndsWith("Bob Jones, Account Executive", fetched.TextBody.TrimEnd())
+    End Sub
+
     ''' <summary>
     ''' The older endpoint: the whole mail in one call; the rules run per recipient with the sender's AD
     ''' values, the server sends each version and reports the message.
